@@ -151,7 +151,7 @@ Friend Class AU2x8105
                         .SourceFolder = Me.Paths.SourceFilePath,
                         .DestinationFolder = Me.Paths(Me.Resources)
                         }
-            file = New BaseComponent.FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            file = New BaseComponent.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.resources.GetStringValue("File_DestinationName_1"))
             folders.FileInfosList.Add(file)
             BaseComponent.FileSystem.FileCopy(folders, False)
             ' Ouvrir le fichier dans PPT
@@ -252,7 +252,7 @@ Friend Class AU2x8105
             ' Active la fenêtre
             My.Component.ApplicationManager.Activate(False)
             ' Récup la prés chargée
-            objReturn = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            objReturn = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If objReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return objReturn
@@ -325,12 +325,12 @@ Friend Class AU2x8105
             ' Vérifie si on a activé le diaporama
             If tool.getSlideShowWindowPresentation(Me.presentation) IsNot Nothing OrElse (presentation.Windows(1).ViewType = Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal And My.Component.ApplicationManager.Application.CommandBars.GetPressedMso("ViewOutlineViewPowerPoint") = True) Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf presentation.Windows(1).ViewType <> Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
@@ -346,7 +346,7 @@ Friend Class AU2x8105
             Next
             If (bContainSlide = False) Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -359,14 +359,14 @@ Friend Class AU2x8105
                 If Me.presentation.Windows(1).Selection.SlideRange IsNot Nothing AndAlso Me.presentation.Windows(1).Selection.SlideRange.SlideIndex <> 2 Then
 
                     result.Score = 0
-                    result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                    result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                     Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
             Catch exception As COMException
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End Try

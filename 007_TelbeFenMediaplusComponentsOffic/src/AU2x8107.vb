@@ -142,7 +142,7 @@ Friend Class AU2x8107
                 ' The source and destination file names come from the resources. The working
                 ' copy is made before the application is activated and the file is opened,
                 ' because openFile reads the destination name.
-                FileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+                FileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
                 FoldersInfo.FileInfosList.Add(FileInfos)
                 Client.Plugin.Base.Component.FileSystem.FileCopy(FoldersInfo, False)
             Finally
@@ -224,7 +224,7 @@ Friend Class AU2x8107
             ' Me.presentation is passed into these checks. Every step after this one works on
             ' that reference, so any step that fails returns its state before the test phase
             ' can run.
-            BaseReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, Me.presentation, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            BaseReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, Me.presentation, Resources.GetStringValue("File_DestinationName_1"))
             If BaseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return BaseReadyState
@@ -277,7 +277,7 @@ Friend Class AU2x8107
                 ' answer is a graded outcome and not an error. The Finally block below still
                 ' clears oTagTools on each of these early returns.
                 result.Score = 0
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -285,21 +285,21 @@ Friend Class AU2x8107
             ' removed, which is graded the same way as too few slides.
             If oTagTools.CountTag(presentation) < 3 Then
                 result.Score = 0
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If presentation.Slides.Count = 4 Then
                 result.Score = 0
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             If presentation.Slides.Count > 4 Then
                 result.Score = 0
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -311,7 +311,7 @@ Friend Class AU2x8107
             Dim slide2delete As Slide = oTagTools.getSlideByTagName(presentation.Slides, "JALRALOR4")
             If Not slide2delete Is Nothing Then
                 result.Score = 0
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If

@@ -95,7 +95,7 @@ Friend Class AU2x8117
     Return readyState
    End If
    Dim listpathinfo As New Client.Plugin.Base.Component.FolderInfos With {.SourceFolder = Paths.SourceFilePath, .DestinationFolder = Paths(Resources)}
-   fileinfo = New Client.Plugin.Base.Component.FileInfos(CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+   fileinfo = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
    listpathinfo.FileInfosList.Add(fileinfo)
    Client.Plugin.Base.Component.FileSystem.FileCopy(listpathinfo, False)
    ' PowerPoint is brought to the front before the copied file is opened, so the file opens in
@@ -171,7 +171,7 @@ Friend Class AU2x8117
    ' The presentation is looked up again by file name, because the learner may have closed or
    ' reopened it since Init.
    My.Component.ApplicationManager.Activate(False)
-   readyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+   readyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
    If readyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name)
     Return readyState
@@ -225,7 +225,7 @@ Friend Class AU2x8117
    ' the score become 100.
    If My.Component.ApplicationManager.Application.SlideShowWindows.Count = 0 Then
     result.Score = 0
-    result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+    result.Message = Resources.GetStringValue("Html_Response_SRF")
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name, "Html_Response_SRF")
     ' A graded failure is still a normal outcome. It returns ReadyPPObject with score 0, and only
     ' exceptions stop the flow.
@@ -233,7 +233,7 @@ Friend Class AU2x8117
    End If
    If SlideShowOK() Is Nothing Then
     result.Score = 0
-    result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+    result.Message = Resources.GetStringValue("Html_Response_C")
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name, "Html_Response_C")
     Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
    End If
@@ -242,7 +242,7 @@ Friend Class AU2x8117
    ' windows afresh.
    If SlideShowOK.View.CurrentShowPosition <> 3 Then
     result.Score = 0
-    result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+    result.Message = Resources.GetStringValue("Html_Response_B")
     Tracehelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod().Name, "Html_Response_B")
     Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
    End If
@@ -340,7 +340,7 @@ Friend Class AU2x8117
     ' The name matches either as it stands or with AppExt appended, because Presentation.Name may
     ' come without the extension. Both sides are lowercased, but AppExt is not, so it must
     ' already be lowercase to match.
-    If My.Component.ApplicationManager.Application.SlideShowWindows.Item(ws).Presentation.Name.ToLower() = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1").ToLower() Or My.Component.ApplicationManager.Application.SlideShowWindows.Item(ws).Presentation.Name.ToLower() & CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetBaseStringValue("AppExt") = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1").ToLower() Then
+    If My.Component.ApplicationManager.Application.SlideShowWindows.Item(ws).Presentation.Name.ToLower() = Resources.GetStringValue("File_DestinationName_1").ToLower() Or My.Component.ApplicationManager.Application.SlideShowWindows.Item(ws).Presentation.Name.ToLower() & Resources.GetBaseStringValue("AppExt") = Resources.GetStringValue("File_DestinationName_1").ToLower() Then
      Trace.TraceInformation("Retour : ok")
      Tracehelp.FinTrace(Me.GetType().ToString(), System.Reflection.MethodInfo.GetCurrentMethod().Name, "Retour : ok")
      Return My.Component.ApplicationManager.Application.SlideShowWindows.Item(ws)

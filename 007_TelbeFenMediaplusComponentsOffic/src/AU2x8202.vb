@@ -186,8 +186,8 @@ End Property
             ' The source and destination names come from resources. openFile below and
             ' GetPresentation in PreTest look up the same "File_DestinationName_1" key, so the
             ' copied name and the opened name stay the same.
-            fileInfos = New FileInfos(DirectCast(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), _
-                                      DirectCast(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), _
+                                      Resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(fileInfos)
             Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos, False)
             '------------------------------------------------------------------------------------------
@@ -341,7 +341,7 @@ End Property
             '------------------------------------------------------------------------------------------
             ' Récupération de l'objet Document actif
             '------------------------------------------------------------------------------------------
-            r = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, DirectCast(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            r = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Resources.GetStringValue("File_DestinationName_1"))
             If (r.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return r
@@ -412,7 +412,7 @@ End Property
             ' Vérification des slideMaster pour s'assurer que seules les diapositives 3 et 5
             'contre les objets 
             '------------------------------------------------------------------------------------------
-            r = My.Component.PreTest.IsSlideMasterOK(DirectCast(Resources, Client.Plugin.Base.V1.ResourceManager), Me.presentation, Me.shapeCount, 3, 5, Me.customLayout, Me.shapeLayout)
+            r = My.Component.PreTest.IsSlideMasterOK(Resources, Me.presentation, Me.shapeCount, 3, 5, Me.customLayout, Me.shapeLayout)
             If (r.ReadyState <> AssignedUnit.ReadyState.enuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return r
@@ -484,7 +484,7 @@ End Property
                 ' This check runs first, so a word whose font was never changed gets this feedback
                 ' even if other text was changed.
                 result.Score = 0
-                result.Message = DirectCast(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_SRF")
 
                 ' Lorsque le résultat est un report de score ou une réponse incorrecte, la méthode doit retourner 'Ok'
@@ -500,7 +500,7 @@ End Property
                 ' non-empty name for the whole shape text means one font covers all of it, so the
                 ' learner changed the whole text rather than one word.
                 result.Score = 0
-                result.Message = DirectCast(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_C")
 
                 ' Lorsque le résultat est un report de score ou une réponse incorrecte, la méthode doit retourner 'Ok'
@@ -518,7 +518,7 @@ End Property
             For i As Integer = 2 To textRange.Text.TrimEnd.Length
                 If textRange.TrimText.Characters(i, 1).Font.Name <> fontName Then
                     result.Score = 0
-                    result.Message = DirectCast(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                    result.Message = Resources.GetStringValue("Html_Response_B")
                     Tracehelp.FinTrace(Me.GetType.ToString, NameOf(Test), "Html_Response_B")
 
                     ' Lorsque le résultat est un report de score ou une réponse incorrecte, la méthode doit retourner 'Ok'

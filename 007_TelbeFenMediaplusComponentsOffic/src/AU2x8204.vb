@@ -131,7 +131,7 @@ Class AU2x8204
 			folderInfos.SourceFolder = CType(Paths.SourceFilePath, String)
 			folderInfos.DestinationFolder = CType(Paths.WorkingFolder(Me.Resources), String)
 
-			fileInfos = New Plugin.Component.FileInfos(CType(Resources, Plugin.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Plugin.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+			fileInfos = New Plugin.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 			folderInfos.FileInfosList.Add(fileInfos)
 
 			Plugin.Component.FileSystem.FileCopy(folderInfos, False)
@@ -247,7 +247,7 @@ Class AU2x8204
 			' Activate application
 			My.Component.ApplicationManager.Activate(False)
 
-			clsReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, CType(Me.Resources, Plugin.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+			clsReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
 			If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType().ToString, "PreTest") : Return clsReadyState
 
 			clsReadyState = My.Component.PreTest.IsPresentationActive(Me.Resources, presentation)
@@ -281,7 +281,7 @@ Class AU2x8204
 			If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return clsReadyState
 
 			' Check if font is modified in first level
-			clsReadyState = CheckLayout(CType(Resources, Plugin.V1.ResourceManager), presentation, customLayout)
+			clsReadyState = CheckLayout(Resources, presentation, customLayout)
 			If clsReadyState.ReadyState <> Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok Then Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest") : Return clsReadyState
 
 			clsReadyState = My.Component.PreTest.FinalTasks(Me.Resources)
@@ -329,7 +329,7 @@ Class AU2x8204
 			Next i
 			' If every paragraph has the same size, the attempt scores 0 with Html_Response_C,
 			' and the word checks below run only when the sizes differ somewhere.
-			If bOk Then result.Score = 0 : result.Message = CType(Me.Resources, Plugin.V1.ResourceManager).GetStringValue("Html_Response_C") : Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C") : Return New Plugin.AssignedUnit.ReadyState(Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok)
+			If bOk Then result.Score = 0 : result.Message = Me.Resources.GetStringValue("Html_Response_C") : Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C") : Return New Plugin.AssignedUnit.ReadyState(Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 			' Nothing else in this class assigns wordPosition, so it must already hold the
 			' word's index in paragraph 3 when Test runs.
@@ -338,11 +338,11 @@ Class AU2x8204
 			' four-character word such as "1960". One character at a different size scores 0
 			' with Html_Response_B.
 			For i As Integer = 2 To 4 Step +1
-				If range.Characters(i, 1).Font.Size <> range.Characters(1, 1).Font.Size Then result.Score = 0 : result.Message = CType(Me.Resources, Plugin.V1.ResourceManager).GetStringValue("Html_Response_B") : Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B") : Return New Plugin.AssignedUnit.ReadyState(Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok)
+				If range.Characters(i, 1).Font.Size <> range.Characters(1, 1).Font.Size Then result.Score = 0 : result.Message = Me.Resources.GetStringValue("Html_Response_B") : Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B") : Return New Plugin.AssignedUnit.ReadyState(Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			Next i
 			' A word still at 16 points scores 0. 16 is also the level-2 size that CheckLayout
 			' requires in the layout and the master.
-			If range.Font.Size() = 16 Then result.Score = 0 : result.Message = CType(Me.Resources, Plugin.V1.ResourceManager).GetStringValue("Html_Response_SRF") : Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF") : Return New Plugin.AssignedUnit.ReadyState(Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok)
+			If range.Font.Size() = 16 Then result.Score = 0 : result.Message = Me.Resources.GetStringValue("Html_Response_SRF") : Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF") : Return New Plugin.AssignedUnit.ReadyState(Plugin.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
 			' Reached only when the paragraph sizes differ, the four characters match and the
 			' word is not at 16.

@@ -131,8 +131,8 @@ Friend Class AU2x8206
             }
 
             finfos = New Client.Plugin.Base.Component.FileInfos(
-                    DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"),
-                    DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+                    Me.Resources.GetStringValue("File_SourceName_1"),
+                    Me.Resources.GetStringValue("File_DestinationName_1"))
 
             finfosCollection.FileInfosList.Add(finfos)
 
@@ -238,7 +238,7 @@ Friend Class AU2x8206
             ' Passes False to Activate before the presentation is fetched and checked.
             My.Component.ApplicationManager.Activate(False)
 
-            ready = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            ready = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ready
@@ -281,7 +281,7 @@ Friend Class AU2x8206
             End If
 
             ' Takes the counts taken from the master and the layout in InitComplete.
-            ready = My.Component.PreTest.IsSlideMasterOK(DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager), presentation, shapeCount, 3, 5, customlayout, shapeLayout)
+            ready = My.Component.PreTest.IsSlideMasterOK(Me.Resources, presentation, shapeCount, 3, 5, customlayout, shapeLayout)
             If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ready
@@ -289,7 +289,7 @@ Friend Class AU2x8206
 
             ' Runs after IsSlideMasterOK and before FinalTasks, so a layout mismatch stops
             ' PreTest before grading.
-            ready = CheckLayout(DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager), presentation, customlayout)
+            ready = CheckLayout(Me.Resources, presentation, customlayout)
             If ready.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ready
@@ -337,7 +337,7 @@ Friend Class AU2x8206
             If textRange.TextRange.Paragraphs(8).ParagraphFormat.Bullet.Visible = Microsoft.Office.Core.MsoTriState.msoFalse Then
 
                 result.Score = 0
-                result.Message = DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
 
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -352,7 +352,7 @@ Friend Class AU2x8206
                 textRange.TextRange.Paragraphs(8).ParagraphFormat.Bullet.Type = Microsoft.Office.Interop.PowerPoint.PpBulletType.ppBulletUnnumbered) Then
 
                 result.Score = 0
-                result.Message = DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
 
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -366,7 +366,7 @@ Friend Class AU2x8206
                 textRange.TextRange.Paragraphs(8).ParagraphFormat.Bullet.Font.Name <> "Wingdings") Then
 
                 result.Score = 0
-                result.Message = DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
 
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -392,7 +392,7 @@ Friend Class AU2x8206
             If (isPresent4 = True) Then
 
                 result.Score = 0
-                result.Message = DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_F")
+                result.Message = Me.Resources.GetStringValue("Html_Response_F")
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_F")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
@@ -403,7 +403,7 @@ Friend Class AU2x8206
             If ((textRange.TextRange.Paragraphs(9).ParagraphFormat.Bullet.Character <> &HF075) And (textRange.TextRange.Paragraphs(9).ParagraphFormat.Bullet.Visible = True)) Then
 
                 result.Score = 0
-                result.Message = DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Me.Resources.GetStringValue("Html_Response_E")
 
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_E")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -415,7 +415,7 @@ Friend Class AU2x8206
             If (textRange.TextRange.Paragraphs(9).ParagraphFormat.Bullet.Visible = True) Then
 
                 result.Score = 0
-                result.Message = DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Me.Resources.GetStringValue("Html_Response_D")
 
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -430,7 +430,7 @@ Friend Class AU2x8206
                 If (textRange.TextRange.Paragraphs(i).ParagraphFormat.Bullet.Visible = Microsoft.Office.Core.MsoTriState.msoFalse) Then
 
                     result.Score = 0
-                    result.Message = DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_G")
+                    result.Message = Me.Resources.GetStringValue("Html_Response_G")
 
                     Tools.Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_G")
                     Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)

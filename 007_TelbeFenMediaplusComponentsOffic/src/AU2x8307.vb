@@ -132,7 +132,7 @@ Friend Class AU2x8307
 
             ' Copy Files
             Dim folderInfos As New Client.Plugin.Base.Component.FolderInfos With {.SourceFolder = Me.Paths.SourceFilePath, .DestinationFolder = Me.Paths(Me.Resources)}
-            Dim fileInfos As Client.Plugin.Base.Component.FileInfos = New Client.Plugin.Base.Component.FileInfos(DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            Dim fileInfos As Client.Plugin.Base.Component.FileInfos = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(fileInfos)
             Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos)
 
@@ -182,7 +182,7 @@ Friend Class AU2x8307
             My.Component.InitComplete.ActiveSlide(Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal, 1, True)
             My.Component.InitComplete.TagShapes(My.Component.ApplicationManager.Application.ActivePresentation(), 1, False)
 
-            returnShape = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation(), 1, DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagTriangle"), False)
+            returnShape = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation(), 1, Me.Resources.GetStringValue("Var_TagTriangle"), False)
 
             ' This is read after tagging and before the save, so the baseline matches the
             ' shape as the learner receives it. Test compares against this value, so it must
@@ -232,7 +232,7 @@ Friend Class AU2x8307
 
             My.Component.ApplicationManager.Activate(False)
 
-            readyStateReturned = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            readyStateReturned = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
 
             If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -261,7 +261,7 @@ Friend Class AU2x8307
 
             ' The shape is looked up again after the learner's edits, so Test uses the shape
             ' index as it stands now rather than the one found in InitComplete.
-            returnShape = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation(), 1, DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagTriangle"), True)
+            returnShape = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation(), 1, Me.Resources.GetStringValue("Var_TagTriangle"), True)
 
 
             ' This runs before IsFormCopied and IsFormGrouped, so a missing triangle is
@@ -273,7 +273,7 @@ Friend Class AU2x8307
                 Return readyStateReturned
             End If
 
-            readyStateReturned = My.Component.PreTest.IsFormCopied(Me.Resources, presentation, 1, DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagTriangle"))
+            readyStateReturned = My.Component.PreTest.IsFormCopied(Me.Resources, presentation, 1, Me.Resources.GetStringValue("Var_TagTriangle"))
             If (readyStateReturned.ReadyState <> Component_Assigned_Unit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return readyStateReturned
@@ -332,7 +332,7 @@ Friend Class AU2x8307
                 ' Noté comme faux
                 result.Score = 0
                 ' Message d'erreur
-                result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Me.Resources.GetStringValue("Html_Response_D")
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
                 ' A wrong answer still returns Ready. The outcome is carried in result.Score
@@ -347,7 +347,7 @@ Friend Class AU2x8307
                 ' Noté comme faux
                 result.Score = 0
                 ' Message d'erreur
-                result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Me.Resources.GetStringValue("Html_Response_A")
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
                 Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ok)
@@ -358,7 +358,7 @@ Friend Class AU2x8307
             If Math.Round(CDbl(presentation.Slides(1).Shapes(num).Top), 3) <> 56.693 Or Math.Round(CDbl(presentation.Slides(1).Shapes(num).Left), 3) <> 737.008 Then
                 ' Noté comme faux
                 result.Score = 0
-                result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
                 Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ok)
@@ -369,7 +369,7 @@ Friend Class AU2x8307
                 ' Noté comme faux
                 result.Score = 0
                 ' Message d'erreur
-                result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
                 Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ok)
@@ -382,7 +382,7 @@ Friend Class AU2x8307
                 ' Noté comme faux
                 result.Score = 0
                 ' Message d'erreur
-                result.Message = DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
 
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_SRF")
                 Return New Component_Assigned_Unit.ReadyState(Component_Assigned_Unit.ReadyState.EnuReadyState.Ok)

@@ -101,7 +101,7 @@ Friend Class AU2x8311
             folders.SourceFolder = Paths.SourceFilePath
             folders.DestinationFolder = Paths(Resources)
 
-            fi = New FileInfos(CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fi = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             folders.FileInfosList.Add(fi)
 
             FileSystem.FileCopy(folders, False)
@@ -198,7 +198,7 @@ Friend Class AU2x8311
 
             'activation de l'application depuis autre processus
             My.Component.ApplicationManager.Activate(False)
-            result = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            result = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
@@ -275,7 +275,7 @@ Friend Class AU2x8311
                 ' This runs before the group test, so two added shapes give B even if one of
                 ' them is a group.
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -283,7 +283,7 @@ Friend Class AU2x8311
             'Design : Un shape unique qui n'est pas un groupe
             If presShp.GroupShape = True Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -293,7 +293,7 @@ Friend Class AU2x8311
                 ' A count of 0 also lands here, so an untouched slide gets the missing-WordArt
                 ' message.
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -301,18 +301,18 @@ Friend Class AU2x8311
             'Design : Le style Wordart est A.5.4.1 (A.5.2.4 dans PPT2003)
             If presShp.WordArtEffect = False Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
 
             'Design : Un objet word art avec un texte differant par rapport à Votre titre
-            If presShp.WordArtText = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_DefaultTextWordArt") Then
+            If presShp.WordArtText = Me.Resources.GetStringValue("Var_DefaultTextWordArt") Then
                 ' This is reached only once WordArtExist is True, so WordArtText has been set.
                 ' Changing the Var_DefaultTextWordArt resource changes which text counts as
                 ' unchanged.
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -323,7 +323,7 @@ Friend Class AU2x8311
                 ' was found, and calling Trim on Nothing throws. Trim makes text of only
                 ' spaces count as empty.
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_F")
+                result.Message = Me.Resources.GetStringValue("Html_Response_F")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If

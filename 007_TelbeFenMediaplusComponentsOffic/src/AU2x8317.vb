@@ -123,7 +123,7 @@ Friend Class AU2x8317
             Dim local_FolderInfos As New Base.Component.FolderInfos With _
                                         {.SourceFolder = Me.Paths.SourceFilePath, _
                                          .DestinationFolder = Me.Paths(Me.Resources)}
-            local_FileInfos = New Base.Component.FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            local_FileInfos = New Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             local_FolderInfos.FileInfosList.Add(local_FileInfos)
             Base.Component.FileSystem.FileCopy(local_FolderInfos, False)
 
@@ -180,12 +180,12 @@ Friend Class AU2x8317
             ' Geometry is read right after tagging, before the learner can act, so it is the
             ' reference Test compares against. It is held only in fields of this instance and is
             ' not read back from the file.
-            Dim shapeState As Tag.ShapeState = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, CType(Me.Resources, V1.ResourceManager).GetStringValue("Var_TagTitle"), False)
+            Dim shapeState As Tag.ShapeState = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, Me.Resources.GetStringValue("Var_TagTitle"), False)
             initTitleTop = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Top
             initTitleLeft = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Left
             initTitleWidth = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Width
             initTitleHeight = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Height
-            shapeState = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, CType(Me.Resources, V1.ResourceManager).GetStringValue("Var_TagTriangle"), False)
+            shapeState = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, Me.Resources.GetStringValue("Var_TagTriangle"), False)
             initTriangleTop = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Top
             initTriangleLeft = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Left
             initTriangleWidth = My.Component.ApplicationManager.Application.ActivePresentation.Slides(1).Shapes(shapeState.ShapeIndex).Width
@@ -242,7 +242,7 @@ Friend Class AU2x8317
             'get active application instance
             My.Component.ApplicationManager.Activate(False)
             'test if working file exist
-            local_ReadyState1 = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.workingPresentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            local_ReadyState1 = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.workingPresentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If (local_ReadyState1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return local_ReadyState1
@@ -267,7 +267,7 @@ Friend Class AU2x8317
             End If
             ' Looks the triangle up again by tag rather than reusing the InitComplete index, since
             ' reordering shapes changes their index; Test reads its z-order from this result.
-            Me.returnTriangle = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, CType(Me.Resources, V1.ResourceManager).GetStringValue("Var_TagTriangle"), True)
+            Me.returnTriangle = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, Me.Resources.GetStringValue("Var_TagTriangle"), True)
             typeShape = MsoAutoShapeType.msoShapeIsoscelesTriangle
             'test if Shape is deleted
             local_ReadyState1 = My.Component.PreTest.IsFormDeleted(Me.Resources, Me.workingPresentation, 1, Me.returnTriangle, typeShape)
@@ -276,7 +276,7 @@ Friend Class AU2x8317
                 Return local_ReadyState1
             End If
             'test if Shape is copied on the slide selected
-            local_ReadyState1 = My.Component.PreTest.IsFormCopied(Me.Resources, Me.workingPresentation, 1, CType(Me.Resources, V1.ResourceManager).GetStringValue("Var_TagTriangle"))
+            local_ReadyState1 = My.Component.PreTest.IsFormCopied(Me.Resources, Me.workingPresentation, 1, Me.Resources.GetStringValue("Var_TagTriangle"))
             If local_ReadyState1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return local_ReadyState1
@@ -289,7 +289,7 @@ Friend Class AU2x8317
             End If
 
             'Test Title textbox
-            returnAreaTitle = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, CType(Me.Resources, V1.ResourceManager).GetStringValue("Var_TagTitle"), True)
+            returnAreaTitle = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, Me.Resources.GetStringValue("Var_TagTitle"), True)
             'test if Shape is deleted
             local_ReadyState1 = My.Component.PreTest.IsFormDeleted(Me.Resources, Me.workingPresentation, 1, Me.returnAreaTitle, Nothing)
             If (local_ReadyState1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
@@ -297,7 +297,7 @@ Friend Class AU2x8317
                 Return local_ReadyState1
             End If
             'test if Shape is copied on the slide selected
-            local_ReadyState1 = My.Component.PreTest.IsFormCopied(Me.Resources, Me.workingPresentation, 1, CType(Me.Resources, V1.ResourceManager).GetStringValue("Var_TagTitle"))
+            local_ReadyState1 = My.Component.PreTest.IsFormCopied(Me.Resources, Me.workingPresentation, 1, Me.Resources.GetStringValue("Var_TagTitle"))
             If (local_ReadyState1.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return local_ReadyState1
@@ -359,17 +359,17 @@ Friend Class AU2x8317
                 Or workingPresentation.Slides(1).Shapes(indexTriangle).Width <> initTriangleWidth _
                 Or workingPresentation.Slides(1).Shapes(indexTriangle).Height <> initTriangleHeight Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf workingPresentation.Slides(1).Shapes(indexTextTitle).Left <> initTitleLeft Or workingPresentation.Slides(1).Shapes(indexTextTitle).Top <> initTitleTop Or workingPresentation.Slides(1).Shapes(indexTextTitle).Width <> initTitleWidth Or workingPresentation.Slides(1).Shapes(indexTextTitle).Height <> initTitleHeight Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf indexTextTitle < indexTriangle Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else

@@ -173,8 +173,8 @@ Friend Class AU2x8502
 
 			' The source and destination file names come from resource keys. openFile below
 			' opens the copy through the same "File_DestinationName_1" key.
-			fileInfo = New Client.Plugin.Base.Component.FileInfos(CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"),
-																  CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+			fileInfo = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"),
+																  Me.Resources.GetStringValue("File_DestinationName_1"))
 			fileInfos.FileInfosList.Add(fileInfo)
 			Client.Plugin.Base.Component.FileSystem.FileCopy(fileInfos, False)
 
@@ -324,7 +324,7 @@ Friend Class AU2x8502
 			'_____Test de la présence du fichier Presentation_____________
 			'******************************************************
 			r = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation,
-												CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+												Me.Resources.GetStringValue("File_DestinationName_1"))
 			If r.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return r
@@ -421,7 +421,7 @@ Friend Class AU2x8502
 
 			If TextBox(presentation) = True Then
 				result.Score = 0
-				result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+				result.Message = Resources.GetStringValue("Html_Response_A")
 				Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 				' A failed grade still returns READY. Only exceptions signal that the test
 				' itself could not run.
@@ -435,7 +435,7 @@ Friend Class AU2x8502
 				With presentation.Slides.Item(i).HeadersFooters.SlideNumber
 					If .Visible = MsoTriState.msoFalse Then
 						result.Score = 0
-						result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+						result.Message = Resources.GetStringValue("Html_Response_SRF")
 						Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
 						Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 					End If
@@ -448,7 +448,7 @@ Friend Class AU2x8502
 			With presentation.Slides.Item(1).HeadersFooters.SlideNumber
 				If .Visible = MsoTriState.msoTrue Then
 					result.Score = 0
-					result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+					result.Message = Resources.GetStringValue("Html_Response_C")
 					Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
 					Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If

@@ -155,8 +155,8 @@ Friend Class AU2x8503
                    .DestinationFolder = Paths.WorkingFolder(Resources)}
             'ajout d'un fichier dans folderinfos
             cFileInfos = New Client.Plugin.Base.Component.FileInfos(
-              CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"),
-              CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+              Resources.GetStringValue("File_SourceName_1"),
+              Resources.GetStringValue("File_DestinationName_1"))
             ' A single file pair, taken from the resource keys File_SourceName_1 and
             ' File_DestinationName_1.
             cFolderInfos.FileInfosList.Add(cFileInfos)
@@ -215,7 +215,7 @@ Friend Class AU2x8503
             ' Any leftover theme file is deleted before the learner starts. Otherwise the
             ' existence check in Test could pass on a file from an earlier run. The attributes are
             ' reset first because File.Delete throws on a read-only file.
-            themeFile = Paths.Themes(Resources) & "\" & CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_ThemeFile")
+            themeFile = Paths.Themes(Resources) & "\" & Resources.GetStringValue("Var_ThemeFile")
             'on regarde si le fichier existe et si oui on le supprime
             If IO.File.Exists(themeFile) Then
                 IO.File.SetAttributes(themeFile, IO.FileAttributes.Normal)
@@ -264,7 +264,7 @@ Friend Class AU2x8503
 
             My.Component.ApplicationManager.Activate(False)
 
-            enuReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            enuReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
             If enuReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return enuReadyState
@@ -326,22 +326,22 @@ Friend Class AU2x8503
 
         Try
 
-            themeFile = Paths.Themes(Resources) & "\" & CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_ThemeFile")
+            themeFile = Paths.Themes(Resources) & "\" & Resources.GetStringValue("Var_ThemeFile")
 
             'on vérifie que le fichier de thème créé existe bien
             If Not IO.File.Exists(themeFile) Then
                 ' A missing theme file is a graded outcome, not an error. The score is 0 and the
                 ' state returned is Ok, like every failing check below.
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'on verifie que le theme de la présentation est bien le bon
-            If presentation.TemplateName.ToLower <> CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Template").ToLower Then
+            If presentation.TemplateName.ToLower <> Resources.GetStringValue("Var_Template").ToLower Then
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Resources.GetStringValue("Html_Response_D")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -354,7 +354,7 @@ Friend Class AU2x8503
             Me.Theme(appliedPresentation.SlideMaster.Theme, isColorSchemeOK, isThemeFontSchemeOK)
             If Not isColorSchemeOK Then
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 ' The hidden presentation must be closed on every return path, or it stays open
                 ' inside PowerPoint.
@@ -364,7 +364,7 @@ Friend Class AU2x8503
             End If
             If Not isThemeFontSchemeOK Then
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 appliedPresentation.Close()
                 appliedPresentation = Nothing
@@ -434,7 +434,7 @@ Friend Class AU2x8503
 
             ' The same path is rebuilt from the same resources in every phase, so the file deleted
             ' here is the one Test inspected.
-            themeFile = Paths.Themes(Resources) & "\" & CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_ThemeFile")
+            themeFile = Paths.Themes(Resources) & "\" & Resources.GetStringValue("Var_ThemeFile")
             'on regarde si le fichier existe et si oui on le supprime
             If IO.File.Exists(themeFile) Then
                 IO.File.SetAttributes(themeFile, IO.FileAttributes.Normal)

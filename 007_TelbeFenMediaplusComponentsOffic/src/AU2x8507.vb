@@ -129,13 +129,13 @@ Friend Class AU2x8507
             }
 
             infosListItem = New Client.Plugin.Base.Component.FileInfos( _
-                CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), _
-                CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+                Resources.GetStringValue("File_SourceName_1"), _
+                Resources.GetStringValue("File_DestinationName_1"))
             oFolderInfos.FileInfosList.Add(infosListItem)
 
             infosListItem = New Client.Plugin.Base.Component.FileInfos( _
-                CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_2"), _
-                CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2"))
+                Resources.GetStringValue("File_SourceName_2"), _
+                Resources.GetStringValue("File_DestinationName_2"))
             oFolderInfos.FileInfosList.Add(infosListItem)
 
             Client.Plugin.Base.Component.FileSystem.FileCopy(oFolderInfos, False)
@@ -260,7 +260,7 @@ Friend Class AU2x8507
             My.Component.ApplicationManager.Activate(False)
 
             'Contrôle que la présentation ouverte via le Init est prête à continuer sa mise en forme
-            oRs = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            oRs = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
             If oRs.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oRs
@@ -351,7 +351,7 @@ Friend Class AU2x8507
             'présence du fond de slide
             If presentation.Designs(2).SlideMaster.Background.Fill.Type = Microsoft.Office.Core.MsoFillType.msoFillTextured Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -360,14 +360,14 @@ Friend Class AU2x8507
             'vérifie la provenance du Fond de Slide il doit etre une photo ou une texture
             If Not presentation.Designs(2).SlideMaster.Background.Fill.Type = Microsoft.Office.Core.MsoFillType.msoFillPicture And Not presentation.Designs(2).SlideMaster.Background.Fill.Type = Microsoft.Office.Core.MsoFillType.msoFillTextured Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Vérifier la transparence
             If Not presentation.Designs(2).SlideMaster.Background.Fill.Transparency = TRANSPARENCY Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
@@ -376,7 +376,7 @@ Friend Class AU2x8507
             'vérifie la provenance du Fond de Slide il doit etre un fond uni
             If Not presentation.Designs(1).SlideMaster.Background.Fill.Type = Microsoft.Office.Core.MsoFillType.msoFillSolid Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

@@ -167,12 +167,12 @@ Class AU2x8511
                 .DestinationFolder = Me.Paths(Me.Resources)
             }
 
-            files = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"),
-                                  CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            files = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"),
+                                  Me.Resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(files)
 
-            files = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_2"),
-                                  CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2"))
+            files = New FileInfos(Me.Resources.GetStringValue("File_SourceName_2"),
+                                  Me.Resources.GetStringValue("File_DestinationName_2"))
             folderInfos.FileInfosList.Add(files)
 
             ' Both exercise files are copied before anything is opened, so the opens below
@@ -188,15 +188,15 @@ Class AU2x8511
             My.Component.ApplicationManager.Activate(True)
 
             ' Ouverture de la présentation et ajout et de tags à celle-ci
-            Dim prPresentation = My.Component.ApplicationManager.Application.Presentations.Open(Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
+            Dim prPresentation = My.Component.ApplicationManager.Application.Presentations.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_2")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
 
             ' Ajoute un tag à la diapositive 1 de la présentation qui est masquée
             System.Threading.Thread.Sleep(500)
             ' Slides 1 and 2 must exist in the second file; with fewer slides this raises an
             ' error that becomes AU2x8511_init_error. These tag values are the ones Test later
             ' looks for on slides 3 and 4.
-            prPresentation.Slides(1).Tags.Add("Identite", CType(Me.Resources, V1.ResourceManager).GetStringValue("Var_TagSlide1File2"))
-            prPresentation.Slides(2).Tags.Add("Identite", CType(Me.Resources, V1.ResourceManager).GetStringValue("Var_TagSlide2File2"))
+            prPresentation.Slides(1).Tags.Add("Identite", Me.Resources.GetStringValue("Var_TagSlide1File2"))
+            prPresentation.Slides(2).Tags.Add("Identite", Me.Resources.GetStringValue("Var_TagSlide2File2"))
             ' Saved before Close, since Close does not save; the tags must be in the file on
             ' disk for copied slides to carry them.
             prPresentation.Save()
@@ -333,7 +333,7 @@ Class AU2x8511
 
             ' The working file is located again by File_DestinationName_1, the same name used
             ' to open it in Init.
-            oReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            oReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return oReadyState

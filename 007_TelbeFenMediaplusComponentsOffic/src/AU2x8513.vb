@@ -124,13 +124,13 @@ Friend Class AU2x8513
 			fiMoveFiles.DestinationFolder = Me.Paths(Me.Resources)
 
 			file = New Plugin.Base.Component.FileInfos( _
-					CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), _
-					CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+					Me.Resources.GetStringValue("File_SourceName_1"), _
+					Me.Resources.GetStringValue("File_DestinationName_1"))
 			fiMoveFiles.FileInfosList.Add(file)
 
 			file = New Plugin.Base.Component.FileInfos( _
-					CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_2"), _
-					CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_2"))
+					Me.Resources.GetStringValue("File_SourceName_2"), _
+					Me.Resources.GetStringValue("File_DestinationName_2"))
 			fiMoveFiles.FileInfosList.Add(file)
 
 
@@ -230,7 +230,7 @@ Friend Class AU2x8513
 
 			initStatus = My.Component.PreTest.GetPresentation(Me.Resources, _
 				   Me.Paths, Me.presentation, _
-				   CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+				   Me.Resources.GetStringValue("File_DestinationName_1"))
 			If initStatus.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return initStatus
@@ -303,7 +303,7 @@ Friend Class AU2x8513
 			' therefore still reports ITEM_READY, with score 0.
 			If nTags = 0 Then
 				result.Score = 0
-				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+				result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
 
 				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
@@ -313,7 +313,7 @@ Friend Class AU2x8513
 			' shape remains on slide 8.
 			If (nTags > 1) Then
 				result.Score = 0
-				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+				result.Message = Me.Resources.GetStringValue("Html_Response_B")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
 				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
@@ -324,7 +324,7 @@ Friend Class AU2x8513
 					Or shape.Type = Microsoft.Office.Core.MsoShapeType.msoOLEControlObject _
 					Or shape.Type = Microsoft.Office.Core.MsoShapeType.msoLinkedOLEObject Then
 				result.Score = 0
-				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_E")
+				result.Message = Me.Resources.GetStringValue("Html_Response_E")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
 				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
@@ -333,7 +333,7 @@ Friend Class AU2x8513
 			' is rejected here with message D.
 			If shape.Type = Microsoft.Office.Core.MsoShapeType.msoAutoShape AndAlso shape.AutoShapeType = MsoAutoShapeType.msoShapeActionButtonMovie Then
 				result.Score = 0
-				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
+				result.Message = Me.Resources.GetStringValue("Html_Response_D")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
 				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
@@ -342,7 +342,7 @@ Friend Class AU2x8513
 			' empty slide.
 			If Not ObjectVideo(shape) Then
 				result.Score = 0
-				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+				result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
 				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
@@ -350,9 +350,9 @@ Friend Class AU2x8513
 			' The expected shape name is the destination name of the second copied file, cut
 			' at its first dot. For example, "clip.mp4" gives "clip" and "my.clip.mp4" gives
 			' "my". A name with no dot is compared whole.
-			If shape.Name <> CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_2").Split(Convert.ToChar("."))(0) Then
+			If shape.Name <> Me.Resources.GetStringValue("File_DestinationName_2").Split(Convert.ToChar("."))(0) Then
 				result.Score = 0
-				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+				result.Message = Me.Resources.GetStringValue("Html_Response_C")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
 				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If
@@ -362,7 +362,7 @@ Friend Class AU2x8513
 			If shape.AnimationSettings.PlaySettings.PlayOnEntry <> True OrElse _
 					shape.AnimationSettings.PlaySettings.StopAfterSlides <> 0 Then
 				result.Score = 0
-				result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_F")
+				result.Message = Me.Resources.GetStringValue("Html_Response_F")
 				Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_F")
 				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 			End If

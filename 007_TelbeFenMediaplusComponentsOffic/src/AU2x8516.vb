@@ -246,7 +246,7 @@ Class AU2x8516
             ' The copy uses the File_SourceName_1 and File_DestinationName_1 resources.
             ' openFile and PreTest look up the same destination key, so all three must name
             ' the same file.
-            copiedFileInfos = New FileInfos(DirectCast(MyBase.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), DirectCast(MyBase.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            copiedFileInfos = New FileInfos(MyBase.Resources.GetStringValue("File_SourceName_1"), MyBase.Resources.GetStringValue("File_DestinationName_1"))
             copyFolderInfos.FileInfosList.Add(copiedFileInfos)
 
             Client.Plugin.Base.Component.FileSystem.FileCopy(copyFolderInfos)
@@ -401,7 +401,7 @@ Class AU2x8516
             My.Component.ApplicationManager.Activate(False)
 
             'Obtient la présentation en cours d'utilisation
-            retour = My.Component.PreTest.GetPresentation(MyBase.Resources, Paths, presentation, CType(MyBase.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            retour = My.Component.PreTest.GetPresentation(MyBase.Resources, Paths, presentation, MyBase.Resources.GetStringValue("File_DestinationName_1"))
 
             If retour.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
@@ -580,7 +580,7 @@ Class AU2x8516
                 ' as a readiness failure.
                 result.Score = 0
 
-                result.Message = CType(MyBase.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = MyBase.Resources.GetStringValue("Html_Response_SRF")
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
 
@@ -590,7 +590,7 @@ Class AU2x8516
 
                 result.Score = 0
 
-                result.Message = CType(MyBase.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = MyBase.Resources.GetStringValue("Html_Response_B")
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
 
@@ -621,7 +621,7 @@ Class AU2x8516
 
                     result.Score = 0
 
-                    result.Message = CType(MyBase.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                    result.Message = MyBase.Resources.GetStringValue("Html_Response_C")
 
                     Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
 
@@ -639,7 +639,7 @@ Class AU2x8516
                 ' other count gives Html_Response_E.
                 result.Score = 0
 
-                result.Message = CType(MyBase.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = MyBase.Resources.GetStringValue("Html_Response_D")
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
 
@@ -650,7 +650,7 @@ Class AU2x8516
 
                 result.Score = 0
 
-                result.Message = CType(MyBase.Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = MyBase.Resources.GetStringValue("Html_Response_E")
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
 
@@ -685,7 +685,7 @@ Class AU2x8516
 
                                 result.Score = 0
 
-                                result.Message = CType(MyBase.Resources, V1.ResourceManager).GetStringValue("Html_Response_F")
+                                result.Message = MyBase.Resources.GetStringValue("Html_Response_F")
 
                                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_F")
 
@@ -703,7 +703,7 @@ Class AU2x8516
 
                                 result.Score = 0
 
-                                result.Message = CType(MyBase.Resources, V1.ResourceManager).GetStringValue("Html_Response_G")
+                                result.Message = MyBase.Resources.GetStringValue("Html_Response_G")
 
                                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_G")
 
@@ -728,7 +728,7 @@ Class AU2x8516
                 ' neither JALRALOR1 nor JALRALOR2, since the counting loop ignored those.
                 result.Score = 0
 
-                result.Message = CType(MyBase.Resources, V1.ResourceManager).GetStringValue("Html_Response_H")
+                result.Message = MyBase.Resources.GetStringValue("Html_Response_H")
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_H")
 
@@ -745,7 +745,7 @@ Class AU2x8516
                 ' the JALRALOR1 text first, then the JALRALOR2 text twice.
                 result.Score = 0
 
-                result.Message = CType(MyBase.Resources, V1.ResourceManager).GetStringValue("Html_Response_I")
+                result.Message = MyBase.Resources.GetStringValue("Html_Response_I")
 
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_I")
 

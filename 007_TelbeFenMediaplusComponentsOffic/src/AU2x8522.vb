@@ -109,7 +109,7 @@ Friend Class AU2x8522
             Dim FoldersInfos As New Plugin.Base.Component.FolderInfos
             FoldersInfos.SourceFolder = Me.Paths.SourceFilePath
             FoldersInfos.DestinationFolder = Me.Paths(Me.Resources)
-            FileInfos = New Plugin.Base.Component.FileInfos(CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            FileInfos = New Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             FoldersInfos.FileInfosList.Add(FileInfos)
             Plugin.Base.Component.FileSystem.FileCopy(FoldersInfos, False)
             'activate application powerpoint
@@ -185,7 +185,7 @@ Friend Class AU2x8522
             'activation de l'application powerpoint
             My.Component.ApplicationManager.Activate(False)
             'get de la presentation Working.ppt                               
-            returnState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            returnState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
             If returnState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return returnState
@@ -253,7 +253,7 @@ Friend Class AU2x8522
                 ' A wrong answer is a graded result and not an error. Every failing branch
                 ' still returns an Ok ReadyState with the score and message set.
                 result.Score = 0
-                result.Message = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -261,19 +261,19 @@ Friend Class AU2x8522
             For i = 1 To presentation.SlideShowSettings.NamedSlideShows.Count
                 ' The name comparison ignores case. The loop does not exit on a match, so if
                 ' several shows match, the last one wins.
-                If presentation.SlideShowSettings.NamedSlideShows.Item(i).Name.ToLower = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Var_CustomSlideShow").ToLower Then objCustomSlideShow = presentation.SlideShowSettings.NamedSlideShows.Item(i)
+                If presentation.SlideShowSettings.NamedSlideShows.Item(i).Name.ToLower = Resources.GetStringValue("Var_CustomSlideShow").ToLower Then objCustomSlideShow = presentation.SlideShowSettings.NamedSlideShows.Item(i)
             Next
             'Traitement dans le cas ou le diaporama personnalisé n'a pas été crée => exit sub
             If objCustomSlideShow Is Nothing Then
                 result.Score = 0
-                result.Message = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Traitement dans le cas ou le nombre de diapo n'est pas conforme
             If objCustomSlideShow.Count <> 4 Then
                 result.Score = 0
-                result.Message = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -283,20 +283,20 @@ Friend Class AU2x8522
             ' per element, so slides 1, 1, 5, 7 would give four hits and pass the set check.
             If ElementEqualsinTab(slidesId) Then
                 result.Score = 0
-                result.Message = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             If CorrectSlides(presentation, slidesId) = False Then
                 result.Score = 0
-                result.Message = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             'Comparaison avec les id
             If presentation.Slides.FindBySlideID(slidesId(1)).SlideNumber <> 1 Or presentation.Slides.FindBySlideID(slidesId(2)).SlideNumber <> 2 Or presentation.Slides.FindBySlideID(slidesId(3)).SlideNumber <> 5 Or presentation.Slides.FindBySlideID(slidesId(4)).SlideNumber <> 7 Then
                 result.Score = 0
-                result.Message = CType(Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

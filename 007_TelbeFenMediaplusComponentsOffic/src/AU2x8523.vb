@@ -128,7 +128,7 @@ Friend Class AU2x8523
             End With
             ' The source and destination names come from resources. The destination name is reused
             ' to open the file here and to find it again in PreTest.
-            FileInfosSourceDestination = New Plugin.Base.Component.FileInfos(CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            FileInfosSourceDestination = New Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             FolderInfosSourceDestination.FileInfosList.Add(FileInfosSourceDestination)
             Plugin.Base.Component.FileSystem.FileCopy(FolderInfosSourceDestination, False)
 
@@ -229,7 +229,7 @@ Friend Class AU2x8523
             My.Component.ApplicationManager.Activate(False)
 
             'get presentation
-            resultPreTest = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            resultPreTest = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If Not resultPreTest.ReadyState = AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(MyBase.GetType.ToString, "PreTest")
                 Return resultPreTest
@@ -312,17 +312,17 @@ Friend Class AU2x8523
             ' reaches the 1-to-4 check.
             If Me.presentation.SlideShowSettings.RangeType = Microsoft.Office.Interop.PowerPoint.PpSlideShowRangeType.ppShowNamedSlideShow Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tools.Tracehelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf Me.presentation.SlideShowSettings.RangeType = Microsoft.Office.Interop.PowerPoint.PpSlideShowRangeType.ppShowAll Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tools.Tracehelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf Not Me.presentation.SlideShowSettings.EndingSlide = 4 Or Not Me.presentation.SlideShowSettings.StartingSlide = 1 Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else
@@ -333,7 +333,7 @@ Friend Class AU2x8523
                     ' bounds are correct.
                     If Me.presentation.Slides(i).SlideShowTransition.Hidden = Microsoft.Office.Core.MsoTriState.msoTrue Then
                         result.Score = 0
-                        result.Message = CType(Me.Resources, Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
+                        result.Message = Me.Resources.GetStringValue("Html_Response_D")
                         Tools.Tracehelp.FinTrace(MyBase.GetType.ToString, "Test", "Html_Response_D")
                         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If

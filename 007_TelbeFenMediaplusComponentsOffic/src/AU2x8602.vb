@@ -155,8 +155,8 @@ Friend Class AU2x8602
             ' Resources must define File_SourceName_1 to File_SourceName_7 and
             ' File_DestinationName_1 to File_DestinationName_7. All seven pairs are always added.
             For i As Integer = 1 To 7
-                Dim fileSource As String = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_" & i)
-                Dim fileDestination As String = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_" & i)
+                Dim fileSource As String = Resources.GetStringValue("File_SourceName_" & i)
+                Dim fileDestination As String = Resources.GetStringValue("File_DestinationName_" & i)
 
                 finfo = New Client.Plugin.Base.Component.FileInfos(fileSource, fileDestination)
                 fInfos.FileInfosList.Add(finfo)
@@ -365,7 +365,7 @@ Friend Class AU2x8602
             If listPresentation.Count <= 1 Then
 
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
 
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
@@ -382,7 +382,7 @@ Friend Class AU2x8602
                     ' the name differs. A presentation with no first slide or no second shape
                     ' throws a COMException. The shape text is lowercased but Var_Shape2_Text is
                     ' not, so that resource must be stored in lowercase to ever match.
-                    If presentation.Name.ToLower = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Presentation_Name_Album").ToLower And presentation.Slides(1).Shapes(2).TextFrame2.TextRange.Text.ToLower.StartsWith(CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Shape2_Text")) Then
+                    If presentation.Name.ToLower = Resources.GetStringValue("Var_Presentation_Name_Album").ToLower And presentation.Slides(1).Shapes(2).TextFrame2.TextRange.Text.ToLower.StartsWith(Resources.GetStringValue("Var_Shape2_Text")) Then
                         presentationFound = True
                         Exit For
                     End If
@@ -400,7 +400,7 @@ Friend Class AU2x8602
             If Not presentationFound Then
 
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
 
                 'On lance une trace pour le suivi du code
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")

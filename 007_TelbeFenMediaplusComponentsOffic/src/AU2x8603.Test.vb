@@ -92,17 +92,17 @@ Partial Class AU2x8603
         Try
 
             ' Check de la fenetre CD-ROM
-            If Not dialog.IsWindowOpened("NUIDialog", CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Caption_CDROM")) Then
+            If Not dialog.IsWindowOpened("NUIDialog", Resources.GetStringValue("Var_Caption_CDROM")) Then
                 result.Score = 0
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Resources.GetStringValue("Html_Response_SRF")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Check de la fenetre d'options CD-ROM
-            If Not dialog.IsWindowOpened("NUIDialog", CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Caption_Options_CDROM")) Then
+            If Not dialog.IsWindowOpened("NUIDialog", Resources.GetStringValue("Var_Caption_Options_CDROM")) Then
                 result.Score = 0
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -247,8 +247,8 @@ Partial Class AU2x8603
 
             ' Informations Popup sur que PowerPoint n'est plus lance car il a été fermer par exemple
             Dim myMessageBox As New MessageBoxContent()
-            myMessageBox.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("General_Message_AM")
-            myMessageBox.Title = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("MessageBox_Title_Warning")
+            myMessageBox.Message = Resources.GetStringValue("General_Message_AM")
+            myMessageBox.Title = Resources.GetStringValue("MessageBox_Title_Warning")
             myMessageBox.Buttons = System.Windows.Forms.MessageBoxButtons.OK
             myMessageBox.Icon = System.Windows.Forms.MessageBoxIcon.Exclamation
 

@@ -132,7 +132,7 @@ Partial Class AU2x8603
             ' The destination name comes from the key File_DestinationName_1, which is also
             ' the key passed to openFile. Both keys must stay the same so that the copy and
             ' the opened file are one and the same.
-            myFileInfos = New FileInfos(CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            myFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             myFolderInfos.FileInfosList.Add(myFileInfos)
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(myFolderInfos, False)
 

@@ -139,7 +139,7 @@ Friend Class AU2x8606
             FolderManage.SourceFolder = Me.Paths.SourceFilePath
             FolderManage.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
-            FileManage = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            FileManage = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             FolderManage.FileInfosList.Add(FileManage)
 
             FileSystem.FileCopy(FolderManage, False)
@@ -239,7 +239,7 @@ Friend Class AU2x8606
             My.Component.ApplicationManager.Activate(False)
             ' The later checks (active, tag, slides) all rely on this lookup having succeeded,
             ' so the first non-Ok result returns at once.
-            resultat = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            resultat = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If resultat.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return resultat
@@ -302,15 +302,15 @@ Friend Class AU2x8606
             ' the phase still returns Ok; only the score carries the outcome.
             If oValue Is Nothing Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Case-insensitive match using the current culture's ToLower; for example "Draft"
             ' and "DRAFT" both score 100, while "Draft " with a trailing space scores 0.
-            If oValue.ToLower() <> CType(Resources, V1.ResourceManager).GetStringValue("Var_TextToInsert").ToLower Then
+            If oValue.ToLower() <> Resources.GetStringValue("Var_TextToInsert").ToLower Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_SRF")
+                result.Message = Me.Resources.GetStringValue("Html_Response_SRF")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_SRF")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

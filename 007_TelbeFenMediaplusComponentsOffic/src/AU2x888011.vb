@@ -70,7 +70,7 @@ Friend Class AU2x888011
         ' would otherwise wrap it a second time.
         Try
             ' on verifie que le fichier html existe
-            oState = My.Component.PreInit.IsHtmlFileExist(oCommon.CombineUrl(CType(Paths, Client.Plugin.Interfaces.V1.Component.Paths).BaseAnimatedAusUri, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_AnimComp_Reference"), CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("HtmlContainer_FileName")), Resources)
+            oState = My.Component.PreInit.IsHtmlFileExist(oCommon.CombineUrl(CType(Paths, Client.Plugin.Interfaces.V1.Component.Paths).BaseAnimatedAusUri, Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")), Resources)
 
             ' si le fichier n'existe pas, on sort (une custom page va apparaitre grace au state retourné
             ' par la fonction)
@@ -140,7 +140,7 @@ Friend Class AU2x888011
         Try
 
             ' On navigue sur la flash de l'AU.
-            My.Component.ApplicationManager.HtmlContainer.SetContentPath(oCommon.CombineUrl(CType(Paths, Client.Plugin.Interfaces.V1.Component.Paths).BaseAnimatedAusUri, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_AnimComp_Reference"), CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("HtmlContainer_FileName")))
+            My.Component.ApplicationManager.HtmlContainer.SetContentPath(oCommon.CombineUrl(CType(Paths, Client.Plugin.Interfaces.V1.Component.Paths).BaseAnimatedAusUri, Resources.GetStringValue("Var_AnimComp_Reference"), Resources.GetStringValue("HtmlContainer_FileName")))
 
         Catch oEx As TelbeFen.Common.Exceptions.WindowsApplicationException
 
@@ -288,11 +288,11 @@ Friend Class AU2x888011
             ' Html_Response_A_AnimComp for 0, Html_WellDone_AnimComp for 100.
             If result.Score = 0 Then
 
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetBaseStringValue("Html_Response_A_AnimComp")
+                result.Message = Resources.GetBaseStringValue("Html_Response_A_AnimComp")
 
             Else
 
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetBaseStringValue("Html_WellDone_AnimComp")
+                result.Message = Resources.GetBaseStringValue("Html_WellDone_AnimComp")
 
             End If
 

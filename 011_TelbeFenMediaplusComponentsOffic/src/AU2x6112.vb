@@ -166,7 +166,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
             folderInfos.DestinationFolder = Paths(Resources)
 
 
-            fileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(fileInfos)
 
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos, False)
@@ -175,7 +175,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
             ' The copy in the destination folder is opened, not the source file, so the
             ' learner's edits never touch the source.
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
 
             ' The window is maximized only when a presentation was returned. Otherwise
             ' ActiveWindow may not refer to this file.
@@ -304,7 +304,7 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
             ' Selectionner l'objet à traiter.
             ' Si l'application ou le document ne sont pas ouverts alors renvoie une erreur.
-            state = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            state = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Resources.GetStringValue("File_DestinationName_1"))
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -414,29 +414,29 @@ Friend Class AU2x6112 : Inherits AssignedUnitModel
 
                 result.Score = 0
 
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Vérifier si la première ligne est exactement identique à la ligne d'origine
-            If textFrame1.TextRange.Lines(2, -1).Text.ToLower() = (CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TextLine1").ToLower() & ControlChars.Cr) Then
+            If textFrame1.TextRange.Lines(2, -1).Text.ToLower() = (Resources.GetStringValue("Var_TextLine1").ToLower() & ControlChars.Cr) Then
 
                 result.Score = 0
 
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Verifier que la ligne 1 est la ligne 2
-            If textFrame1.TextRange.Lines(2, 1).Text.ToLower() <> (CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TextLine2").ToLower() & ControlChars.Cr) Then
+            If textFrame1.TextRange.Lines(2, 1).Text.ToLower() <> (Resources.GetStringValue("Var_TextLine2").ToLower() & ControlChars.Cr) Then
 
                 result.Score = 0
 
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C").Replace("#1", textFrame1.TextRange.Lines(2, 1).TrimText().Text)
+                result.Message = Resources.GetStringValue("Html_Response_C").Replace("#1", textFrame1.TextRange.Lines(2, 1).TrimText().Text)
 
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

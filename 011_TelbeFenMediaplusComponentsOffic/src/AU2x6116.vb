@@ -123,14 +123,14 @@ Friend Class AU2x6116
             copyFolder = New EC.FolderInfos
             copyFolder.SourceFolder = Paths.SourceFilePath
             copyFolder.DestinationFolder = Paths(Resources)
-            copyFile = New EC.FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), _
-                                      CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            copyFile = New EC.FileInfos(Resources.GetStringValue("File_SourceName_1"), _
+                                      Resources.GetStringValue("File_DestinationName_1"))
             copyFolder.FileInfosList.Add(copyFile)
             EC.FileSystem.FileCopy(copyFolder, False)
 
             My.Component.ApplicationManager.Application.Activate()
             'Open the document
-            workingPresentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            workingPresentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             ' Maximizing is done only when Open returned a presentation, since ActiveWindow is
             ' read just then.
             If workingPresentation IsNot Nothing Then
@@ -228,7 +228,7 @@ Friend Class AU2x6116
 
             'Récupération du document
             loReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, workingPresentation, _
-                                    CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+                                    Resources.GetStringValue("File_DestinationName_1"))
             If loReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return loReadyState
@@ -313,12 +313,12 @@ Friend Class AU2x6116
                     ' Only shapes whose HasTextFrame is msoTrue are searched; shapes without a
                     ' text frame add nothing to either count.
                     If workingPresentation.Slides(idxslide).Shapes(idxshape).HasTextFrame = Microsoft.Office.Core.MsoTriState.msoTrue Then 
-                        iTextFound = iTextFound + commonTools.FindText(workingPresentation.Slides(idxslide).Shapes(idxshape).TextFrame.TextRange, CType(Resources, V1.ResourceManager).GetStringValue("Var_WordToReplace"), False)
+                        iTextFound = iTextFound + commonTools.FindText(workingPresentation.Slides(idxslide).Shapes(idxshape).TextFrame.TextRange, Resources.GetStringValue("Var_WordToReplace"), False)
                             ' iTextNotFound adds up occurrences of Var_WordReplacement;
                             ' Var_SeveralWords goes through CBool, so a value that is neither a
                             ' boolean nor a number throws and ends up wrapped as
                             ' AU2x6116_Test_Error.
-                            iTextNotFound = iTextNotFound + commonTools.FindText(workingPresentation.Slides(idxslide).Shapes(idxshape).TextFrame.TextRange, CType(Resources, V1.ResourceManager).GetStringValue("Var_WordReplacement"), CBool(CType(Resources, V1.ResourceManager).GetStringValue("Var_SeveralWords")))
+                            iTextNotFound = iTextNotFound + commonTools.FindText(workingPresentation.Slides(idxslide).Shapes(idxshape).TextFrame.TextRange, Resources.GetStringValue("Var_WordReplacement"), CBool(Resources.GetStringValue("Var_SeveralWords")))
                     End If
                 Next
             Next
@@ -327,18 +327,18 @@ Friend Class AU2x6116
             ' even if the replacement count is right.
             If iTextFound > 0 Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
 
             ElseIf iTextNotFound = 0 Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             ElseIf iTextNotFound <> 3 Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_C").Replace("#1", iTextNotFound.toString)
+                result.Message = Resources.GetStringValue("Html_Response_C").Replace("#1", iTextNotFound.toString)
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -457,8 +457,8 @@ Friend Class AU2x6116
         Try
             'Construction de la messagebox
             With  warningContent
-                .Message = CType(Resources, V1.ResourceManager).GetStringValue("General_Message_D")
-                .Title = CType(Resources, V1.ResourceManager).GetStringValue("MessageBox_Title_Warning")
+                .Message = Resources.GetStringValue("General_Message_D")
+                .Title = Resources.GetStringValue("MessageBox_Title_Warning")
                 .Buttons = System.Windows.Forms.MessageBoxButtons.OK
                 .Icon = System.Windows.Forms.MessageBoxIcon.Exclamation
             End With

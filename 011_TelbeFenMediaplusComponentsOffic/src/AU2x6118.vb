@@ -128,7 +128,7 @@ Friend Class AU2x6118
             oFolderInfos.SourceFolder = Paths.SourceFilePath
             oFolderInfos.DestinationFolder = Paths(Resources)
             ' Copie du fichier 1
-            folderinfo = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            folderinfo = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             oFolderInfos.FileInfosList.Add(folderinfo)
             ' The copy runs before Open, so the presentation is always opened from the
             ' destination copy, never from the source folder.
@@ -138,7 +138,7 @@ Friend Class AU2x6118
             ' The Open arguments are ReadOnly = msoFalse, Untitled = msoFalse and WithWindow =
             ' msoTrue. The copy stays writable under its own name so the learner's change can
             ' be saved, and it gets a window, which the maximize step below needs.
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Me.Resources.GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
             ' The window is maximized only when Open returned a presentation.
             If Not presentation Is Nothing Then
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
@@ -223,7 +223,7 @@ Friend Class AU2x6118
             My.Component.ApplicationManager.Activate(False)
             ' The presentation from Init is passed in. IsPresentationActive, TagOk and
             ' SlidesOk below check whatever presentation holds after this call.
-            oReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Paths, presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            oReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If oReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oReadyState
@@ -284,7 +284,7 @@ Friend Class AU2x6118
             If presentation.PageSetup.SlideSize <> Microsoft.Office.Interop.PowerPoint.PpSlideSizeType.ppSlideSizeA4Paper Then
                 ' Test echoue
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A wrong answer is still a normal outcome. The phase reports Ready, and only
                 ' the score and message carry the failure. Exceptions are kept for errors in

@@ -165,7 +165,7 @@ Friend Class AU2x6119
 
 
             'Ajout du fichier de base à la destination de la pièce jointe père
-            FileInfos = New FileInfos(CType(resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            FileInfos = New FileInfos(resources.GetStringValue("File_SourceName_1"), resources.GetStringValue("File_DestinationName_1"))
 
             FolderInfos.FileInfosList.Add(FileInfos)
 
@@ -177,7 +177,7 @@ Friend Class AU2x6119
             My.Component.ApplicationManager.Application.Activate()
             ''=========================================================='
             'Ouverture du fichier à corriger se trouvant dans le working folder (contenant un répertoire pour chaque AU : Working\Folder_AU001)
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(resources, CType(resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(resources, resources.GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
             ' The Open call asks for an editable file that keeps its own name (Untitled is
             ' msoFalse) and has a window (WithWindow is msoTrue). The name is what InitComplete
             ' later captures for caption matching. ActiveWindow is taken to be that new window,
@@ -293,7 +293,7 @@ Friend Class AU2x6119
             My.Component.ApplicationManager.Activate(False)
 
             ' Chargement / vérification du chargement de la présentation corrigée
-            rs = My.Component.PreTest.GetPresentation(resources, Paths, presentation, CType(resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            rs = My.Component.PreTest.GetPresentation(resources, Paths, presentation, resources.GetStringValue("File_DestinationName_1"))
             If rs.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return rs
@@ -368,7 +368,7 @@ Friend Class AU2x6119
             If oWindowPreview Is Nothing Then
 
                 result.Score = 0
-                result.Message = CType(resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = resources.GetStringValue("Html_Response_A")
 
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
@@ -378,7 +378,7 @@ Friend Class AU2x6119
             If Not oWindowPreview.View.PrintOptions.RangeType = power.PpPrintRangeType.ppPrintAll Then
 
                 result.Score = 0
-                result.Message = CType(resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = resources.GetStringValue("Html_Response_B")
 
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
@@ -388,7 +388,7 @@ Friend Class AU2x6119
             If Not oWindowPreview.View.PrintOptions.OutputType = power.PpPrintOutputType.ppPrintOutputTwoSlideHandouts Then
 
                 result.Score = 0
-                result.Message = CType(resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = resources.GetStringValue("Html_Response_C")
 
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
 

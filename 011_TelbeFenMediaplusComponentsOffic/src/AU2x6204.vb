@@ -326,7 +326,7 @@ Friend Class AU2x6204
             End If
 
             'Verifier que le layout existe
-            vRes = My.Component.PreTest.IsSlideMasterOK(DirectCast(Me.Resources, V1.ResourceManager), presentation, shapeCount, 3, 5, customLayout, shapeLayout)
+            vRes = My.Component.PreTest.IsSlideMasterOK(Me.Resources, presentation, shapeCount, 3, 5, customLayout, shapeLayout)
             If vRes.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return vRes

@@ -144,7 +144,7 @@ Class AU2x6209
 			folderInfos.SourceFolder = Paths.SourceFilePath
 			folderInfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
 
-			fileInfos = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+			fileInfos = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
 			folderInfos.FileInfosList.Add(fileInfos)
 
 			FileSystem.FileCopy(folderInfos, False)
@@ -155,7 +155,7 @@ Class AU2x6209
 			'==========================
 
 			'Ouverture du fichier de travail
-			presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
+			presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Me.Resources.GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
 			' The file is opened editable, not untitled and with a window, so the learner
 			' works in the working copy and FileSave in InitComplete writes back to it.
 			' ActiveWindow is only touched when Open returned a presentation.
@@ -303,7 +303,7 @@ Class AU2x6209
 			'==============================================================================================================
 
 			'Récupération de la présentation
-			newReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+			newReadyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
 			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return newReadyState
@@ -357,7 +357,7 @@ Class AU2x6209
 			'==============================================================================================================
 
 			'Contrôle du masque des diapositives
-			newReadyState = My.Component.PreTest.IsSlideMasterOK(CType(Me.Resources, V1.ResourceManager), presentation, shapeCount, 3, 5, customLayout, shapeLayout)
+			newReadyState = My.Component.PreTest.IsSlideMasterOK(Me.Resources, presentation, shapeCount, 3, 5, customLayout, shapeLayout)
 			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
 				Return newReadyState
@@ -366,7 +366,7 @@ Class AU2x6209
 
 			'Contrôle du retrait
 			'***************************************************************************************************************
-			newReadyState = Me.IsIndentLevelModified(CType(Me.Resources, Base.V1.ResourceManager), presentation, customLayout)
+			newReadyState = Me.IsIndentLevelModified(Me.Resources, presentation, customLayout)
 			' Editing the layout ruler leads to a warning and a retry rather than to a failed
 			' attempt.
 			If newReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -439,7 +439,7 @@ Class AU2x6209
 				' 5 to 7 are the three that must sit at that level.
 				If presentation.Slides(3).Shapes(shapeStateJALRALOR2.ShapeIndex).TextFrame.TextRange.Paragraphs(p).IndentLevel <> 2 Then
 					result.Score = 0
-					result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+					result.Message = Me.Resources.GetStringValue("Html_Response_D")
 					Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
 					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
@@ -457,7 +457,7 @@ Class AU2x6209
 				' halfway between thousandths can land on either side of a bound.
 				If Math.Round(textFrame2.TextRange.Paragraphs(p).ParagraphFormat.LeftIndent, 3) < leftValueMin Or Math.Round(textFrame2.TextRange.Paragraphs(p).ParagraphFormat.LeftIndent, 3) > leftValueMax Then
 					result.Score = 0
-					result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+					result.Message = Me.Resources.GetStringValue("Html_Response_A")
 					Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
 					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
@@ -475,7 +475,7 @@ Class AU2x6209
 				If p < 5 Or p > 7 Then
 					If Math.Round(textFrame2.TextRange.Paragraphs(p).ParagraphFormat.LeftIndent, 3) >= leftValueMin And Math.Round(textFrame2.TextRange.Paragraphs(p).ParagraphFormat.LeftIndent, 3) <= leftValueMax Then
 						result.Score = 0
-						result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+						result.Message = Me.Resources.GetStringValue("Html_Response_B")
 						Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
 						Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 					End If
@@ -493,7 +493,7 @@ Class AU2x6209
 				If Math.Round(textFrame2.TextRange.Paragraphs(p).ParagraphFormat.FirstLineIndent, 3) < firstValueMax Or Math.Round(textFrame2.TextRange.Paragraphs(p).ParagraphFormat.FirstLineIndent, 3) > firstValueMin Then
 
 					result.Score = 0
-					result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+					result.Message = Me.Resources.GetStringValue("Html_Response_C")
 					Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
 					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If

@@ -139,7 +139,7 @@ Friend Class AU2x6214
             folderInfos = New Client.Plugin.Base.Component.FolderInfos()
             folderInfos.SourceFolder = Me.Paths.SourceFilePath
             folderInfos.DestinationFolder = Me.Paths(Me.Resources)
-            Dim resUtils = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager)
+            Dim resUtils = Me.Resources
             fileInfos = New Client.Plugin.Base.Component.FileInfos(resUtils.GetStringValue("File_SourceName_1"), resUtils.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(fileInfos)
             ' The copy must finish before the open below, which reads the destination name from
@@ -152,7 +152,7 @@ Friend Class AU2x6214
             '**
             ' Ouvrir le fichier
             '**
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
             ' The Open call asked for a window (last MsoTriState argument), and ActiveWindow here
             ' is assumed to be that window when it is maximized.
             If presentation IsNot Nothing Then
@@ -262,7 +262,7 @@ Friend Class AU2x6214
             '**
             ' Ouverture du document
             '**
-            _ReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            _ReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If _ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return _ReadyState
@@ -352,7 +352,7 @@ Friend Class AU2x6214
             If commonTools.getSlideShowWindowPresentation(Me.presentation) IsNot Nothing Then
                 ' A running slide show fails the exercise before any slide or window is read.
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_F")
+                result.Message = Me.Resources.GetStringValue("Html_Response_F")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_F")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -363,7 +363,7 @@ Friend Class AU2x6214
             '----------------
             If Not (Not (presentation.Windows(1).ViewType <> Microsoft.Office.Interop.PowerPoint.PpViewType.ppViewNormal) And CBool(My.Component.ApplicationManager.Application.CommandBars.GetPressedMso("ViewOutlineViewPowerPoint"))) Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_F")
+                result.Message = Me.Resources.GetStringValue("Html_Response_F")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_F")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -379,7 +379,7 @@ Friend Class AU2x6214
                     ' This count check must come before the two checks below, because they index
                     ' Shapes(1) and Shapes(2) directly.
                     result.Score = 0
-                    result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                    result.Message = Me.Resources.GetStringValue("Html_Response_A")
                     Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
                     Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
@@ -387,7 +387,7 @@ Friend Class AU2x6214
                 ' Vérifier si les tags sont présents
                 If Not _tag.CheckTag(presentation.Slides(slideIndex).Shapes(1), "JALRALOR1") Or Not _tag.CheckTag(presentation.Slides(slideIndex).Shapes(2), "JALRALOR2") Then
                     result.Score = 0
-                    result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                    result.Message = Me.Resources.GetStringValue("Html_Response_A")
                     Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
                     Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
@@ -395,7 +395,7 @@ Friend Class AU2x6214
                 ' si dans un des diapositives il n y pas de texte Alors ...
                 If presentation.Slides(slideIndex).Shapes(1).TextFrame.HasText = Microsoft.Office.Core.MsoTriState.msoFalse Or presentation.Slides(slideIndex).Shapes(2).TextFrame.HasText = Microsoft.Office.Core.MsoTriState.msoFalse Then
                     result.Score = 0
-                    result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                    result.Message = Me.Resources.GetStringValue("Html_Response_A")
                     Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
                     Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
@@ -412,7 +412,7 @@ Friend Class AU2x6214
                 ' This exit comes before the selection is changed, so no ReInitView is needed
                 ' here.
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -462,7 +462,7 @@ Friend Class AU2x6214
                 ' score is set.
                 ReInitView(_slideNumber, activePane, activeTextRange)
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_G")
+                result.Message = Me.Resources.GetStringValue("Html_Response_G")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_G")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -475,7 +475,7 @@ Friend Class AU2x6214
                 ' the values passed in are not used.
                 ReInitView(_slideNumber, activePane, activeTextRange)
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_H")
+                result.Message = Me.Resources.GetStringValue("Html_Response_H")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_H")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -491,7 +491,7 @@ Friend Class AU2x6214
             If paragraphIndexes.IndexParagraph4 = 4 Then
                 ReInitView(_slideNumber, activePane, activeTextRange)
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_E")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -504,7 +504,7 @@ Friend Class AU2x6214
                 ' each index here is a single position from 1 upward.
                 ReInitView(_slideNumber, activePane, activeTextRange)
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_D")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -518,7 +518,7 @@ Friend Class AU2x6214
                 ' check above.
                 ReInitView(_slideNumber, activePane, activeTextRange)
                 result.Score = 0
-                result.Message = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -663,30 +663,30 @@ Friend Class AU2x6214
                 ' Carriage returns are stripped from both sides before comparing. Texts 1, 2 and 4
                 ' must match exactly and case-sensitively, while text 3 only needs to be contained
                 ' in the paragraph.
-                If (slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) <> CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_StartText_1").Replace(vbCr, String.Empty) And slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) <> CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_StartText_2").Replace(vbCr, String.Empty) And slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty).IndexOf(CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_StartText_3").Replace(vbCr, String.Empty)) = -1 And slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) <> CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_StartText_4").Replace(vbCr, String.Empty)) Then
+                If (slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) <> Me.Resources.GetStringValue("Var_StartText_1").Replace(vbCr, String.Empty) And slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) <> Me.Resources.GetStringValue("Var_StartText_2").Replace(vbCr, String.Empty) And slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty).IndexOf(Me.Resources.GetStringValue("Var_StartText_3").Replace(vbCr, String.Empty)) = -1 And slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) <> Me.Resources.GetStringValue("Var_StartText_4").Replace(vbCr, String.Empty)) Then
                     Tracehelp.FinTrace(Me.GetType.ToString(), "CheckParagraphs", "False")
                     Return False
                 End If
 
                 ' Compter le nombre de paragraphes 1
-                If slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_StartText_1").Replace(vbCr, String.Empty) Then
+                If slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) = Me.Resources.GetStringValue("Var_StartText_1").Replace(vbCr, String.Empty) Then
                     ' A paragraph containing text 3 may also equal another expected text, so one
                     ' paragraph can raise two counters.
                     paragraphCounter.IndexParagraph1 += 1
                 End If
 
                 ' Compter le nombre de paragraphes 2
-                If slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_StartText_2").Replace(vbCr, String.Empty) Then
+                If slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) = Me.Resources.GetStringValue("Var_StartText_2").Replace(vbCr, String.Empty) Then
                     paragraphCounter.IndexParagraph2 += 1
                 End If
 
                 ' Compter le nombre de paragraphes 3
-                If slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty).IndexOf(CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_StartText_3").Replace(vbCr, String.Empty)) <> -1 Then
+                If slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty).IndexOf(Me.Resources.GetStringValue("Var_StartText_3").Replace(vbCr, String.Empty)) <> -1 Then
                     paragraphCounter.IndexParagraph3 += 1
                 End If
 
                 ' Compter le nombre de paragraphes 4
-                If slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_StartText_4").Replace(vbCr, String.Empty) Then
+                If slide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) = Me.Resources.GetStringValue("Var_StartText_4").Replace(vbCr, String.Empty) Then
                     paragraphCounter.IndexParagraph4 += 1
                 End If
             Next
@@ -739,22 +739,22 @@ Friend Class AU2x6214
             For paraIndex = 1 To oSlide.Shapes(2).TextFrame.TextRange.Paragraphs().Count
 
                 ' Compter le nombre de paragraphes 1
-                If oSlide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_StartText_1").Replace(vbCr, String.Empty) Then
+                If oSlide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) = Me.Resources.GetStringValue("Var_StartText_1").Replace(vbCr, String.Empty) Then
                     structParagraphs.IndexParagraph1 = paraIndex
                 End If
 
                 ' Compter le nombre de paragraphes 2
-                If oSlide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_StartText_2").Replace(vbCr, String.Empty) Then
+                If oSlide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) = Me.Resources.GetStringValue("Var_StartText_2").Replace(vbCr, String.Empty) Then
                     structParagraphs.IndexParagraph2 = paraIndex
                 End If
 
                 ' Compter le nombre de paragraphes 3
-                If oSlide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty).IndexOf(CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_StartText_3").Replace(vbCr, String.Empty)) <> -1 Then
+                If oSlide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty).IndexOf(Me.Resources.GetStringValue("Var_StartText_3").Replace(vbCr, String.Empty)) <> -1 Then
                     structParagraphs.IndexParagraph3 = paraIndex
                 End If
 
                 ' Compter le nombre de paragraphes 4
-                If oSlide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) = CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_StartText_4").Replace(vbCr, String.Empty) Then
+                If oSlide.Shapes(2).TextFrame.TextRange.Paragraphs(paraIndex).Text.Replace(vbCr, String.Empty) = Me.Resources.GetStringValue("Var_StartText_4").Replace(vbCr, String.Empty) Then
                     structParagraphs.IndexParagraph4 = paraIndex
                 End If
 

@@ -120,7 +120,7 @@ Friend Class AU2x6215
             sourceFolder.DestinationFolder = Paths(Resources)
 
             'nom du fichier à recopier
-            objFileRessources = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            objFileRessources = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
             ' The copy list holds a single source and destination pair. Test and
             ' CheckWordDocument look for that destination name in Word.
@@ -250,9 +250,9 @@ Friend Class AU2x6215
 
         Try
             'Vérification du document Word
-            If objDialogBox.IsWordDocumentOpened(CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")) Then
+            If objDialogBox.IsWordDocumentOpened(Resources.GetStringValue("File_DestinationName_1")) Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 ' Failed checks still return Ok. The outcome travels in result.Score and
                 ' result.Message, not in the ready state.
@@ -263,7 +263,7 @@ Friend Class AU2x6215
             'Vérification de la (ou des) présentation(s) ouverte(s) dans PowerPoint
             If My.Component.ApplicationManager.Application.Presentations.Count = 0 Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -271,7 +271,7 @@ Friend Class AU2x6215
             'check if the active presentation is save
             If My.Component.ApplicationManager.Application.ActivePresentation.Path <> String.Empty Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -287,7 +287,7 @@ Friend Class AU2x6215
             ' one failed.
             If isFoundOnePresentation = False Or isFoundWith2Shape = False Or isFoundWithLayout = False Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -456,7 +456,7 @@ Friend Class AU2x6215
                     ' The comparison ignores case on both sides, so a name typed in other
                     ' capitals still matches. The resource value is read again for every
                     ' layout.
-                    If (presentationItem.SlideMaster.CustomLayouts(id).Name.ToLower = CType(Resources, V1.ResourceManager).GetStringValue("Var_CustomLayoutName").ToLower) Then
+                    If (presentationItem.SlideMaster.CustomLayouts(id).Name.ToLower = Resources.GetStringValue("Var_CustomLayoutName").ToLower) Then
                         isFoundWithLayout = True
                         Exit For
                     End If
@@ -490,10 +490,10 @@ Friend Class AU2x6215
         Tracehelp.DebutTrace(Me.GetType.ToString, "CheckWordDocument")
         Try
             'Check the word file
-            If objDialogbox.IsWordDocumentOpened(CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")) Then
+            If objDialogbox.IsWordDocumentOpened(Resources.GetStringValue("File_DestinationName_1")) Then
                 With messageB
-                    .Message = CType(Resources, V1.ResourceManager).GetStringValue("General_Message_G")
-                    .Title = CType(Resources, V1.ResourceManager).GetStringValue("MessageBox_Title_Warning") 'Avertissement
+                    .Message = Resources.GetStringValue("General_Message_G")
+                    .Title = Resources.GetStringValue("MessageBox_Title_Warning") 'Avertissement
                     .Buttons = MessageBoxButtons.OK
                     .Icon = MessageBoxIcon.Warning
                 End With

@@ -137,7 +137,7 @@ Friend Class AU2x6302
             folders = New Client.Plugin.Base.Component.FolderInfos
             folders.SourceFolder = Paths.SourceFilePath
             folders.DestinationFolder = Paths(Resources)
-            file = New Client.Plugin.Base.Component.FileInfos(CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            file = New Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             folders.FileInfosList.Add(file)
             ' The template is copied first and only the copy in the working folder is opened
             ' and changed, so the source template stays untouched.
@@ -148,7 +148,7 @@ Friend Class AU2x6302
             ' The arguments are ReadOnly=False, Untitled=False and WithWindow=True. The copy
             ' stays editable, keeps its file name so FileSave writes back to it, and opens in
             ' a window.
-            workingPresentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
+            workingPresentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
             ' redimentionner l'application afin d'afficher tous les éléments importants
             If Not workingPresentation Is Nothing Then
                 ' This is reached only when Open returned a presentation, so ActiveWindow
@@ -204,7 +204,7 @@ Friend Class AU2x6302
             My.Component.InitComplete.TagShapes(My.Component.ApplicationManager.Application.ActivePresentation, 1, False)
 
             ' Tag les éléments de la solution et les ajoute à la liste pour la remise en état initiale lors du testcomplete
-            tagShape = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagTriangle"), False)
+            tagShape = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, Resources.GetStringValue("Var_TagTriangle"), False)
 
             ' Sélection des éléments requis pour la solutions
             ' Powerpoint
@@ -259,7 +259,7 @@ Friend Class AU2x6302
             ' and checked.
             My.Component.ApplicationManager.Activate(False)
 
-            returnValues = My.Component.PreTest.GetPresentation(Resources, Paths, workingPresentation, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            returnValues = My.Component.PreTest.GetPresentation(Resources, Paths, workingPresentation, Resources.GetStringValue("File_DestinationName_1"))
             If returnValues.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return returnValues
@@ -287,7 +287,7 @@ Friend Class AU2x6302
             ' The tagged triangle is looked up again on slide 1 after the file and slide count
             ' are checked, because the user may have moved or reordered shapes since
             ' InitComplete. IsFormDeleted and IsFormGrouped use this refreshed state.
-            tagShape = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagTriangle"), True)
+            tagShape = shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, Resources.GetStringValue("Var_TagTriangle"), True)
 
             ' The expected shape type is passed in this variable, so IsFormDeleted checks for
             ' an isosceles triangle.
@@ -373,7 +373,7 @@ Friend Class AU2x6302
                 Or System.Math.Round(workingPresentation.Slides(1).Shapes(shapeIndex).Height, 3) <> 170.079 Then
                 ' ajout des résultats des réponses
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -381,7 +381,7 @@ Friend Class AU2x6302
             ' verifie Left
             If System.Math.Round(workingPresentation.Slides(1).Shapes(shapeIndex).Left, 3) <> refPosWidthPoint Then
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -389,7 +389,7 @@ Friend Class AU2x6302
             ' verifie Top
             If System.Math.Round(workingPresentation.Slides(1).Shapes(shapeIndex).Top, 3) <> refPosHeightPoint Then
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

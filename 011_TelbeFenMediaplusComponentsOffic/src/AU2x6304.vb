@@ -192,7 +192,7 @@ Friend Class AU2x6304
             folderinfos.DestinationFolder = Paths(Me.Resources)
 
             'creation d'un obejt IfcFiles 
-            fileinfos = New FileInfos(DirectCast(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileinfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
             ' copier le nom du fichier   
             folderinfos.FileInfosList.Add(fileinfos)
@@ -204,7 +204,7 @@ Friend Class AU2x6304
             My.Component.ApplicationManager.Application.Activate()
             ' The arguments mean not read-only and not untitled, with a window. The file keeps
             ' its name, so the later FileSave writes back to the copied working file.
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
 
             ' Maximizing is skipped when no presentation object came back.
             If presentation IsNot Nothing Then
@@ -357,7 +357,7 @@ Friend Class AU2x6304
             My.Component.ApplicationManager.Activate(False)
 
             'La pr‚sentation 
-            readyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, DirectCast(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            readyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'fin trace
                 Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -466,7 +466,7 @@ Friend Class AU2x6304
             If _result.CountNewShape > 1 Then
 
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_A")
 
                 ' A wrong answer is still a graded outcome: Score is 0 but the state is Ok.
@@ -480,7 +480,7 @@ Friend Class AU2x6304
             If _result.GroupShape = True Then
 
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_D")
 
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -490,7 +490,7 @@ Friend Class AU2x6304
             If _result.CountNewShape = 0 Then
 
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_B")
 
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -503,7 +503,7 @@ Friend Class AU2x6304
             If _result.OrganigrammShape = True Then
 
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Resources.GetStringValue("Html_Response_E")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_E")
 
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -515,7 +515,7 @@ Friend Class AU2x6304
             If _result.RectangleShape = False Then
 
                 result.Score = 0
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
 
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

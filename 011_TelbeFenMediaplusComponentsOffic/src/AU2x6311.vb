@@ -178,7 +178,7 @@ Friend Class AU2x6311
             oFolderinfos.DestinationFolder = Paths.WorkingFolder(Me.Resources)
             ' The destination name from File_DestinationName_1 must match the name used to
             ' open the file below and the name passed to GetPresentation in PreTest.
-            oFileInfos = New FileInfos(DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            oFileInfos = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             oFolderinfos.FileInfosList.Add(oFileInfos)
 
             'Copie du fichier PPT dans le dossier de Destination
@@ -188,7 +188,7 @@ Friend Class AU2x6311
             My.Component.ApplicationManager.Application.Activate()
 
             'Chargement du fichier ppt
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Me.Resources, DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
 
             'Maximisation de la fenêtre ppt
             If presentation IsNot Nothing Then
@@ -325,7 +325,7 @@ Friend Class AU2x6311
             '--------------------------------------------------------
             '   Récupération du document
             '--------------------------------------------------------
-            objReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Paths, presentation, DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            objReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             ' GetPresentation receives the same destination file name that Init copied and
             ' opened.
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
@@ -426,7 +426,7 @@ Friend Class AU2x6311
             '--------------------------------------------------------
             If objNewShape.CountNewShape > 1 Then
                 result.Score = Fields.JalralorScore.FAILED
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Html_Response_B")
                 ' An exercise that fails is still a Yes_ ReadyState. The outcome travels in
                 ' result.Score and result.Message, not in the returned state.
@@ -438,7 +438,7 @@ Friend Class AU2x6311
             '--------------------------------------------------------
             If objNewShape.GroupShape Then
                 result.Score = Fields.JalralorScore.FAILED
-                result.Message = DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -451,7 +451,7 @@ Friend Class AU2x6311
                 ' Zero new shapes, or one that is not a WordArt candidate, gives
                 ' Html_Response_A.
                 result.Score = Fields.JalralorScore.FAILED
-                result.Message = DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -464,7 +464,7 @@ Friend Class AU2x6311
                 ' WordArtExist is True here, so a single WordArt shape was found. Only its
                 ' preset effect is judged at this step.
                 result.Score = Fields.JalralorScore.FAILED
-                result.Message = DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -472,12 +472,12 @@ Friend Class AU2x6311
             '--------------------------------------------------------
             '   5.	Vérifier si le texte a été modifié
             '--------------------------------------------------------
-            If objNewShape.WordArtText = DirectCast(Me.Resources, V1.ResourceManager).GetStringValue("Var_DefaultTextWordArt") Then
+            If objNewShape.WordArtText = Me.Resources.GetStringValue("Var_DefaultTextWordArt") Then
                 ' WordArtText is assigned in the same branch that sets WordArtExist, so it is
                 ' set whenever this step runs. It is compared with Var_DefaultTextWordArt as
                 ' it was read from the shape, carriage returns included.
                 result.Score = Fields.JalralorScore.FAILED
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Resources.GetStringValue("Html_Response_E")
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Html_Response_E")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -490,7 +490,7 @@ Friend Class AU2x6311
                 ' here with Html_Response_F. Unchanged default text is caught first, at the
                 ' step above.
                 result.Score = Fields.JalralorScore.FAILED
-                result.Message = DirectCast(Resources, V1.ResourceManager).GetStringValue("Html_Response_F")
+                result.Message = Resources.GetStringValue("Html_Response_F")
                 Tracehelp.FinTrace(Me.GetType.ToString(), methodName, "Html_Response_F")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

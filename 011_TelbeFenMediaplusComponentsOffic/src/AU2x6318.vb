@@ -158,8 +158,8 @@ Friend Class AU2x6318
             folderInfos.DestinationFolder = Me.Paths(Me.Resources)
 
             ' Copie dans le répertoire de travail
-            fileInfos = New Client.Plugin.Base.Component.FileInfos(DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"),
-                                 DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfos = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"),
+                                 Me.Resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(fileInfos)
             ' The prepared file is copied into the working folder before anything opens it. The
             ' learner then works on the copy and the source file is never edited.
@@ -172,7 +172,7 @@ Friend Class AU2x6318
             ' just below. TestComplete has to close the extra files this causes through
             ' CloseOtherFiles.
             presentation = My.Component.ApplicationManager.Application.Presentations.Open(Me.Paths.WorkingFile(Resources,
-                                DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue(
+                                Me.Resources.GetStringValue(
                                 "File_DestinationName_1")),
                                 MsoTriState.msoFalse,
                                 MsoTriState.msoFalse,
@@ -277,7 +277,7 @@ Friend Class AU2x6318
             My.Component.ApplicationManager.Activate(False)
             '--> Récupérer le fichier
 
-            readyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, DirectCast(Me.Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            readyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return readyState

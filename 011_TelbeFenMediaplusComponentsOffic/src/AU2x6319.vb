@@ -120,9 +120,9 @@ Friend Class AU2x6319
             files.DestinationFolder = Me.Paths(Me.Resources)
 
             'Copy des fichiers de la source vers l'application
-            fileInfos = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfos = New FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             files.FileInfosList.Add(fileInfos)
-            fileInfos = New FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_2"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2"))
+            fileInfos = New FileInfos(Me.Resources.GetStringValue("File_SourceName_2"), Me.Resources.GetStringValue("File_DestinationName_2"))
             files.FileInfosList.Add(fileInfos)
 
             ' Both copied files must be present before the open below, which uses the first
@@ -132,7 +132,7 @@ Friend Class AU2x6319
             My.Component.ApplicationManager.Application.Activate()
             ' The arguments open the file editable, under its own name and in a window. This
             ' lets the FileSave in InitComplete write back to the same file.
-            Me.presentation = My.Component.ApplicationManager.Application.Presentations.Open(Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
+            Me.presentation = My.Component.ApplicationManager.Application.Presentations.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse, MsoTriState.msoFalse, MsoTriState.msoTrue)
 
             ' The window is maximized only when the open returned a presentation.
             If Not Me.presentation Is Nothing Then
@@ -223,7 +223,7 @@ Friend Class AU2x6319
             ' checked.
             My.Component.ApplicationManager.Activate(False)
 
-            objReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            objReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
@@ -293,7 +293,7 @@ Friend Class AU2x6319
             ' the score and not by the state.
             If Me.presentation.Slides.Item(4).Shapes.Count = 0 Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -303,7 +303,7 @@ Friend Class AU2x6319
                 ' never reaches the picture count.
                 If Me.presentation.Slides.Item(4).Shapes.Item(c).Type = MsoShapeType.msoEmbeddedOLEObject Or Me.presentation.Slides.Item(4).Shapes.Item(c).Type = MsoShapeType.msoLinkedOLEObject Then
                     result.Score = 0
-                    result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                    result.Message = Me.Resources.GetStringValue("Html_Response_C")
                     Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                     Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
@@ -316,19 +316,19 @@ Friend Class AU2x6319
             ' Si pas d'image détectée=0 sinon les doublons sont gérés par la boucle c et les erreurs de type impossible de vérifier le CURSEUR sont gérées par le pretest
             If countPictureNumber = 0 Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf countPictureNumber > 1 Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not isJALRALORPicture(shape) Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

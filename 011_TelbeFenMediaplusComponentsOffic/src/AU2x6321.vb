@@ -150,8 +150,8 @@ Friend Class AU2x6321
             folderInfos.DestinationFolder = Paths(Resources)
 
             'Source / destination
-            fileInfos = New FileInfos(CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), _
-                                      CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), _
+                                      Resources.GetStringValue("File_DestinationName_1"))
             folderInfos.FileInfosList.Add(fileInfos)
 
             'Copier fichiers source vers répertoire de travail
@@ -161,7 +161,7 @@ Friend Class AU2x6321
             My.Component.ApplicationManager.Application.Activate()
 
             'Ouverture fichier de travail
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), MSO.MsoTriState.msoFalse, MSO.MsoTriState.msoFalse, MSO.MsoTriState.msoTrue)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), MSO.MsoTriState.msoFalse, MSO.MsoTriState.msoFalse, MSO.MsoTriState.msoTrue)
 
             ' ActiveWindow is touched only when Open returned a presentation.
             If Not presentation Is Nothing Then
@@ -267,7 +267,7 @@ Friend Class AU2x6321
             My.Component.ApplicationManager.Activate(False)
 
             'Acquisition de la présentation
-            result = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            result = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
             If Not result.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return result
@@ -295,7 +295,7 @@ Friend Class AU2x6321
             End If
 
             'Forme picture existante?
-            returnPicture = tag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 4, CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagPicture"), True)
+            returnPicture = tag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 4, Resources.GetStringValue("Var_TagPicture"), True)
 
             'Etre sûr que la forme n'a pas été supprimée
             result = My.Component.PreTest.IsFormDeleted(Resources, presentation, 1, returnPicture, CType(0, MSO.MsoAutoShapeType))
@@ -357,7 +357,7 @@ Friend Class AU2x6321
             ' PreTest must have run on this instance first.
             If presentation.Slides.Item(4).Shapes.Item(returnPicture.ShapeIndex).PictureFormat.CropTop = 0 Then
                 result.Score = 0
-                result.Message = CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 ' A wrong answer is still a successful run. The step returns Ok, and the 0 score
                 ' carries the outcome.

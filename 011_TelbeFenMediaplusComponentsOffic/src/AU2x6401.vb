@@ -174,7 +174,7 @@ Friend Class AU2x6401
 
 			' The destination name read here is also used to open the working file and to find
 			' it again in PreTest, so the three lookups must use the same key.
-			directoryInfo = New FileInfos(CType(Resources, Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+			directoryInfo = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 			folderInfos.FileInfosList.Add(directoryInfo)
 
 			'603194 COPY SOURCE FILE
@@ -184,7 +184,7 @@ Friend Class AU2x6401
 			My.Component.ApplicationManager.Application.Activate()
 
 			'603194 OPEN WORK FILE
-			presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+			presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
 
 			'603194 WINDOWSTATE ON "MAXIMIZED"
 			If presentation IsNot Nothing Then
@@ -304,7 +304,7 @@ Friend Class AU2x6401
 			My.Component.ApplicationManager.Activate(False)
 
 			' Récupérer la présentation
-			vReturnValue = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+			vReturnValue = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
 			If vReturnValue.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
 				Return vReturnValue
@@ -386,7 +386,7 @@ Friend Class AU2x6401
 			' If no graph, then return ScorTest = 0 (E)
 			If graphs.Count = 0 Then
 				result.Score = 0
-				result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+				result.Message = Resources.GetStringValue("Html_Response_A")
 				Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
@@ -396,7 +396,7 @@ Friend Class AU2x6401
 				' Too many charts fail before tags are looked at, so a slide with one old and
 				' one new chart still scores 0.
 				result.Score = 0
-				result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+				result.Message = Resources.GetStringValue("Html_Response_B")
 				Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
 				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
@@ -417,7 +417,7 @@ Friend Class AU2x6401
 				' InitComplete ran. The learner added no chart, which scores 0 with the same
 				' message as an empty slide.
 				result.Score = 0
-				result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+				result.Message = Resources.GetStringValue("Html_Response_A")
 				Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
 				Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If

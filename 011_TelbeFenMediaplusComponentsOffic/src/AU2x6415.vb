@@ -116,7 +116,7 @@ Friend Class AU2x6415
             fis.DestinationFolder = Paths.WorkingFolder(Resources)
             ' Source and destination names come from resources. The destination name is used
             ' again when opening the file and in PreTest, so the three must match.
-            fi = New FileInfos(CType(Resources, Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fi = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             fis.FileInfosList.Add(fi)
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(fis, False)
 
@@ -124,7 +124,7 @@ Friend Class AU2x6415
 
             ' The arguments are ReadOnly = false, Untitled = false and WithWindow = true, so
             ' the learner edits the working copy in a visible window.
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
 
             ' The window is only maximised when a presentation was returned. ActiveWindow is
             ' taken to be the one just opened.
@@ -205,7 +205,7 @@ Friend Class AU2x6415
 
             My.Component.ApplicationManager.Activate(False)
 
-            state = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            state = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
             If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
@@ -232,7 +232,7 @@ Friend Class AU2x6415
             ' Slide 3 is the slide used by InitComplete, by this check and by the slide3
             ' relationship part read in StyleSmartArtOk. Changing the exercise slide means
             ' changing all of them together.
-            state = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 3, "JALRALOR2", True, Tools.enuTypeObject.Forme, CType(Resources, Base.V1.ResourceManager).GetBaseStringValue("Var_ObjectName3"))
+            state = My.Component.PreTest.ObjectDeletedOrAdded(Resources, presentation, 3, "JALRALOR2", True, Tools.enuTypeObject.Forme, Resources.GetBaseStringValue("Var_ObjectName3"))
             If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
@@ -243,8 +243,8 @@ Friend Class AU2x6415
             If CType(presentation.Slides(3), ppt.Slide).Shapes(2).SmartArt.Nodes.Count = 0 Then
 
                 With mbc
-                    .Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("General_Message_D")
-                    .Title = CType(Resources, Base.V1.ResourceManager).GetStringValue("MessageBox_Title_Warning")
+                    .Message = Resources.GetStringValue("General_Message_D")
+                    .Title = Resources.GetStringValue("MessageBox_Title_Warning")
                     .Buttons = Windows.Forms.MessageBoxButtons.OK
                     .Icon = Windows.Forms.MessageBoxIcon.Exclamation
                 End With
@@ -292,21 +292,21 @@ Friend Class AU2x6415
 
             If Not objReturn.TypeDiagramOk Then
                 result.Score = 0
-                result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not objReturn.ColorOk Then
                 result.Score = 0
-                result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If Not objReturn.StyleOk Then
                 result.Score = 0
-                result.Message = CType(Resources, Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

@@ -149,7 +149,7 @@ Friend Class AU2x6501
 			objFolderInfo.DestinationFolder = Me.Paths(Me.Resources)
 
 			' Fichers a copier
-			objFileInfo = New FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+			objFileInfo = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 			' Only one file is copied; its destination name comes from the same resource key
 			' that Init opens and PreTest looks up.
 			objFolderInfo.FileInfosList.Add(objFileInfo)
@@ -162,7 +162,7 @@ Friend Class AU2x6501
 			My.Component.ApplicationManager.Application.Activate()
 
 			'On ouvre le fichier de travail
-			Me.presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+			Me.presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
 
 			'Agrandit la fenêtre de l'application
 			If Not Me.presentation Is Nothing Then
@@ -261,7 +261,7 @@ Friend Class AU2x6501
 
 			My.Component.ApplicationManager.Activate(False)
 
-			ret = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, (CType(Resources, V1.ResourceManager)).GetStringValue("File_DestinationName_1"))
+			ret = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, (Resources).GetStringValue("File_DestinationName_1"))
 			If ret.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 				Tracehelp.FinTrace(me.GetType().ToString(), "PreTest")
 				Return ret
@@ -347,12 +347,12 @@ Friend Class AU2x6501
 			If presentation.Slides(1).Background.Fill.Type = MsoFillType.msoFillSolid Then
 				If presentation.Slides(1).Background.Fill.ForeColor.RGB = INITIAL_COLOR Then
 					result.Score = 0
-					result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+					result.Message = Resources.GetStringValue("Html_Response_D")
 					Tracehelp.FinTrace(me.GetType().ToString(), "Test", "Html_Response_D")
 					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				ElseIf presentation.Slides(1).Background.Fill.ForeColor.RGB <> NEW_COLOR Then
 					result.Score = 0
-					result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+					result.Message = Resources.GetStringValue("Html_Response_C")
 					Tracehelp.FinTrace(me.GetType().ToString(), "Test", "Html_Response_C")
 					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If
@@ -361,7 +361,7 @@ Friend Class AU2x6501
 			' fills either returned above or carry NEW_COLOR; this gives response B.
 			If presentation.Slides(1).Background.Fill.Type <> MsoFillType.msoFillSolid Then
 				result.Score = 0
-				result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+				result.Message = Resources.GetStringValue("Html_Response_B")
 				Tracehelp.FinTrace(me.GetType().ToString(), "Test", "Html_Response_B")
 				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 			End If
@@ -372,12 +372,12 @@ Friend Class AU2x6501
 				' never runs.
 				If presentation.Slides(i).Background.Fill.Type <> MsoFillType.msoFillSolid Then
 					result.Score = 0
-					result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+					result.Message = Resources.GetStringValue("Html_Response_A")
 					Tracehelp.FinTrace(me.GetType().ToString(), "Test", "Html_Response_A")
 					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				ElseIf presentation.Slides(i).Background.Fill.ForeColor.RGB <> INITIAL_COLOR Then
 					result.Score = 0
-					result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+					result.Message = Resources.GetStringValue("Html_Response_A")
 					Tracehelp.FinTrace(me.GetType().ToString(), "Test", "Html_Response_A")
 					Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 				End If

@@ -117,7 +117,7 @@ Friend Class AU2x6506
             folderInfos.SourceFolder = Paths.SourceFilePath
             folderInfos.DestinationFolder = Paths.WorkingFolder(Me.Resources)
 
-            FilesInfos = New Client.Plugin.Base.Component.FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            FilesInfos = New Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
 
             folderInfos.FileInfosList.Add(FilesInfos)
             Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos, False)
@@ -126,7 +126,7 @@ Friend Class AU2x6506
             ' PowerPoint's Open takes (FileName, ReadOnly, Untitled, WithWindow). The file is
             ' opened editable, titled and with a window, so that window becomes ActiveWindow
             ' for the maximise below.
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
 
             ' Maximising is skipped when Open returns nothing, which avoids touching
             ' ActiveWindow in that case.
@@ -208,7 +208,7 @@ Friend Class AU2x6506
 
             My.Component.ApplicationManager.Activate(False)
 
-            RtState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            RtState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
 
             If RtState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -291,7 +291,7 @@ Friend Class AU2x6506
                 ' A wrong answer is a score of 0 with ReadyOk, not an error state. Only
                 ' exceptions signal failure of the step.
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -301,7 +301,7 @@ Friend Class AU2x6506
             If isNewPicture = True Then
                 result.Score = 0
 
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -310,7 +310,7 @@ Friend Class AU2x6506
             If shapeNumber = 0 Then
                 result.Score = 0
 
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -320,7 +320,7 @@ Friend Class AU2x6506
             If shapeNumber > 1 Or isNewObject = True Then
                 result.Score = 0
 
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -330,7 +330,7 @@ Friend Class AU2x6506
             If Not placeHolderShape.Name.ToLower.StartsWith("Picture Placeholder".ToLower) And Not placeHolderShape.Name.ToLower.StartsWith("ClipArt Placeholder".ToLower) Then
                 result.Score = 0
 
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -338,7 +338,7 @@ Friend Class AU2x6506
             If placeHolderShape.Name.ToLower.StartsWith("ClipArt Placeholder".ToLower) Then
                 result.Score = 0
 
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_F")
+                result.Message = Me.Resources.GetStringValue("Html_Response_F")
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

@@ -126,9 +126,9 @@ Friend Class AU2x6515
             Dim foInfos As BaseComponent.FileInfos
             ' The first file becomes the presentation that is opened below. The second is the
             ' sound file, whose destination name Test compares with the button's sound name.
-            foInfos = New BaseComponent.FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            foInfos = New BaseComponent.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             fichiers.FileInfosList.Add(foInfos)
-            foInfos = New BaseComponent.FileInfos(CType(Me.Resources, V1.ResourceManager).GetStringValue("File_SourceName_2"), CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2"))
+            foInfos = New BaseComponent.FileInfos(Me.Resources.GetStringValue("File_SourceName_2"), Me.Resources.GetStringValue("File_DestinationName_2"))
             fichiers.FileInfosList.Add(foInfos)
 
             BaseComponent.FileSystem.FileCopy(fichiers, False)
@@ -137,7 +137,7 @@ Friend Class AU2x6515
 
             ' The working path is built from the same destination name as the first copied
             ' file, so both must stay aligned in the resources.
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Me.Resources, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")))
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
 
             ' Maximizes the window only when Open returned a presentation.
             If Not presentation Is Nothing Then
@@ -242,7 +242,7 @@ Friend Class AU2x6515
             My.Component.ApplicationManager.Activate(False)
 
             '---- Récupère la présentation ouverte ----
-            state = My.Component.PreTest.GetPresentation(Me.Resources, Paths, Me.presentation, CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            state = My.Component.PreTest.GetPresentation(Me.Resources, Paths, Me.presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return state
@@ -344,14 +344,14 @@ Friend Class AU2x6515
             ' the learner sees.
             If iCount = 0 Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             If iCount > 1 Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -359,7 +359,7 @@ Friend Class AU2x6515
             ' Reached only when exactly one candidate was found, so shape is not Nothing here.
             If shape.AutoShapeType <> Microsoft.Office.Core.MsoAutoShapeType.msoShapeActionButtonSound Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Me.Resources.GetStringValue("Html_Response_C")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -369,7 +369,7 @@ Friend Class AU2x6515
             ' effect.
             If shape.ActionSettings(Microsoft.Office.Interop.PowerPoint.PpMouseActivation.ppMouseOver).SoundEffect.Type <> Microsoft.Office.Interop.PowerPoint.PpSoundEffectType.ppSoundFile Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Me.Resources.GetStringValue("Html_Response_D")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -378,9 +378,9 @@ Friend Class AU2x6515
             ' Init, so renaming that resource breaks the match. This check runs before the
             ' action check, so a wrong sound gives Html_Response_F even when the action is
             ' also wrong.
-            If CType(Me.Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2") <> shape.ActionSettings(Microsoft.Office.Interop.PowerPoint.PpMouseActivation.ppMouseOver).SoundEffect.Name Then
+            If Me.Resources.GetStringValue("File_DestinationName_2") <> shape.ActionSettings(Microsoft.Office.Interop.PowerPoint.PpMouseActivation.ppMouseOver).SoundEffect.Name Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_F")
+                result.Message = Me.Resources.GetStringValue("Html_Response_F")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_F")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -388,7 +388,7 @@ Friend Class AU2x6515
             ' Besides playing the sound, the mouse-over must trigger no action.
             If shape.ActionSettings(Microsoft.Office.Interop.PowerPoint.PpMouseActivation.ppMouseOver).Action <> Microsoft.Office.Interop.PowerPoint.PpActionType.ppActionNone Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Me.Resources.GetStringValue("Html_Response_E")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If

@@ -177,11 +177,11 @@ Friend Class AU2x6520
             folderInfos.SourceFolder = Paths.SourceFilePath
             folderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
 
-            fileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
             folderInfos.FileInfosList.Add(fileInfos)
 
-            fileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_2"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2"))
+            fileInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_2"), Resources.GetStringValue("File_DestinationName_2"))
 
             folderInfos.FileInfosList.Add(fileInfos)
 
@@ -191,7 +191,7 @@ Friend Class AU2x6520
 
             My.Component.ApplicationManager.Application.Activate()
 
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(FileName:=Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), WithWindow:=Microsoft.Office.Core.MsoTriState.msoTrue)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(FileName:=Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), WithWindow:=Microsoft.Office.Core.MsoTriState.msoTrue)
 
             ' Maximize only when Open returned a presentation. ActiveWindow is not touched
             ' otherwise.
@@ -321,7 +321,7 @@ Friend Class AU2x6520
             ' The application is activated before the presentation is fetched and inspected.
             My.Component.ApplicationManager.Activate(False)
 
-            readyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            readyState = My.Component.PreTest.GetPresentation(Resources, Paths, presentation, Resources.GetStringValue("File_DestinationName_1"))
 
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
@@ -447,7 +447,7 @@ Friend Class AU2x6520
             If presentation.Slides.Range().SlideShowTransition.EntryEffect = Microsoft.Office.Interop.PowerPoint.PpEntryEffect.ppEffectNone Then
 
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
 
                 'Trace du résultat
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_A")
@@ -459,7 +459,7 @@ Friend Class AU2x6520
             ElseIf (presentation.Slides.Range().SlideShowTransition.EntryEffect = Microsoft.Office.Interop.PowerPoint.PpEntryEffect.ppEffectMixed) Then
 
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_C")
+                result.Message = Resources.GetStringValue("Html_Response_C")
 
                 'Trace du résultat
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_C")
@@ -470,7 +470,7 @@ Friend Class AU2x6520
             ElseIf presentation.Slides.Range().SlideShowTransition.EntryEffect <> Microsoft.Office.Interop.PowerPoint.PpEntryEffect.ppEffectDiamondOut Then
 
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_D")
+                result.Message = Resources.GetStringValue("Html_Response_D")
 
                 'Trace du résultat
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_D")
@@ -481,7 +481,7 @@ Friend Class AU2x6520
             ElseIf presentation.Slides.Range().SlideShowTransition.SoundEffect.Type = Microsoft.Office.Interop.PowerPoint.PpSoundEffectType.ppSoundEffectsMixed Then
 
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_F")
+                result.Message = Resources.GetStringValue("Html_Response_F")
 
                 'Trace du résultat
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_F")
@@ -493,7 +493,7 @@ Friend Class AU2x6520
             ElseIf presentation.Slides.Range().SlideShowTransition.SoundEffect.Type <> Microsoft.Office.Interop.PowerPoint.PpSoundEffectType.ppSoundFile Then
 
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
 
                 'Trace du résultat
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_B")
@@ -515,7 +515,7 @@ Friend Class AU2x6520
                     If (presentation.Slides.Item(slideCount).SlideShowTransition.SoundEffect.Name.ToLower() <> firstSoundEffect) Then
 
                         result.Score = 0
-                        result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_F")
+                        result.Message = Resources.GetStringValue("Html_Response_F")
 
                         'Trace du résultat
                         Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_F")
@@ -532,10 +532,10 @@ Friend Class AU2x6520
             ' The sound must be the second practice file copied in Init. The name is compared
             ' case-insensitively against File_DestinationName_2. This check runs only when
             ' every slide already carries the same sound name.
-            If presentation.Slides.Item(1).SlideShowTransition.SoundEffect.Name.ToLower <> CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2").ToLower Then
+            If presentation.Slides.Item(1).SlideShowTransition.SoundEffect.Name.ToLower <> Resources.GetStringValue("File_DestinationName_2").ToLower Then
 
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_E")
+                result.Message = Resources.GetStringValue("Html_Response_E")
 
                 'Trace du résultat
                 Tracehelp.FinTrace(Me.[GetType]().ToString(), "Test", "Html_Response_E")

@@ -134,7 +134,7 @@ Friend Class AU2x6522
             ofoInfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos()
             ofoInfos.SourceFolder = Me.Paths.SourceFilePath
             ofoInfos.DestinationFolder = Me.Paths(Me.Resources)
-            oFiInfo = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            oFiInfo = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
             ofoInfos.FileInfosList.Add(oFiInfo)
             ' The exercise file must be copied into the working folder before Open below,
             ' which opens the copy and not the source.
@@ -147,7 +147,7 @@ Friend Class AU2x6522
             ' Presentations.Open arguments are ReadOnly = false, Untitled = false and
             ' WithWindow = true. The copy opens editable under its own name and in a visible
             ' window, so the save in InitComplete writes back to it.
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(CType(Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), String), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(CType(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), String), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
             ' The window is maximized only when Open returned a presentation. Otherwise
             ' ActiveWindow may not refer to it.
             If Not presentation Is Nothing Then
@@ -240,7 +240,7 @@ Friend Class AU2x6522
             My.Component.ApplicationManager.Activate(False)
 
             ' 	Test tasks
-            ReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            ReadyState = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyState
@@ -327,14 +327,14 @@ Friend Class AU2x6522
                 ' expected name is missing.
                 If .SlideShowSettings.NamedSlideShows.Count = 0 Then
                     result.Score = 0
-                    result.Message = CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                    result.Message = Me.Resources.GetStringValue("Html_Response_A")
                     Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                     Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
 
                 ' --- 1er point
                 For iCpt = 1 To .SlideShowSettings.NamedSlideShows.Count
-                    If .SlideShowSettings.NamedSlideShows(iCpt).Name.ToLower = CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_CustomSlideShow").ToLower() Then
+                    If .SlideShowSettings.NamedSlideShows(iCpt).Name.ToLower = Me.Resources.GetStringValue("Var_CustomSlideShow").ToLower() Then
                         CustomSlideShow = .SlideShowSettings.NamedSlideShows(iCpt)
                     End If
                 Next
@@ -342,7 +342,7 @@ Friend Class AU2x6522
                 ' --- point a
                 If CustomSlideShow Is Nothing Then
                     result.Score = 0
-                    result.Message = CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                    result.Message = Me.Resources.GetStringValue("Html_Response_A")
                     Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                     Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
@@ -350,7 +350,7 @@ Friend Class AU2x6522
                 ' --- Point b
                 If CustomSlideShow.Count <> 4 Then
                     result.Score = 0
-                    result.Message = CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                    result.Message = Me.Resources.GetStringValue("Html_Response_B")
                     Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                     Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
@@ -362,7 +362,7 @@ Friend Class AU2x6522
                 ' CorrectSlides.
                 If ElementEqualsinTab(Tab2) Then
                     result.Score = 0
-                    result.Message = CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                    result.Message = Me.Resources.GetStringValue("Html_Response_C")
                     Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                     Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                 Else
@@ -370,7 +370,7 @@ Friend Class AU2x6522
                     ' or 7, in any order. A wrong set and a duplicate both get message C.
                     If Not CorrectSlides(presentation, Tab2) Then
                         result.Score = 0
-                        result.Message = CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_C")
+                        result.Message = Me.Resources.GetStringValue("Html_Response_C")
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                         Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
@@ -379,7 +379,7 @@ Friend Class AU2x6522
                     ' which gives message D.
                     ElseIf .Slides.FindBySlideID(CType(Tab2(1), Integer)).SlideNumber <> 1 Or .Slides.FindBySlideID(CType(Tab2(2), Integer)).SlideNumber <> 2 Or .Slides.FindBySlideID(CType(Tab2(3), Integer)).SlideNumber <> 5 Or .Slides.FindBySlideID(CType(Tab2(4), Integer)).SlideNumber <> 7 Then
                         result.Score = 0
-                        result.Message = CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_D")
+                        result.Message = Me.Resources.GetStringValue("Html_Response_D")
                         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
                         Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                     End If

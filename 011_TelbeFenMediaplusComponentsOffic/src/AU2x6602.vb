@@ -297,7 +297,7 @@ Friend Class AU2x6602 : Inherits AssignedUnitModel
             ' was made; an album makes the count 2 or more.
             If listPresentation.Count <= 1 Then
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 ' Both failure branches return Ready with score 0, so a wrong answer is a
                 ' normal outcome and not an error.
@@ -311,7 +311,7 @@ Friend Class AU2x6602 : Inherits AssignedUnitModel
                     ' match only succeeds if that resource is stored in lower case. "And"
                     ' evaluates both sides, so the shape lookup runs even when the name
                     ' differs.
-                    If p.Name.ToLower() = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Presentation_Name_Album").ToLower() And p.Slides.Item(1).Shapes.Item(2).TextFrame2.TextRange.Text.ToLower().StartsWith(CType(Me.Resources(), Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Shape2_Text")) Then
+                    If p.Name.ToLower() = Resources.GetStringValue("Var_Presentation_Name_Album").ToLower() And p.Slides.Item(1).Shapes.Item(2).TextFrame2.TextRange.Text.ToLower().StartsWith(CType(Me.Resources(), Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_Shape2_Text")) Then
                         topFile = True
                         ' The first matching presentation is enough to pass.
                         Exit For
@@ -330,7 +330,7 @@ Friend Class AU2x6602 : Inherits AssignedUnitModel
 
             If Not topFile Then
                 result.Score = 0
-                result.Message = CType(Resources, Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 Return New AU.ReadyState(AU.ReadyState.EnuReadyState.Ok)
             Else

@@ -176,7 +176,7 @@ Friend Class AU2x6603
             workingFiles = New Base.Component.FolderInfos
             workingFiles.SourceFolder = Paths.SourceFilePath
             workingFiles.DestinationFolder = Paths(Resources)
-            file = New Base.Component.FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            file = New Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
             workingFiles.FileInfosList.Add(file)
             Base.Component.FileSystem.FileCopy(workingFiles, False)
@@ -185,7 +185,7 @@ Friend Class AU2x6603
             My.Component.ApplicationManager.Application.Activate()
 
             'ouvrir le fichier PowerPoint App_Files_Fichier
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
 
             If (presentation IsNot Nothing) Then
                 'agrandir PowerPoint à l'écran
@@ -330,17 +330,17 @@ Friend Class AU2x6603
 
         Try
             'ActivationCD
-            If Not MyDialogBox.IsWindowOpened("NUIDialog", CType(Resources, V1.ResourceManager).GetStringValue("Var_Caption_CDROM")) Then
+            If Not MyDialogBox.IsWindowOpened("NUIDialog", Resources.GetStringValue("Var_Caption_CDROM")) Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'Options du CD-ROM
-            If Not MyDialogBox.IsWindowOpened("NUIDialog", CType(Resources, V1.ResourceManager).GetStringValue("Var_Caption_Options_CDROM")) Then
+            If Not MyDialogBox.IsWindowOpened("NUIDialog", Resources.GetStringValue("Var_Caption_Options_CDROM")) Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Resources.GetStringValue("Html_Response_B")
                 Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -485,8 +485,8 @@ Friend Class AU2x6603
 
                 message = New MessageBoxContent
                 With message
-                    .Message = CType(Resources, V1.ResourceManager).GetStringValue("General_Message_AM")
-                    .Title = CType(Resources, V1.ResourceManager).GetStringValue("MessageBox_Title_Warning")
+                    .Message = Resources.GetStringValue("General_Message_AM")
+                    .Title = Resources.GetStringValue("MessageBox_Title_Warning")
                     .Buttons = Windows.Forms.MessageBoxButtons.OK
                     .Icon = Windows.Forms.MessageBoxIcon.Warning
                 End With

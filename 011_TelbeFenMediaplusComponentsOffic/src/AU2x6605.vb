@@ -123,7 +123,7 @@ Friend Class AU2x6605
             loFolderInfos.SourceFolder = Paths.SourceFilePath
             loFolderInfos.DestinationFolder = Paths.WorkingFolder(Resources)
 
-            loFileInfos = New FileInfos(CType(Resources, V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            loFileInfos = New FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
 
             loFolderInfos.FileInfosList.Add(loFileInfos)
 
@@ -133,7 +133,7 @@ Friend Class AU2x6605
             My.Component.ApplicationManager.Application.Activate()
             ' Opens the copy in the working folder, not the source, with ReadOnly and Untitled
             ' false and with a window, so the learner edits the working file.
-            presentation2013 = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
+            presentation2013 = My.Component.ApplicationManager.Application.Presentations.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
 
             If presentation2013 IsNot Nothing Then
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.PowerPoint.PpWindowState.ppWindowMaximized
@@ -255,13 +255,13 @@ Friend Class AU2x6605
 
         Try
             'test succes?
-            psFileName = IO.Path.GetFullPath(IO.Path.Combine(Paths.WorkingFolder(Resources), CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2")))
-            psTagTestValue = CType(Resources, V1.ResourceManager).GetStringValue("File_DestinationName_2")
+            psFileName = IO.Path.GetFullPath(IO.Path.Combine(Paths.WorkingFolder(Resources), Resources.GetStringValue("File_DestinationName_2")))
+            psTagTestValue = Resources.GetStringValue("File_DestinationName_2")
             ' A missing copy is a wrong answer, not a failure: score 0 with feedback A, and
             ' the phase still reports Ok.
             If Not File.Exists(psFileName) Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End If
@@ -282,7 +282,7 @@ Friend Class AU2x6605
                     pobjPres = My.Component.ApplicationManager.Application.ActivePresentation
                 Catch ex As Exception
                     result.Score = 0
-                    result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                    result.Message = Resources.GetStringValue("Html_Response_A")
                     Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                     Return New ReadyState(ReadyState.EnuReadyState.Ok)
                 End Try
@@ -316,9 +316,9 @@ Friend Class AU2x6605
                 pobjPres.Close()
             End If
             ' Vérifie la présence de tags et que la légende de la fenêtre indique le format 2003. Puis écriture d'une erreur si ces conditions ne sont pas réunies
-            If piNbrTags = 0 Or ((Not psActivePresentation.Contains(CType(Resources, V1.ResourceManager).GetStringValue("Var_Presentation2003_1"))) And (Not psActivePresentation.Contains(CType(Resources, V1.ResourceManager).GetStringValue("Var_Presentation2003_2")))) Then
+            If piNbrTags = 0 Or ((Not psActivePresentation.Contains(Resources.GetStringValue("Var_Presentation2003_1"))) And (Not psActivePresentation.Contains(Resources.GetStringValue("Var_Presentation2003_2")))) Then
                 result.Score = 0
-                result.Message = CType(Resources, V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 Return New ReadyState(ReadyState.EnuReadyState.Ok)
 
@@ -429,8 +429,8 @@ Friend Class AU2x6605
             ' one or more passes.
             If My.Component.ApplicationManager.Application.Presentations.Count = 0 Then
                 With msgboxContent
-                    .Message = CType(Resources, V1.ResourceManager).GetStringValue("General_Message_C")
-                    .Title = CType(Resources, V1.ResourceManager).GetStringValue("MessageBox_Title_Warning")
+                    .Message = Resources.GetStringValue("General_Message_C")
+                    .Title = Resources.GetStringValue("MessageBox_Title_Warning")
                     .Buttons = MessageBoxButtons.OK
                     .Icon = MessageBoxIcon.Exclamation
                 End With

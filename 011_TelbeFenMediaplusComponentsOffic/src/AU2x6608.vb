@@ -156,11 +156,11 @@ Friend Class AU2x6608
             folderinfos.DestinationFolder = Me.Paths.WorkingFolder(Me.Resources)
             ' File 1 is the presentation that is opened below and later looked up by this same
             ' destination name in PreTest and Test.
-            fileinfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_1"), CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            fileinfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_1"), Me.Resources.GetStringValue("File_DestinationName_1"))
 
             folderinfos.FileInfosList.Add(fileinfos)
             ' File 2 is copied next to file 1 but is never opened by this class.
-            fileinfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_SourceName_2"), CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_2"))
+            fileinfos = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Me.Resources.GetStringValue("File_SourceName_2"), Me.Resources.GetStringValue("File_DestinationName_2"))
 
             folderinfos.FileInfosList.Add(fileinfos)
             TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(folderinfos, False)
@@ -169,7 +169,7 @@ Friend Class AU2x6608
             My.Component.ApplicationManager.Application.Activate()
             ' The second argument is ReadOnly set to msoFalse, so the file opens writable.
             ' InitComplete depends on this, because its FileSave has to write the tags back.
-            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Me.Paths.WorkingFile(Me.Resources, CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse)
+            presentation = My.Component.ApplicationManager.Application.Presentations.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")), MsoTriState.msoFalse)
             ' ActiveWindow is assumed to belong to the presentation just opened, so the window
             ' state is set only when Open returned one.
             If presentation IsNot Nothing Then
@@ -269,7 +269,7 @@ Friend Class AU2x6608
             My.Component.ApplicationManager.Activate(False)
 
             'Get the opened presentation
-            pREady = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+            pREady = My.Component.PreTest.GetPresentation(Me.Resources, Me.Paths, presentation, Me.Resources.GetStringValue("File_DestinationName_1"))
             If pREady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return pREady
@@ -299,7 +299,7 @@ Friend Class AU2x6608
                 Return pREady
             End If
 
-            pREady = My.Component.PreTest.TagShapeOk(Me.Resources, presentation, 4, CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagName_Slide4"), Me.returnPicture, False)
+            pREady = My.Component.PreTest.TagShapeOk(Me.Resources, presentation, 4, Me.Resources.GetStringValue("Var_TagName_Slide4"), Me.returnPicture, False)
             If pREady.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return pREady
@@ -348,7 +348,7 @@ Friend Class AU2x6608
         ' The presentation is looked up again by its file name. This line is outside the Try, so
         ' if no open presentation has that name, the exception reaches the caller unwrapped and
         ' without the Test error number.
-        presentation = My.Component.ApplicationManager.Application.Presentations(CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("File_DestinationName_1"))
+        presentation = My.Component.ApplicationManager.Application.Presentations(Me.Resources.GetStringValue("File_DestinationName_1"))
 
         ' Both score-0 branches return from inside the Try. The Finally still clears ShapeState on
         ' those paths.
@@ -356,7 +356,7 @@ Friend Class AU2x6608
 
             'Is the wanted slide is selected ?
             '==================================
-            ShapeState = Tag.CheckPresentationShape(presentation, 2, CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Var_TagName_Slide2"), False)
+            ShapeState = Tag.CheckPresentationShape(presentation, 2, Me.Resources.GetStringValue("Var_TagName_Slide2"), False)
 
             ' The two clauses together reduce to "the first shape on slide 4 is not a watermark
             ' picture", so LessShape has no effect on this branch. And, not AndAlso, is used, so
@@ -364,12 +364,12 @@ Friend Class AU2x6608
             ' has no picture format, the exception is wrapped with the Test error number.
             If (ShapeState.LessShape And Not (presentation.Slides(4).Shapes(1).PictureFormat.ColorType = MsoPictureColorType.msoPictureWatermark)) OrElse (Not ShapeState.LessShape And Not (presentation.Slides(4).Shapes(1).PictureFormat.ColorType = MsoPictureColorType.msoPictureWatermark)) Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_A")
+                result.Message = Me.Resources.GetStringValue("Html_Response_A")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_A")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf ShapeState.LessShape And presentation.Slides(4).Shapes(1).PictureFormat.ColorType = MsoPictureColorType.msoPictureWatermark Then
                 result.Score = 0
-                result.Message = CType(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager).GetStringValue("Html_Response_B")
+                result.Message = Me.Resources.GetStringValue("Html_Response_B")
                 Tracehelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_B")
                 Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             Else

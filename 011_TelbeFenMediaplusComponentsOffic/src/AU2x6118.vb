@@ -343,7 +343,7 @@ Friend Class AU2x6118
             My.Component.TestComplete.RestoreParamPresentation(userParameters)
             ' Fermer de tous les fichiers
             My.Component.TestComplete.CloseWorkingFile(Me.Resources, 1)
-            oResult = My.Component.TestComplete.CloseOtherFiles(Me.Resources) ' Life MANTIS 75491
+            oResult = My.Component.TestComplete.CloseOtherFiles(Me.Resources)
             If oResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return oResult

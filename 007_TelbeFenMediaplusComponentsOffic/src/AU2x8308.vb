@@ -167,7 +167,7 @@ Class AU2x8308
     Public Overrides Function PreTest() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
 
         Dim _ReadyState As ReadyState
-        Dim enumThumbnailView As MsoAutoShapeType = 0
+        Dim shapeType As MsoAutoShapeType = 0
 
         Tools.Tracehelp.DebutTrace(Me.GetType.ToString, "PreTest")
         Try
@@ -209,8 +209,8 @@ Class AU2x8308
             returnShape = Me.shapeTag.CheckPresentationShape(My.Component.ApplicationManager.Application.ActivePresentation, 1, CType(Me.Resources, ResourceManager).GetStringValue("Var_TagSquare"), True)
             ' The square is expected to be a plain rectangle autoshape; IsFormDeleted receives
             ' this type with the tagged shape state.
-            enumThumbnailView = MsoAutoShapeType.msoShapeRectangle
-            _ReadyState = My.Component.PreTest.IsFormDeleted(Me.Resources, Me.presentation, 1, Me.returnShape, enumThumbnailView)
+            shapeType = MsoAutoShapeType.msoShapeRectangle
+            _ReadyState = My.Component.PreTest.IsFormDeleted(Me.Resources, Me.presentation, 1, Me.returnShape, shapeType)
             If _ReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return _ReadyState
@@ -245,7 +245,7 @@ Class AU2x8308
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw taskEx
         Finally
-            enumThumbnailView = 0
+            shapeType = 0
         End Try
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "PreTest")

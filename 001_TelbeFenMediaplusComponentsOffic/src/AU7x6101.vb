@@ -133,12 +133,12 @@ Friend Class AU7x6101
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As System.Exception
-            Dim laex As New WindowsApplicationException("Une erreur est survenue durant la phase de " &
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de " &
                                                         "pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            laex.ErrorNumber = enuExceptionNumber.AU7x6101_PreInit_Error
-            Trace.TraceError("Error : " & laex.ToString())
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6101_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw laex
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -181,13 +181,13 @@ Friend Class AU7x6101
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As System.Exception
-            Dim laex As New WindowsApplicationException("Une erreur est survenue durant la phase " &
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase " &
                                                         "d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            laex.ErrorNumber = enuExceptionNumber.AU7x6101_Init_Error
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6101_Init_Error
 
-            Trace.TraceError("Error : " & laex.ToString())
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw laex
+            Throw newEx
         Finally
             sourceToSynchronize = Nothing
             sourceFile = Nothing
@@ -223,13 +223,13 @@ Friend Class AU7x6101
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As System.Exception
-            Dim laex As New WindowsApplicationException("Une erreur est survenue durant la phase " &
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase " &
                                                         "d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            laex.ErrorNumber = enuExceptionNumber.AU7x6101_InitComplete_Error
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6101_InitComplete_Error
 
-            Trace.TraceError("Error : " & laex.ToString())
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw laex
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete()
@@ -267,12 +267,12 @@ Friend Class AU7x6101
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As System.Exception
-            Dim laex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de " &
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de " &
                                                         "la classe : " & Me.GetType.ToString, ex)
-            laex.ErrorNumber = enuExceptionNumber.AU7x6101_PreTest_Error
-            Trace.TraceError("Error : " & laex.ToString())
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6101_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw laex
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
@@ -308,12 +308,12 @@ Friend Class AU7x6101
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As System.Exception
-            Dim laex As New WindowsApplicationException("Une erreur est survenue durant la phase du " &
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du " &
                                                         "test de la classe : " & Me.GetType.ToString, ex)
-            laex.ErrorNumber = enuExceptionNumber.AU7x6101_Test_Error
-            Trace.TraceError("Error : " & laex.ToString())
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6101_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw laex
+            Throw newEx
         End Try
 
 
@@ -357,12 +357,12 @@ Friend Class AU7x6101
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As System.Exception
-            Dim laex As New WindowsApplicationException("Une erreur est survenue durant la phase du " &
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du " &
                                                         "testcomplete de la classe : " & Me.GetType.ToString, ex)
-            laex.ErrorNumber = enuExceptionNumber.AU7x6101_TestComplete_Error
-            Trace.TraceError("Error : " & laex.ToString())
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6101_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw laex
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -135,11 +135,11 @@ Friend Class AU7x6111
 
         Catch ex As Exception
 
-            Dim x As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            x.ErrorNumber = enuExceptionNumber.AU7x6111_PreInit_Error
-            Trace.TraceError("Error : " & x.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6111_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw x
+            Throw newEx
 
         End Try
 
@@ -197,11 +197,11 @@ Friend Class AU7x6111
 
         Catch ex As Exception
 
-            Dim x As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            x.ErrorNumber = enuExceptionNumber.AU7x6111_Init_Error
-            Trace.TraceError("Error : " & x.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6111_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw x
+            Throw newEx
 
         Finally
 
@@ -248,11 +248,11 @@ Friend Class AU7x6111
 
         Catch ex As Exception
 
-            Dim x As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            x.ErrorNumber = enuExceptionNumber.AU7x6111_InitComplete_Error
-            Trace.TraceError("Error : " & x.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6111_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw x
+            Throw newEx
 
         End Try
 
@@ -339,11 +339,11 @@ Friend Class AU7x6111
 
         Catch ex As Exception
 
-            Dim x As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            x.ErrorNumber = enuExceptionNumber.AU7x6111_PreTest_Error
-            Trace.TraceError("Error : " & x.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6111_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw x
+            Throw newEx
 
         End Try
 
@@ -407,11 +407,11 @@ Friend Class AU7x6111
 
         Catch ex As Exception
 
-            Dim x As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            x.ErrorNumber = enuExceptionNumber.AU7x6111_Test_Error
-            Trace.TraceError("Error : " & x.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6111_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw x
+            Throw newEx
 
         End Try
 
@@ -457,11 +457,11 @@ Friend Class AU7x6111
 
         Catch ex As Exception
 
-            Dim x As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            x.ErrorNumber = enuExceptionNumber.AU7x6111_TestComplete_Error
-            Trace.TraceError("Error : " & x.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6111_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw x
+            Throw newEx
 
         End Try
 
@@ -543,11 +543,11 @@ Friend Class AU7x6111
 
         Catch ex As Exception
 
-            Dim x As New WindowsApplicationException("Une erreur est survenue durant la phase du isCorrectMailsSelected de la classe : " & Me.GetType.ToString, ex)
-            x.ErrorNumber = enuExceptionNumber.AU7x6111_isCorrectMailsSelected_Error
-            Trace.TraceError("Error : " & x.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du isCorrectMailsSelected de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6111_isCorrectMailsSelected_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "isCorrectMailsSelected")
-            Throw x
+            Throw newEx
 
         Finally
 

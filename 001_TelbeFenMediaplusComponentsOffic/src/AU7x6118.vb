@@ -134,7 +134,7 @@ Friend Class AU7x6118
 
            
 
-        Catch win As Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
 
             ' A WindowsApplicationException is rethrown unchanged so that its own ErrorNumber is
             ' kept. Any other exception is wrapped with this method's number.
@@ -143,12 +143,12 @@ Friend Class AU7x6118
 
         Catch ex As Exception
 
-            Dim win2 As WindowsApplicationException
-            win2 = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            win2.ErrorNumber = enuExceptionNumber.AU7x6118_PreInit_Error
-            Trace.TraceError("Error : " & win2.ToString)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6118_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw win2
+            Throw newEx
 
         End Try
 
@@ -224,17 +224,17 @@ Friend Class AU7x6118
             My.Component.Init.FinalTasks()
 
 
-        Catch win As Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
 
         Catch ex As Exception
-            Dim win2 As WindowsApplicationException
-            win2 = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            win2.ErrorNumber = enuExceptionNumber.AU7x6118_Init_Error
-            Trace.TraceError("Error : " & win2.ToString)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6118_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw win2
+            Throw newEx
 
         Finally
             'libération mémoire des objets
@@ -283,18 +283,18 @@ Friend Class AU7x6118
             End If
 
 
-        Catch win As Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
 
         Catch ex As Exception
 
-            Dim win2 As WindowsApplicationException
-            win2 = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            win2.ErrorNumber = enuExceptionNumber.AU7x6118_InitComplete_Error
-            Trace.TraceError("Error : " & win2.ToString)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6118_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw win2
+            Throw newEx
         Finally
             'Libération mémoire
             oControl = Nothing
@@ -401,18 +401,18 @@ Friend Class AU7x6118
             End If
 
 
-        Catch win As Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
 
         Catch ex As Exception
 
-            Dim win2 As WindowsApplicationException
-            win2 = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString, ex)
-            win2.ErrorNumber = enuExceptionNumber.AU7x6118_PreTest_Error
-            Trace.TraceError("Error : " & win2.ToString)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6118_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw win2
+            Throw newEx
 
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -472,17 +472,17 @@ Friend Class AU7x6118
             result.Score = 100
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
 
-        Catch win As Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
 
         Catch ex As Exception
-            Dim win2 As WindowsApplicationException
-            win2 = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, ex)
-            win2.ErrorNumber = enuExceptionNumber.AU7x6118_Test_Error
-            Trace.TraceError("Error : " & win2.ToString)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6118_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw win2
+            Throw newEx
 
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
@@ -548,18 +548,18 @@ Friend Class AU7x6118
 
             My.Component.TestComplete.FinalTasks(Me.Paths)
 
-        Catch win As Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 
         Catch ex As Exception
 
-            Dim win2 As WindowsApplicationException
-            win2 = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString, ex)
-            win2.ErrorNumber = enuExceptionNumber.AU7x6118_TestComplete_Error
-            Trace.TraceError("Error : " & win2.ToString)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6118_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw win2
+            Throw newEx
 
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -599,18 +599,18 @@ Friend Class AU7x6118
             Return False
 
 
-        Catch win As Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "otherChangesCategory")
             Throw
 
         Catch ex As Exception
 
-            Dim win2 As WindowsApplicationException
-            win2 = New WindowsApplicationException("Une erreur est survenue durant la phase du otherChangesCategory de la classe : " + Me.GetType.ToString, ex)
-            win2.ErrorNumber = enuExceptionNumber.AU7x6118_OtherChangesCategory_Error
-            Trace.TraceError("Error : " & win2.ToString)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du otherChangesCategory de la classe : " + Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6118_OtherChangesCategory_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "otherChangesCategory")
-            Throw win2
+            Throw newEx
 
         End Try
 
@@ -637,18 +637,18 @@ Friend Class AU7x6118
             Return False
 
 
-        Catch win As Common.Exceptions.WindowsApplicationException
+        Catch ex As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "hasCategory")
             Throw
 
         Catch ex As Exception
 
-            Dim win2 As WindowsApplicationException
-            win2 = New WindowsApplicationException("Une erreur est survenue durant la phase du hasCategory de la classe : " + Me.GetType.ToString, ex)
-            win2.ErrorNumber = enuExceptionNumber.AU7x6118_hasCategory_Error
-            Trace.TraceError("Error : " & win2.ToString)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du hasCategory de la classe : " + Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6118_hasCategory_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "hasCategory")
-            Throw win2
+            Throw newEx
 
         End Try
 

@@ -102,17 +102,17 @@ Friend Class AU7x6203
 				Return ret
 			End If
 
-		Catch ee As WindowsApplicationException
+		Catch ex As WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 			Throw
 		Catch ex As System.Exception
 
-			Dim ee As WindowsApplicationException
-			ee = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
-			ee.ErrorNumber = enuExceptionNumber.AU7x6203_PreInit_Error
-			Trace.TraceError("Error : " & ee.ToString())
+			Dim newEx As WindowsApplicationException
+			newEx = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
+			newEx.ErrorNumber = enuExceptionNumber.AU7x6203_PreInit_Error
+			Trace.TraceError("Error : " & newEx.ToString())
 			TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
-			Throw ee
+			Throw newEx
 		End Try
 		TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 		Return MyBase.PreInit()
@@ -138,17 +138,17 @@ Friend Class AU7x6203
 			common.displayFolder(My.Component.ApplicationManager.Application.ActiveExplorer().CurrentFolder)
 			My.Component.Init.FinalTasks()
 
-		Catch ee As WindowsApplicationException
+		Catch ex As WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
 			Throw
 		Catch ex As System.Exception
 
-			Dim ee As WindowsApplicationException
-			ee = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-			ee.ErrorNumber = enuExceptionNumber.AU7x6203_Init_Error
-			Trace.TraceError("Error : " & ee.ToString())
+			Dim newEx As WindowsApplicationException
+			newEx = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+			newEx.ErrorNumber = enuExceptionNumber.AU7x6203_Init_Error
+			Trace.TraceError("Error : " & newEx.ToString())
 			TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
-			Throw ee
+			Throw newEx
 		Finally
 			folders = Nothing
 			files = Nothing
@@ -194,17 +194,17 @@ Friend Class AU7x6203
 				TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 				Return ret
 			End If
-		Catch ee As WindowsApplicationException
+		Catch ex As WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 			Throw
 		Catch ex As System.Exception
 
-			Dim ee As WindowsApplicationException
-			ee = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-			ee.ErrorNumber = enuExceptionNumber.AU7x6203_InitComplete_Error
-			Trace.TraceError("Error : " & ee.ToString())
+			Dim newEx As WindowsApplicationException
+			newEx = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+			newEx.ErrorNumber = enuExceptionNumber.AU7x6203_InitComplete_Error
+			Trace.TraceError("Error : " & newEx.ToString())
 			TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
-			Throw ee
+			Throw newEx
 		End Try
 		TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 		Return MyBase.InitComplete()
@@ -237,17 +237,17 @@ Friend Class AU7x6203
 				Return ret
 			End If
 
-		Catch ee As WindowsApplicationException
+		Catch ex As WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 			Throw
 		Catch ex As System.Exception
 
-			Dim ee As WindowsApplicationException
-			ee = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
-			ee.ErrorNumber = enuExceptionNumber.AU7x6203_PreTest_Error
-			Trace.TraceError("Error : " & ee.ToString())
+			Dim newEx As WindowsApplicationException
+			newEx = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
+			newEx.ErrorNumber = enuExceptionNumber.AU7x6203_PreTest_Error
+			Trace.TraceError("Error : " & newEx.ToString())
 			TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
-			Throw ee
+			Throw newEx
 		End Try
 		TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 		Return MyBase.PreTest()
@@ -286,17 +286,17 @@ Friend Class AU7x6203
 			result.Score = 100
 			result.Message = My.Component.Resources.AuResources.HtmlWellDone
 
-		Catch ee As WindowsApplicationException
+		Catch ex As WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
 			Throw
 		Catch ex As System.Exception
 
-			Dim ee As WindowsApplicationException
-			ee = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
-			ee.ErrorNumber = enuExceptionNumber.AU7x6203_Test_Error
-			Trace.TraceError("Error : " & ee.ToString())
+			Dim newEx As WindowsApplicationException
+			newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
+			newEx.ErrorNumber = enuExceptionNumber.AU7x6203_Test_Error
+			Trace.TraceError("Error : " & newEx.ToString())
 			TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-			Throw ee
+			Throw newEx
 		End Try
 		TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
 		Return New Client.Plugin.Base.AssignedUnit.ReadyState(ReadyState.EnuReadyState.Ok)
@@ -342,17 +342,17 @@ Friend Class AU7x6203
 			My.Component.TestComplete.RestoreRegistryValues(userParameters)
 			My.Component.TestComplete.FinalTasks(Paths)
 
-		Catch ee As WindowsApplicationException
+		Catch ex As WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 			Throw
 		Catch ex As System.Exception
 
-			Dim ee As WindowsApplicationException
-			ee = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
-			ee.ErrorNumber = enuExceptionNumber.AU7x6203_TestComplete_Error
-			Trace.TraceError("Error : " & ee.ToString())
+			Dim newEx As WindowsApplicationException
+			newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
+			newEx.ErrorNumber = enuExceptionNumber.AU7x6203_TestComplete_Error
+			Trace.TraceError("Error : " & newEx.ToString())
 			TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-			Throw ee
+			Throw newEx
 		End Try
 		TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 		Return MyBase.TestComplete()
@@ -380,17 +380,17 @@ Friend Class AU7x6203
 					returnList.Add(singleFolder)
 				End If
 			Next
-		Catch ee As WindowsApplicationException
+		Catch ex As WindowsApplicationException
 			TraceHelp.FinTrace(Me.GetType().ToString(), "getListOfNewFolder")
 			Throw
 		Catch ex As System.Exception
 
-			Dim ee As WindowsApplicationException
-			ee = New WindowsApplicationException("Une erreur est survenue durant la phase du getListOfNewFolder de la classe : " & Me.GetType().ToString(), ex)
-			ee.ErrorNumber = enuExceptionNumber.AU7x6203_getListOfNewFolder_Error
-			Trace.TraceError("Error : " & ee.ToString())
+			Dim newEx As WindowsApplicationException
+			newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du getListOfNewFolder de la classe : " & Me.GetType().ToString(), ex)
+			newEx.ErrorNumber = enuExceptionNumber.AU7x6203_getListOfNewFolder_Error
+			Trace.TraceError("Error : " & newEx.ToString())
 			TraceHelp.FinTrace(Me.GetType().ToString(), "getListOfNewFolder")
-			Throw ee
+			Throw newEx
 		Finally
 			parentFolder = Nothing
 			singleFolder = Nothing

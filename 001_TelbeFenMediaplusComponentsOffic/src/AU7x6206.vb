@@ -96,18 +96,18 @@ Friend Class AU7x6206
                 Return readyState
             End If
 
-        Catch gx As WindowsApplicationException
+        Catch ex As WindowsApplicationException
             ' A WindowsApplicationException is rethrown unchanged so that its error number is
             ' kept, while any other exception is wrapped with this phase's number. The other
             ' phases follow the same pattern.
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim BEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            BEx.ErrorNumber = enuExceptionNumber.AU7x6206_PreInit_Error
-            Trace.TraceError("Error : " & BEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6206_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw BEx
+            Throw newEx
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         ' Reached only when every step succeeded; the base class then gives the final state.
@@ -198,11 +198,11 @@ Friend Class AU7x6206
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim bEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            bEx.ErrorNumber = enuExceptionNumber.AU7x6206_Init_Error
-            Trace.TraceError("Error : " & bEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6206_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw bEx
+            Throw newEx
         Finally
             folderInfosVariable = Nothing
             pFileInfos = Nothing
@@ -278,11 +278,11 @@ Friend Class AU7x6206
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim bEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            bEx.ErrorNumber = enuExceptionNumber.AU7x6206_InitComplete_Error
-            Trace.TraceError("Error : " & bEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6206_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw bEx
+            Throw newEx
         Finally
             commandBarButton = Nothing
         End Try
@@ -345,11 +345,11 @@ Friend Class AU7x6206
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim bEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            bEx.ErrorNumber = enuExceptionNumber.AU7x6206_PreTest_Error
-            Trace.TraceError("Error : " & bEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6206_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw bEx
+            Throw newEx
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
@@ -399,11 +399,11 @@ Friend Class AU7x6206
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim bEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            bEx.ErrorNumber = enuExceptionNumber.AU7x6206_Test_Error
-            Trace.TraceError("Error : " & bEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6206_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw bEx
+            Throw newEx
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
@@ -475,11 +475,11 @@ Friend Class AU7x6206
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim bEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            bEx.ErrorNumber = enuExceptionNumber.AU7x6206_TestComplete_Error
-            Trace.TraceError("Error : " & bEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6206_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw bEx
+            Throw newEx
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

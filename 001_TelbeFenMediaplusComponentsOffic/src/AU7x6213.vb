@@ -82,11 +82,11 @@ Friend Class AU7x6213
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As System.Exception
-            Dim _ex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            _ex.ErrorNumber = enuExceptionNumber.AU7x6213_PreInit_Error
-            Trace.TraceError("Error : " + _ex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6213_PreInit_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw _ex
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit
@@ -132,11 +132,11 @@ Friend Class AU7x6213
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As System.Exception
-            Dim _ex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            _ex.ErrorNumber = enuExceptionNumber.AU7x6213_Init_Error
-            Trace.TraceError("Error : " + _ex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6213_Init_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw _ex
+            Throw newEx
         Finally
             folderInfo = Nothing
             fichierList = Nothing
@@ -175,11 +175,11 @@ Friend Class AU7x6213
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As System.Exception
-            Dim _ex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            _ex.ErrorNumber = enuExceptionNumber.AU7x6213_InitComplete_Error
-            Trace.TraceError("Error : " + _ex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6213_InitComplete_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw _ex
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -236,11 +236,11 @@ Friend Class AU7x6213
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As System.Exception
-            Dim _ex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            _ex.ErrorNumber = enuExceptionNumber.AU7x6213_PreTest_Error
-            Trace.TraceError("Error : " + _ex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6213_PreTest_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw _ex
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -274,11 +274,11 @@ Friend Class AU7x6213
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As System.Exception
-            Dim _ex As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            _ex.ErrorNumber = enuExceptionNumber.AU7x6213_Test_Error
-            Trace.TraceError("Error : " + _ex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6213_Test_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw _ex
+            Throw newEx
         Finally
             jalralorItem = Nothing
         End Try
@@ -318,11 +318,11 @@ Friend Class AU7x6213
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As System.Exception
-            Dim _ex As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            _ex.ErrorNumber = enuExceptionNumber.AU7x6213_TestComplete_Error
-            Trace.TraceError("Error : " + _ex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x6213_TestComplete_Error
+            Trace.TraceError("Error : " + newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw _ex
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

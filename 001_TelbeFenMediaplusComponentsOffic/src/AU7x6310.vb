@@ -108,12 +108,12 @@ Friend Class AU7x6310
         Catch ex As Exception
             ' Any other exception is wrapped with the phase's error number and traced before
             ' being thrown.
-            Dim ue As TelbeFen.Common.Exceptions.WindowsApplicationException
-            ue = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            ue.ErrorNumber = enuExceptionNumber.AU7x5310_PreInit_Error
-            Diagnostics.Trace.TraceError("Error : " & ue.ToString)
+            Dim newEx As TelbeFen.Common.Exceptions.WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x5310_PreInit_Error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
-            Throw ue
+            Throw newEx
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
         ' This is reached only when every check returned Ok. The base result is then returned.
@@ -150,12 +150,12 @@ Friend Class AU7x6310
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
         Catch ex As Exception
-            Dim ue As TelbeFen.Common.Exceptions.WindowsApplicationException
-            ue = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            ue.ErrorNumber = enuExceptionNumber.AU7x5310_Init_Error
-            Diagnostics.Trace.TraceError("Error : " & ue.ToString)
+            Dim newEx As TelbeFen.Common.Exceptions.WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x5310_Init_Error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
-            Throw ue
+            Throw newEx
         Finally
             ' Both locals are cleared on every exit path, including exceptions.
             _requiredFolders = Nothing
@@ -227,12 +227,12 @@ Friend Class AU7x6310
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
             Throw
         Catch ex As Exception
-            Dim ue As TelbeFen.Common.Exceptions.WindowsApplicationException
-            ue = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            ue.ErrorNumber = enuExceptionNumber.AU7x5310_InitComplete_Error
-            Diagnostics.Trace.TraceError("Error : " & ue.ToString)
+            Dim newEx As TelbeFen.Common.Exceptions.WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x5310_InitComplete_Error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
-            Throw ue
+            Throw newEx
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
         Return MyBase.InitComplete()
@@ -280,12 +280,12 @@ Friend Class AU7x6310
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw
         Catch ex As Exception
-            Dim ue As TelbeFen.Common.Exceptions.WindowsApplicationException
-            ue = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            ue.ErrorNumber = enuExceptionNumber.AU7x5310_PreTest_Error
-            Diagnostics.Trace.TraceError("Error : " & ue.ToString)
+            Dim newEx As TelbeFen.Common.Exceptions.WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x5310_PreTest_Error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-            Throw ue
+            Throw newEx
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
         Return MyBase.PreTest()
@@ -342,12 +342,12 @@ Friend Class AU7x6310
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
             Throw
         Catch ex As Exception
-            Dim ue As TelbeFen.Common.Exceptions.WindowsApplicationException
-            ue = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            ue.ErrorNumber = enuExceptionNumber.AU7x5310_Test_Error
-            Diagnostics.Trace.TraceError("Error : " & ue.ToString)
+            Dim newEx As TelbeFen.Common.Exceptions.WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x5310_Test_Error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
-            Throw ue
+            Throw newEx
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
         Return New ReadyState(ReadyState.EnuReadyState.Ok)
@@ -382,12 +382,12 @@ Friend Class AU7x6310
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
         Catch ex As Exception
-            Dim ue As TelbeFen.Common.Exceptions.WindowsApplicationException
-            ue = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            ue.ErrorNumber = enuExceptionNumber.AU7x5310_TestComplete_Error
-            Diagnostics.Trace.TraceError("Error : " & ue.ToString)
+            Dim newEx As TelbeFen.Common.Exceptions.WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x5310_TestComplete_Error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-            Throw ue
+            Throw newEx
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return MyBase.TestComplete()

@@ -110,11 +110,11 @@ Friend Class AU7x8108
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
             Throw
         Catch ex As Exception
-            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            we.ErrorNumber = enuExceptionNumber.AU7x8108_PreInit_Error
-            Trace.TraceError("Error : " & we.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8108_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
-            Throw we
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
@@ -166,11 +166,11 @@ Friend Class AU7x8108
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
         Catch ex As Exception
-            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            we.ErrorNumber = enuExceptionNumber.AU7x8108_Init_Error
-            Trace.TraceError("Error : " & we.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8108_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
-            Throw we
+            Throw newEx
         Finally
             fi = Nothing
         End Try
@@ -265,11 +265,11 @@ Friend Class AU7x8108
             TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
             Throw
         Catch ex As Exception
-            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            we.ErrorNumber = enuExceptionNumber.AU7x8108_InitComplete_Error
-            Trace.TraceError("Error : " & we.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8108_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
-            Throw we
+            Throw newEx
         Finally
             mi = Nothing
         End Try
@@ -324,11 +324,11 @@ Friend Class AU7x8108
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw
         Catch ex As Exception
-            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            we.ErrorNumber = enuExceptionNumber.AU7x8108_PreTest_Error
-            Trace.TraceError("Error : " & we.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8108_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-            Throw we
+            Throw newEx
         Finally
             mi = Nothing
         End Try
@@ -389,11 +389,11 @@ Friend Class AU7x8108
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
             Throw
         Catch ex As Exception
-            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            we.ErrorNumber = enuExceptionNumber.AU7x8108_Test_Error
-            Trace.TraceError("Error : " & we.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8108_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
-            Throw we
+            Throw newEx
         Finally
             mi = Nothing
         End Try
@@ -461,11 +461,11 @@ Friend Class AU7x8108
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
         Catch ex As Exception
-            Dim we As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            we.ErrorNumber = enuExceptionNumber.AU7x8108_TestComplete_Error
-            Trace.TraceError("Error : " & we.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8108_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-            Throw we
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

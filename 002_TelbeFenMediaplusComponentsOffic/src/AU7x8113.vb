@@ -139,11 +139,11 @@ Friend Class AU7x8113
             Throw
 
         Catch ex As Exception
-            Dim wa As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            wa.ErrorNumber = enuExceptionNumber.AU7x8113_PreInit_Error
-            Trace.TraceError("Error : " & wa.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8113_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw wa
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -201,11 +201,11 @@ Friend Class AU7x8113
             Throw
 
         Catch ex As Exception
-            Dim wa As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            wa.ErrorNumber = enuExceptionNumber.AU7x8113_Init_Error
-            Trace.TraceError("Error : " & wa.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8113_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw wa
+            Throw newEx
 
         Finally
             fileInfo = Nothing
@@ -269,11 +269,11 @@ Friend Class AU7x8113
             Throw
 
         Catch ex As Exception
-            Dim wa As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            wa.ErrorNumber = enuExceptionNumber.AU7x8113_InitComplete_Error
-            Trace.TraceError("Error : " & wa.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8113_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw wa
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -329,11 +329,11 @@ Friend Class AU7x8113
             Throw
 
         Catch ex As Exception
-            Dim wa As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            wa.ErrorNumber = enuExceptionNumber.AU7x8113_PreTest_Error
-            Trace.TraceError("Error : " & wa.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8113_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw wa
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -421,11 +421,11 @@ Friend Class AU7x8113
             Throw
 
         Catch ex As Exception
-            Dim wa As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            wa.ErrorNumber = enuExceptionNumber.AU7x8113_Test_Error
-            Trace.TraceError("Error : " & wa.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8113_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw wa
+            Throw newEx
 
         End Try
 
@@ -496,11 +496,11 @@ Friend Class AU7x8113
             Throw
 
         Catch ex As Exception
-            Dim wa As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            wa.ErrorNumber = enuExceptionNumber.AU7x8113_TestComplete_Error
-            Trace.TraceError("Error : " & wa.ToString)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8113_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw wa
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 

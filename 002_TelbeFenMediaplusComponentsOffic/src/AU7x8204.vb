@@ -162,11 +162,11 @@ Friend Class AU7x8204
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
             Throw
         Catch ex As Exception
-            Dim walEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            walEx.ErrorNumber = enuExceptionNumber.AU7x8204_PreInit_Error
-            Trace.TraceError("Error : " & walEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8204_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
-            Throw walEx
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
 
@@ -218,11 +218,11 @@ Friend Class AU7x8204
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
         Catch ex As Exception
-            Dim walEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            walEx.ErrorNumber = enuExceptionNumber.AU7x8204_Init_Error
-            Trace.TraceError("Error : " & walEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8204_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
-            Throw walEx
+            Throw newEx
         Finally
             data = Nothing
         End Try
@@ -277,11 +277,11 @@ Friend Class AU7x8204
             TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
             Throw
         Catch ex As Exception
-            Dim walEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            walEx.ErrorNumber = enuExceptionNumber.AU7x8204_InitComplete_Error
-            Trace.TraceError("Error : " & walEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8204_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
-            Throw walEx
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
@@ -340,11 +340,11 @@ Friend Class AU7x8204
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw
         Catch ex As Exception
-            Dim walEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            walEx.ErrorNumber = enuExceptionNumber.AU7x8204_PreTest_Error
-            Trace.TraceError("Error : " & walEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8204_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-            Throw walEx
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -394,11 +394,11 @@ Friend Class AU7x8204
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
             Throw
         Catch ex As Exception
-            Dim walEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            walEx.ErrorNumber = enuExceptionNumber.AU7x8204_Test_Error
-            Trace.TraceError("Error : " & walEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8204_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
-            Throw walEx
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
@@ -454,11 +454,11 @@ Friend Class AU7x8204
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
         Catch ex As Exception
-            Dim walEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            walEx.ErrorNumber = enuExceptionNumber.AU7x8204_TestComplete_Error
-            Trace.TraceError("Error : " & walEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8204_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-            Throw walEx
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
@@ -494,11 +494,11 @@ Friend Class AU7x8204
             TraceHelp.FinTrace(Me.GetType.ToString(), "getListOfNewFolder")
             Throw
         Catch ex As Exception
-            Dim walEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du getListOfNewFolder de la classe : " & Me.GetType.ToString, ex)
-            walEx.ErrorNumber = enuExceptionNumber.AU7x8204_getListOfNewFolder_Error
-            Trace.TraceError("Error : " & walEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du getListOfNewFolder de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8204_getListOfNewFolder_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "getListOfNewFolder")
-            Throw walEx
+            Throw newEx
         Finally
             searchFolders = Nothing
         End Try

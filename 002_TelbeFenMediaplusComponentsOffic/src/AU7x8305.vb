@@ -111,11 +111,11 @@ Class AU7x8305
         Catch ex As Exception
             ' Errors other than WindowsApplicationException are wrapped so the caller gets one
             ' exception type with a phase-specific ErrorNumber.
-            Dim hebsEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString(), ex)
-            hebsEx.ErrorNumber = enuExceptionNumber.AU7x8305_PreInit_Error
-            Trace.TraceError("Error : " & hebsEx.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8305_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
-            Throw hebsEx
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
 
@@ -151,11 +151,11 @@ Class AU7x8305
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
         Catch ex As Exception
-            Dim hebsEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString(), ex)
-            hebsEx.ErrorNumber = enuExceptionNumber.AU7x8305_Init_Error
-            Trace.TraceError("Error : " & hebsEx.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8305_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
-            Throw hebsEx
+            Throw newEx
         Finally
 
         End Try
@@ -213,11 +213,11 @@ Class AU7x8305
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw
         Catch ex As Exception
-            Dim hebsEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString(), ex)
-            hebsEx.ErrorNumber = enuExceptionNumber.AU7x8305_PreTest_Error
-            Trace.TraceError("Error : " & hebsEx.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8305_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-            Throw hebsEx
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
 
@@ -262,11 +262,11 @@ Class AU7x8305
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
             Throw
         Catch ex As Exception
-            Dim hebsEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString(), ex)
-            hebsEx.ErrorNumber = enuExceptionNumber.AU7x8305_Test_Error
-            Trace.TraceError("Error : " & hebsEx.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8305_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
-            Throw hebsEx
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
@@ -335,11 +335,11 @@ Class AU7x8305
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
         Catch ex As Exception
-            Dim hebsEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString(), ex)
-            hebsEx.ErrorNumber = enuExceptionNumber.AU7x8305_TestComplete_Error
-            Trace.TraceError("Error : " & hebsEx.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8305_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-            Throw hebsEx
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return (MyBase.TestComplete())
@@ -378,11 +378,11 @@ Class AU7x8305
             TraceHelp.FinTrace(Me.GetType.ToString(), "IsAppointmentSelected")
             Throw
         Catch ex As Exception
-            Dim hebsEx As New WindowsApplicationException("Une erreur est survenue dans la fonction IsAppointmentSelected de la classe : " + Me.GetType.ToString(), ex)
-            hebsEx.ErrorNumber = enuExceptionNumber.AU7x8305_IsAppointmentSelected_Error
-            Trace.TraceError("Error : " & hebsEx.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue dans la fonction IsAppointmentSelected de la classe : " + Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8305_IsAppointmentSelected_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "IsAppointmentSelected")
-            Throw hebsEx
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString(), "IsAppointmentSelected")
         ' This is reached when the calendar has a selection but none of it is a tagged

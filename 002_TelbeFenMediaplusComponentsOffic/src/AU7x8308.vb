@@ -88,11 +88,11 @@ Friend Class AU7x8308
         Catch ex As Exception
             ' Simplement propagé pour le moment afin de préserver 
             ' l'unicité du process
-            Dim leEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            leEx.ErrorNumber = enuExceptionNumber.AU7x8308_PreInit_Error
-            Trace.TraceError("Error : " & leEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8308_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw leEx
+            Throw newEx
         End Try
         ' The base PreInit runs only after every check has passed. A failing check returns its
         ' own ReadyState instead.
@@ -151,11 +151,11 @@ Friend Class AU7x8308
         Catch ex As Exception
             ' Simplement propagé pour le moment afin de préserver 
             ' l'unicité du process
-            Dim leEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            leEx.ErrorNumber = enuExceptionNumber.AU7x8308_Init_Error
-            Trace.TraceError("Error : " & leEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8308_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw leEx
+            Throw newEx
         Finally
 
         End Try
@@ -193,11 +193,11 @@ Friend Class AU7x8308
         Catch ex As Exception
             ' Simplement propagé pour le moment afin de préserver 
             ' l'unicité du process
-            Dim leEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            leEx.ErrorNumber = enuExceptionNumber.AU7x8308_InitComplete_Error
-            Trace.TraceError("Error : " & leEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8308_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw leEx
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete()
@@ -269,11 +269,11 @@ Friend Class AU7x8308
         Catch ex As Exception
             ' Simplement propagé pour le moment afin de préserver 
             ' l'unicité du process
-            Dim leEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            leEx.ErrorNumber = enuExceptionNumber.AU7x8308_PreTest_Error
-            Trace.TraceError("Error : " & leEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8308_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw leEx
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
@@ -361,11 +361,11 @@ Friend Class AU7x8308
         Catch ex As Exception
             ' Simplement propagé pour le moment afin de préserver 
             ' l'unicité du process
-            Dim leEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            leEx.ErrorNumber = enuExceptionNumber.AU7x8308_Test_Error
-            Trace.TraceError("Error : " & leEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8308_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw leEx
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "Test")
         Return New ReadyState(ReadyState.EnuReadyState.Ok)
@@ -424,11 +424,11 @@ Friend Class AU7x8308
         Catch ex As Exception
             ' Simplement propagé pour le moment afin de préserver 
             ' l'unicité du process
-            Dim leEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            leEx.ErrorNumber = enuExceptionNumber.AU7x8308_TestComplete_Error
-            Trace.TraceError("Error : " & leEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8308_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw leEx
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

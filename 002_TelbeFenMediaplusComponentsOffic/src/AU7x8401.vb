@@ -122,13 +122,13 @@ Friend Class AU7x8401
         Catch ex As System.Exception
             ' Any other exception is wrapped with this phase's error number and logged before
             ' being rethrown.
-            Dim asex As New Exceptions.WindowsApplicationException(
+            Dim newEx As New Exceptions.WindowsApplicationException(
                                     "Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            asex.ErrorNumber = enuExceptionNumber.AU7x8401_PreInit_Error
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8401_PreInit_Error
 
-            Trace.TraceError("Error : " & asex.ToString)
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw asex
+            Throw newEx
         End Try
         Call TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 
@@ -203,12 +203,12 @@ Friend Class AU7x8401
             Call TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As System.Exception
-            Dim asex As New Exceptions.WindowsApplicationException(
+            Dim newEx As New Exceptions.WindowsApplicationException(
                                     "Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            asex.ErrorNumber = enuExceptionNumber.AU7x8401_Init_Error
-            Trace.TraceError("Error : " & asex.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8401_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw asex
+            Throw newEx
         Finally
 
         End Try
@@ -245,12 +245,12 @@ Friend Class AU7x8401
             Call TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As System.Exception
-            Dim asex As New Exceptions.WindowsApplicationException(
+            Dim newEx As New Exceptions.WindowsApplicationException(
                                     "Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            asex.ErrorNumber = enuExceptionNumber.AU7x8401_InitComplete_Error
-            Trace.TraceError("Error : " & asex.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8401_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw asex
+            Throw newEx
         Finally
             folder = Nothing
         End Try
@@ -301,13 +301,13 @@ Friend Class AU7x8401
             Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As System.Exception
-            Dim asex As New Exceptions.WindowsApplicationException(
+            Dim newEx As New Exceptions.WindowsApplicationException(
                                     "Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            asex.ErrorNumber = enuExceptionNumber.AU7x8401_PreTest_Error
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8401_PreTest_Error
 
-            Trace.TraceError("Error : " & asex.ToString)
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw asex
+            Throw newEx
         End Try
         Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
@@ -358,13 +358,13 @@ Friend Class AU7x8401
             Call TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As System.Exception
-            Dim asex As New Exceptions.WindowsApplicationException(
+            Dim newEx As New Exceptions.WindowsApplicationException(
                                     "Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            asex.ErrorNumber = enuExceptionNumber.AU7x8401_Test_Error
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8401_Test_Error
 
-            Trace.TraceError("Error : " & asex.ToString)
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw asex
+            Throw newEx
         End Try
         Call TraceHelp.FinTrace(Me.GetType.ToString, "Test")
         Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -429,13 +429,13 @@ Friend Class AU7x8401
             Call TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As System.Exception
-            Dim asex As New Exceptions.WindowsApplicationException(
+            Dim newEx As New Exceptions.WindowsApplicationException(
                                     "Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            asex.ErrorNumber = enuExceptionNumber.AU7x8401_TestComplete_Error
+            newEx.ErrorNumber = enuExceptionNumber.AU7x8401_TestComplete_Error
 
-            Trace.TraceError("Error : " & asex.ToString)
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw asex
+            Throw newEx
         End Try
         Call TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 

@@ -114,11 +114,11 @@ Namespace Tools
 
             Catch ex As Exception
 
-                Dim aex As New Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.getCurrentDefaultFolderType pour la récupération du type du dossier actif", ex)
-                Trace.TraceError("Error : " & aex.ToString)
+                Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.getCurrentDefaultFolderType pour la récupération du type du dossier actif", ex)
+                Trace.TraceError("Error : " & newEx.ToString)
 
                 TraceHelp.FinTrace("Common", "getCurrentDefaultFolderType")
-                Throw aex
+                Throw newEx
 
             End Try
 
@@ -252,11 +252,11 @@ Namespace Tools
 
             Catch ex As Exception
 
-                Dim aex As New Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.getCurrentDefaultFolderType pour la récupération du type du dossier actif", ex)
-                Trace.TraceError("Error : " & aex.ToString)
+                Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.getCurrentDefaultFolderType pour la récupération du type du dossier actif", ex)
+                Trace.TraceError("Error : " & newEx.ToString)
 
                 TraceHelp.FinTrace("Common", "getCurrentDefaultFolderType")
-                Throw aex
+                Throw newEx
 
             End Try
 
@@ -473,11 +473,11 @@ Namespace Tools
 
             Catch ex As Exception
 
-                Dim aex As New Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.displayExplorer pour afficher l'explorateur au départ du point", ex)
-                Trace.TraceError("Error : " & aex.ToString)
+                Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.displayExplorer pour afficher l'explorateur au départ du point", ex)
+                Trace.TraceError("Error : " & newEx.ToString)
 
                 TraceHelp.FinTrace("Common", "displayExplorer")
-                Throw aex
+                Throw newEx
 
             Finally
 
@@ -515,11 +515,11 @@ Namespace Tools
 
             Catch ex As Exception
 
-                Dim aex As New Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.displayFolder pour l'affichage d'un dossier dans l'explorateur actif", ex)
-                Trace.TraceError("Error : " & aex.ToString)
+                Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.displayFolder pour l'affichage d'un dossier dans l'explorateur actif", ex)
+                Trace.TraceError("Error : " & newEx.ToString)
 
                 TraceHelp.FinTrace("Common", "displayFolder")
-                Throw aex
+                Throw newEx
 
             End Try
 
@@ -568,11 +568,11 @@ Namespace Tools
 
             Catch ex As Exception
 
-                Dim aex As New Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.getObjectTagFromInspector pour l'obtention d'un objet à partir de sa fenêtre ouverte", ex)
-                Trace.TraceError("Error : " & aex.ToString)
+                Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.getObjectTagFromInspector pour l'obtention d'un objet à partir de sa fenêtre ouverte", ex)
+                Trace.TraceError("Error : " & newEx.ToString)
 
                 TraceHelp.FinTrace("Common", "getObjectTaggedFromInspector")
-                Throw aex
+                Throw newEx
 
             Finally
 
@@ -775,11 +775,11 @@ Namespace Tools
 
             Catch ex As Exception
 
-                Dim aex As New Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.isInspectorOpened pour la vérification de l'ouverture d'un inspector à partir de sa fenêtre", ex)
-                Trace.TraceError("Error : " & aex.ToString)
+                Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction Common.isInspectorOpened pour la vérification de l'ouverture d'un inspector à partir de sa fenêtre", ex)
+                Trace.TraceError("Error : " & newEx.ToString)
 
                 TraceHelp.FinTrace("Common", "isInspectorOpened")
-                Throw aex
+                Throw newEx
 
             End Try
 

@@ -717,7 +717,6 @@ Friend NotInheritable Class ApplicationManager
                                 outlookApp.Explorers.Add(outlookApp.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDrafts), _
                                 Microsoft.Office.Interop.Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
 
-                    '(PROD 27271)
                     outlk.Display()
 
                 End If
@@ -739,7 +738,7 @@ Friend NotInheritable Class ApplicationManager
     End Sub
 
     ''' <summary>
-    ''' (PROD 25746)
+    ''' Réduction puis maximisation de l'application
     ''' </summary>
     ''' <remarks></remarks>
     Private Shared Sub ReduceAndMaximize()

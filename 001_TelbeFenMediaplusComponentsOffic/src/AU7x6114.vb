@@ -419,17 +419,17 @@ Friend Class AU7x6114
     ''' Lire dans la base de registre les paramètres d'affichage de l'option de rappel
     ''' </summary>
     Private Function getRegistryApptReminder() As Boolean
-        Dim secureKey As RegistryKey = Nothing
+        Dim regkey As RegistryKey = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString(), "getRegistryApptReminder")
 
         Try
             'Ouvrir la clé de registre 'Preferences'
-            secureKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Outlook\Preferences", False)
-            If secureKey IsNot Nothing Then
+            regkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Outlook\Preferences", False)
+            If regkey IsNot Nothing Then
 
                 'Lire les propriétés d'affichage
-                If secureKey.GetValue("ApptReminders") IsNot Nothing AndAlso CBool(secureKey.GetValue("ApptReminders").ToString()) Then
+                If regkey.GetValue("ApptReminders") IsNot Nothing AndAlso CBool(regkey.GetValue("ApptReminders").ToString()) Then
 
                     TraceHelp.FinTrace(Me.GetType.ToString(), "getRegistryApptReminder")
                     Return True
@@ -452,10 +452,10 @@ Friend Class AU7x6114
         Finally
             ' Runs on every path, including the early Returns above, so the key handle is
             ' always closed.
-            If secureKey IsNot Nothing Then
-                secureKey.Close()
+            If regkey IsNot Nothing Then
+                regkey.Close()
             End If
-            secureKey = Nothing
+            regkey = Nothing
         End Try
     End Function
 
@@ -463,20 +463,20 @@ Friend Class AU7x6114
     ''' Ecrire dans la base de registre la valeur de la désactivation de l'option de rappel
     ''' </summary>
     Private Sub setRegistryApptReminder(ByVal bValue As Boolean)
-        Dim secureKey As RegistryKey = Nothing
+        Dim regkey As RegistryKey = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString(), "setRegistryApptReminder")
 
         Try
             'Ouvrir la clé de registre 'Preferences'
-            secureKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Outlook\Preferences", True)
-            If secureKey IsNot Nothing Then
+            regkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Outlook\Preferences", True)
+            If regkey IsNot Nothing Then
 
                 ' With the DWord kind the Boolean is stored as 1 for True and 0 for False, the
                 ' form getRegistryApptReminder reads back. If the key does not exist, nothing
                 ' is written. Any exception is swallowed, so callers get no sign that the
                 ' write failed.
-                secureKey.SetValue("ApptReminders", bValue, RegistryValueKind.DWord)
+                regkey.SetValue("ApptReminders", bValue, RegistryValueKind.DWord)
 
             End If
 
@@ -485,10 +485,10 @@ Friend Class AU7x6114
         Catch ex As Exception
             TraceHelp.FinTrace(Me.GetType.ToString(), "setRegistryApptReminder")
         Finally
-            If secureKey IsNot Nothing Then
-                secureKey.Close()
+            If regkey IsNot Nothing Then
+                regkey.Close()
             End If
-            secureKey = Nothing
+            regkey = Nothing
         End Try
     End Sub
 

@@ -520,46 +520,46 @@ Friend Class AU7x6410
         ' The conversation settings are touched only when the view XML already has an
         ' arrangement element. Without one, only the grouping and sort changes below apply.
         If Not myDoc.DocumentElement.SelectSingleNode("arrangement") Is Nothing Then
-            Dim myOrderByAlwaysExpandConversationsNode As XmlNode
-            myOrderByAlwaysExpandConversationsNode = myDoc.DocumentElement.SelectSingleNode("arrangement")
+            Dim arrangementNode As XmlNode
+            arrangementNode = myDoc.DocumentElement.SelectSingleNode("arrangement")
 
-            If myOrderByAlwaysExpandConversationsNode.SelectSingleNode("alwaysexpandconversations") Is Nothing Then
-                Dim myUpgradeToConvFalseNode As XmlNode
-                myUpgradeToConvFalseNode = myOrderByAlwaysExpandConversationsNode.AppendChild(myDoc.CreateElement("alwaysexpandconversations"))
-                myUpgradeToConvFalseNode.AppendChild(myDoc.CreateTextNode("0"))
+            If arrangementNode.SelectSingleNode("alwaysexpandconversations") Is Nothing Then
+                Dim newNode As XmlNode
+                newNode = arrangementNode.AppendChild(myDoc.CreateElement("alwaysexpandconversations"))
+                newNode.AppendChild(myDoc.CreateTextNode("0"))
             Else
                 ' Assumes the existing element holds a text child. FirstChild is read without
                 ' a check.
-                myOrderByAlwaysExpandConversationsNode.SelectSingleNode("alwaysexpandconversations").FirstChild.Value = "0"
+                arrangementNode.SelectSingleNode("alwaysexpandconversations").FirstChild.Value = "0"
             End If
 
             ' Removed so the view carries no upgrade setting of its own.
-            If Not myOrderByAlwaysExpandConversationsNode.SelectSingleNode("upgradetoconv") Is Nothing Then
-                myOrderByAlwaysExpandConversationsNode.RemoveChild(myOrderByAlwaysExpandConversationsNode.SelectSingleNode("upgradetoconv"))
+            If Not arrangementNode.SelectSingleNode("upgradetoconv") Is Nothing Then
+                arrangementNode.RemoveChild(arrangementNode.SelectSingleNode("upgradetoconv"))
             End If
 
-            If Not myOrderByAlwaysExpandConversationsNode.SelectSingleNode("collapseclient") Is Nothing Then
+            If Not arrangementNode.SelectSingleNode("collapseclient") Is Nothing Then
                 ' Handles both an empty and a filled collapseclient element, so the value is
                 ' always set afterwards.
-                If Not myOrderByAlwaysExpandConversationsNode.SelectSingleNode("collapseclient").ChildNodes.Count = 0 Then
-                    myOrderByAlwaysExpandConversationsNode.SelectSingleNode("collapseclient").FirstChild.Value = "01000000"
+                If Not arrangementNode.SelectSingleNode("collapseclient").ChildNodes.Count = 0 Then
+                    arrangementNode.SelectSingleNode("collapseclient").FirstChild.Value = "01000000"
                 Else
-                    myOrderByAlwaysExpandConversationsNode.SelectSingleNode("collapseclient").AppendChild(myDoc.CreateTextNode("01000000"))
+                    arrangementNode.SelectSingleNode("collapseclient").AppendChild(myDoc.CreateTextNode("01000000"))
                 End If
 
             Else
-                Dim myUpgradeToConvFalseNode As XmlNode
-                myUpgradeToConvFalseNode = myOrderByAlwaysExpandConversationsNode.AppendChild(myDoc.CreateElement("collapseclient"))
-                myUpgradeToConvFalseNode.AppendChild(myDoc.CreateTextNode("01000000"))
+                Dim newNode As XmlNode
+                newNode = arrangementNode.AppendChild(myDoc.CreateElement("collapseclient"))
+                newNode.AppendChild(myDoc.CreateTextNode("01000000"))
             End If
 
-            If Not myOrderByAlwaysExpandConversationsNode.SelectSingleNode("collapseconv") Is Nothing Then
+            If Not arrangementNode.SelectSingleNode("collapseconv") Is Nothing Then
                 ' Only the first child of collapseconv is removed.
-                If myOrderByAlwaysExpandConversationsNode.SelectSingleNode("collapseconv").ChildNodes.Count > 0 Then
-                    myOrderByAlwaysExpandConversationsNode.SelectSingleNode("collapseconv").RemoveChild(myOrderByAlwaysExpandConversationsNode.SelectSingleNode("collapseconv").FirstChild)
+                If arrangementNode.SelectSingleNode("collapseconv").ChildNodes.Count > 0 Then
+                    arrangementNode.SelectSingleNode("collapseconv").RemoveChild(arrangementNode.SelectSingleNode("collapseconv").FirstChild)
                 End If
             Else
-                myOrderByAlwaysExpandConversationsNode.AppendChild(myDoc.CreateElement("collapseconv"))
+                arrangementNode.AppendChild(myDoc.CreateElement("collapseconv"))
             End If
 
         End If

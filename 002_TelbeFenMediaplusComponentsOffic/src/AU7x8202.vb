@@ -527,30 +527,30 @@ Friend Class AU7x8202
         xmlDoc.LoadXml(oTable.XML)
 
         If xmlDoc.DocumentElement.SelectSingleNode("arrangement") IsNot Nothing Then
-            Dim arrangetext As XmlNode = xmlDoc.DocumentElement.SelectSingleNode("arrangement")
-            If arrangetext.SelectSingleNode("alwaysexpandconversations") Is Nothing Then
-                arrangetext.AppendChild(xmlDoc.CreateElement("alwaysexpandconversations")).AppendChild(xmlDoc.CreateTextNode("0"))
+            Dim nodeArrangement As XmlNode = xmlDoc.DocumentElement.SelectSingleNode("arrangement")
+            If nodeArrangement.SelectSingleNode("alwaysexpandconversations") Is Nothing Then
+                nodeArrangement.AppendChild(xmlDoc.CreateElement("alwaysexpandconversations")).AppendChild(xmlDoc.CreateTextNode("0"))
             Else
-                arrangetext.SelectSingleNode("alwaysexpandconversations").FirstChild.Value = "0"
+                nodeArrangement.SelectSingleNode("alwaysexpandconversations").FirstChild.Value = "0"
             End If
-            If arrangetext.SelectSingleNode("upgradetoconv") IsNot Nothing Then arrangetext.RemoveChild(arrangetext.SelectSingleNode("upgradetoconv"))
-            If (arrangetext.SelectSingleNode("collapseclient")) IsNot Nothing Then
-                If (arrangetext.SelectSingleNode("collapseclient")).ChildNodes.Count <> 0 Then
+            If nodeArrangement.SelectSingleNode("upgradetoconv") IsNot Nothing Then nodeArrangement.RemoveChild(nodeArrangement.SelectSingleNode("upgradetoconv"))
+            If (nodeArrangement.SelectSingleNode("collapseclient")) IsNot Nothing Then
+                If (nodeArrangement.SelectSingleNode("collapseclient")).ChildNodes.Count <> 0 Then
 
-                    arrangetext.SelectSingleNode("collapseclient").FirstChild.Value = "01000000"
+                    nodeArrangement.SelectSingleNode("collapseclient").FirstChild.Value = "01000000"
                 Else
-                    arrangetext.SelectSingleNode("collapseclient").AppendChild(xmlDoc.CreateTextNode("01000000"))
+                    nodeArrangement.SelectSingleNode("collapseclient").AppendChild(xmlDoc.CreateTextNode("01000000"))
 
                 End If
             Else
-                arrangetext.AppendChild(xmlDoc.CreateElement("collapseclient")).AppendChild(xmlDoc.CreateTextNode("01000000"))
+                nodeArrangement.AppendChild(xmlDoc.CreateElement("collapseclient")).AppendChild(xmlDoc.CreateTextNode("01000000"))
             End If
-            If (arrangetext.SelectSingleNode("collapseconv")) IsNot Nothing Then
-                If arrangetext.SelectSingleNode("collapseconv").ChildNodes.Count > 0 Then
-                    arrangetext.SelectSingleNode("collapseconv").RemoveChild(arrangetext.SelectSingleNode("collapseconv").FirstChild)
+            If (nodeArrangement.SelectSingleNode("collapseconv")) IsNot Nothing Then
+                If nodeArrangement.SelectSingleNode("collapseconv").ChildNodes.Count > 0 Then
+                    nodeArrangement.SelectSingleNode("collapseconv").RemoveChild(nodeArrangement.SelectSingleNode("collapseconv").FirstChild)
                 End If
             Else
-                arrangetext.AppendChild(xmlDoc.CreateElement("collapseconv"))
+                nodeArrangement.AppendChild(xmlDoc.CreateElement("collapseconv"))
             End If
         End If
         ' Any grouping and ordering are removed so the learner starts from an ungrouped list

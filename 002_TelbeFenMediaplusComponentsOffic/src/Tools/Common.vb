@@ -895,7 +895,7 @@ Namespace Tools
         ''' -----------------------------------------------------------------------------
         Public Function CombineUrl(ByVal sBaseUrl As String, ByVal ParamArray sPaths() As String) As String
             Dim sResult As String = sBaseUrl
-            Dim sAntiSlash As Char = "/"c
+            Dim pathSeparator As Char = "/"c
 
             TraceHelp.DebutTrace(Me.GetType.ToString, "CombineUrl")
 
@@ -911,11 +911,11 @@ Namespace Tools
 
             ' A file URI joins segments with "\". Every other scheme joins them with "/".
             If oUri.Scheme = Uri.UriSchemeFile Then
-                sAntiSlash = "\"c
+                pathSeparator = "\"c
             End If
 
             For Each sPath As String In sPaths
-                sResult = String.Format("{0}{2}{1}", sResult, sPath.TrimStart(sAntiSlash), sAntiSlash)
+                sResult = String.Format("{0}{2}{1}", sResult, sPath.TrimStart(pathSeparator), pathSeparator)
             Next
 
             TraceHelp.FinTrace(Me.GetType.ToString, "CombineUrl")

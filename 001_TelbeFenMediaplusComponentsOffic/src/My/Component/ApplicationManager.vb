@@ -704,7 +704,7 @@ Friend NotInheritable Class ApplicationManager
     ''' </summary>
     ''' <remarks></remarks>
     Friend Shared Sub ShowApplication()
-        Dim outlk As Microsoft.Office.Interop.Outlook.Explorer = Nothing
+        Dim newExplorer As Microsoft.Office.Interop.Outlook.Explorer = Nothing
         TraceHelp.DebutTrace(TraceHelp.componentName, "ShowApplication")
 
         Try
@@ -713,11 +713,11 @@ Friend NotInheritable Class ApplicationManager
                 ' Create an explorer if one doesn't exist
 
                 If outlookApp.Explorers.Count = 0 Then
-                    outlk = _
+                    newExplorer = _
                                 outlookApp.Explorers.Add(outlookApp.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDrafts), _
                                 Microsoft.Office.Interop.Outlook.OlFolderDisplayMode.olFolderDisplayNormal)
 
-                    outlk.Display()
+                    newExplorer.Display()
 
                 End If
 
@@ -731,7 +731,7 @@ Friend NotInheritable Class ApplicationManager
         Catch ex As Exception
             TraceHelp.FinTrace(TraceHelp.componentName, "ShowApplication", "error : " & ex.ToString)
         Finally
-            outlk = Nothing
+            newExplorer = Nothing
         End Try
   
         TraceHelp.FinTrace(TraceHelp.componentName, "ShowApplication")

@@ -395,7 +395,7 @@ Friend Class AU7x8403
 
     Private Function getListOfShareItem() As List(Of Microsoft.Office.Interop.Outlook.SharingItem)
 
-        Dim listOfBasket As New List(Of Microsoft.Office.Interop.Outlook.SharingItem)
+        Dim listShare As New List(Of Microsoft.Office.Interop.Outlook.SharingItem)
         Dim currentInspector As Microsoft.Office.Interop.Outlook.Inspector = Nothing
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "getListOfShareItem")
@@ -416,7 +416,7 @@ Friend Class AU7x8403
 
                     'Ajout de seulement les SharingItem de type TaksItem
                     If openedShareItem.PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/id/{00062040-0000-0000-C000-000000000046}/8A1D001F").ToString = "IPF.Task" Then
-                        listOfBasket.Add(CType(currentInspector.CurrentItem, Microsoft.Office.Interop.Outlook.SharingItem))
+                        listShare.Add(CType(currentInspector.CurrentItem, Microsoft.Office.Interop.Outlook.SharingItem))
                     End If
 
                 End If
@@ -445,12 +445,12 @@ Friend Class AU7x8403
 
         TraceHelp.FinTrace(Me.GetType.ToString, "getListOfShareItem")
 
-        Return listOfBasket
+        Return listShare
     End Function
 
     Private Function getListOfNewOpenedShareItem() As List(Of Microsoft.Office.Interop.Outlook.SharingItem)
 
-        Dim listOfBasket As New List(Of Microsoft.Office.Interop.Outlook.SharingItem)
+        Dim listShare As New List(Of Microsoft.Office.Interop.Outlook.SharingItem)
         Dim currList As New List(Of Microsoft.Office.Interop.Outlook.SharingItem)
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "getListOfNewOpenedShareItem")
@@ -466,7 +466,7 @@ Friend Class AU7x8403
 
                 'Si un shareItem dans la liste de fin est nouveau, on l'ajoute à la liste de sortie
                 If listInitOpenedShareItem.Find(AddressOf equalItem) Is Nothing Then
-                    listOfBasket.Add(currentShareItem)
+                    listShare.Add(currentShareItem)
                 End If
             Next
 
@@ -488,7 +488,7 @@ Friend Class AU7x8403
 
         TraceHelp.FinTrace(Me.GetType.ToString, "getListOfNewOpenedShareItem")
 
-        Return listOfBasket
+        Return listShare
     End Function
 
     ' fonction utilisée pour la recherche des éléments de partage dans une liste

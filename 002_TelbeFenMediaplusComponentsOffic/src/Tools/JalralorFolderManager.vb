@@ -108,8 +108,8 @@ Namespace Tools
 
             ' This looks under the Inbox for a folder carrying the Deleted Items display name and
             ' removes it completely if one is found.
-            Dim folderTecniMart As Microsoft.Office.Interop.Outlook.MAPIFolder = commonHelper.getFolderByName(My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox), My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDeletedItems).Name)
-            If Not folderTecniMart Is Nothing Then deleteCompleteFolder(folderTecniMart)
+            Dim inboxDeletedItemsFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = commonHelper.getFolderByName(My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox), My.Component.ApplicationManager.Application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDeletedItems).Name)
+            If Not inboxDeletedItemsFolder Is Nothing Then deleteCompleteFolder(inboxDeletedItemsFolder)
 
             'Suppression du dossier Jalralor delete
             deleteJalralorDeleteFolder(getJalralorDeleteFolder)

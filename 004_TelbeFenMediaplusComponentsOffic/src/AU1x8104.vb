@@ -93,11 +93,11 @@ Friend Class AU1x8104
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim positionError As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString), ex)
-            positionError.ErrorNumber = enuExceptionNumber.AU1x8104_preinit_error
-            Trace.TraceError(String.Concat("Error : ", positionError.ToString))
+            Dim newEx As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8104_preinit_error
+            Trace.TraceError(String.Concat("Error : ", newEx.ToString))
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw positionError
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         ' The base PreInit is only reached when every step above succeeded.
@@ -139,11 +139,11 @@ Friend Class AU1x8104
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim positionError As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString), ex)
-            positionError.ErrorNumber = enuExceptionNumber.AU1x8104_init_error
-            Trace.TraceError(String.Concat("Error : ", positionError.ToString))
+            Dim newEx As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8104_init_error
+            Trace.TraceError(String.Concat("Error : ", newEx.ToString))
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw positionError
+            Throw newEx
         Finally
             databaseFile = Nothing
         End Try
@@ -189,11 +189,11 @@ Friend Class AU1x8104
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim positionError As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString), ex)
-            positionError.ErrorNumber = enuExceptionNumber.AU1x8104_initcomplete_error
-            Trace.TraceError(String.Concat("Error : ", positionError.ToString))
+            Dim newEx As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8104_initcomplete_error
+            Trace.TraceError(String.Concat("Error : ", newEx.ToString))
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw positionError
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete()
@@ -284,11 +284,11 @@ Friend Class AU1x8104
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim positionError As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType.ToString), ex)
-            positionError.ErrorNumber = enuExceptionNumber.AU1x8104_pretest_error
-            Trace.TraceError(String.Concat("Error : ", positionError.ToString))
+            Dim newEx As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType.ToString), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8104_pretest_error
+            Trace.TraceError(String.Concat("Error : ", newEx.ToString))
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw positionError
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
@@ -342,11 +342,11 @@ Friend Class AU1x8104
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim positionError As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du test de la classe : ", Me.GetType.ToString), ex)
-            positionError.ErrorNumber = enuExceptionNumber.AU1x8104_test_error
-            Trace.TraceError(String.Concat("Error : ", positionError.ToString))
+            Dim newEx As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du test de la classe : ", Me.GetType.ToString), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8104_test_error
+            Trace.TraceError(String.Concat("Error : ", newEx.ToString))
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw positionError
+            Throw newEx
         End Try
         '__________________Success_____________________//
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
@@ -409,11 +409,11 @@ Friend Class AU1x8104
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim positionError As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType.ToString), ex)
-            positionError.ErrorNumber = enuExceptionNumber.AU1x8104_testcomplete_error
-            Trace.TraceError(String.Concat("Error : ", positionError.ToString))
+            Dim newEx As New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType.ToString), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8104_testcomplete_error
+            Trace.TraceError(String.Concat("Error : ", newEx.ToString))
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw positionError
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

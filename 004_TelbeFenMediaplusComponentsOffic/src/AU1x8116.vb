@@ -97,11 +97,11 @@ Friend Class AU1x8116
             TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim paex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
-            paex.ErrorNumber = enuExceptionNumber.AU1x8116_preinit_error
-            Trace.TraceError("Error : " & paex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8116_preinit_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
-            Throw paex
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
@@ -154,11 +154,11 @@ Friend Class AU1x8116
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim paex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-            paex.ErrorNumber = enuExceptionNumber.AU1x8116_init_error
-            Trace.TraceError("Error : " & paex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8116_init_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
-            Throw paex
+            Throw newEx
         Finally
             filesInfos = Nothing
         End Try
@@ -192,11 +192,11 @@ Friend Class AU1x8116
             TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim paex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-            paex.ErrorNumber = enuExceptionNumber.AU1x8116_initcomplete_error
-            Trace.TraceError("Error : " & paex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8116_initcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
-            Throw paex
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
@@ -244,11 +244,11 @@ Friend Class AU1x8116
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim paex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
-            paex.ErrorNumber = enuExceptionNumber.AU1x8116_pretest_error
-            Trace.TraceError("Error : " & paex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8116_pretest_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
-            Throw paex
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -285,11 +285,11 @@ Friend Class AU1x8116
             TraceHelp.FinTrace(Me.GetType().ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim paex As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
-            paex.ErrorNumber = enuExceptionNumber.AU1x8116_test_error
-            Trace.TraceError("Error : " & paex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8116_test_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "Test")
-            Throw paex
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Ok")
@@ -357,11 +357,11 @@ Friend Class AU1x8116
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim paex As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
-            paex.ErrorNumber = enuExceptionNumber.AU1x8116_testcomplete_error
-            Trace.TraceError("Error : " & paex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8116_testcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
-            Throw paex
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
@@ -414,11 +414,11 @@ Friend Class AU1x8116
             TraceHelp.FinTrace("AU1x8116", "GetDatabase116")
             Throw
         Catch ex As Exception
-            Dim paex As New WindowsApplicationException("Une erreur est survenue durant la fonction getDatabase116 du point 116", ex)
-            paex.ErrorNumber = enuExceptionNumber.AU1x8116_GetDatabase116
-            Trace.TraceError("Error : " & paex.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la fonction getDatabase116 du point 116", ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8116_GetDatabase116
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace("AU1x8116", "GetDatabase116")
-            Throw paex
+            Throw newEx
         End Try
 
     End Function

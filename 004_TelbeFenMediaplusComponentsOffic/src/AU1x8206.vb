@@ -95,11 +95,11 @@ Friend Class AU1x8206
             'on relance vers le client MediaPlus sans perdre le numero d'erreur ni la source 
             Throw
         Catch ex As Exception
-            Dim Ex1 As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            Ex1.ErrorNumber = CInt(enuExceptionNumber.AU1x8206_preinit_error)
-            Trace.TraceError("Error : " & Ex1.ToString)
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU1x8206_preinit_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw Ex1
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit
@@ -139,11 +139,11 @@ Friend Class AU1x8206
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim Ex1 As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            Ex1.ErrorNumber = CInt(enuExceptionNumber.AU1x8206_init_error)
-            Trace.TraceError("Error : " & Ex1.ToString)
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU1x8206_init_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw Ex1
+            Throw newEx
         Finally
             myFileInfos = Nothing
         End Try
@@ -182,11 +182,11 @@ Friend Class AU1x8206
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim Ex1 As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            Ex1.ErrorNumber = CInt(enuExceptionNumber.AU1x8206_initcomplete_error)
-            Trace.TraceError("Error : " & Ex1.ToString)
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU1x8206_initcomplete_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw Ex1
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete
@@ -273,11 +273,11 @@ Friend Class AU1x8206
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim Ex1 As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            Ex1.ErrorNumber = CInt(enuExceptionNumber.AU1x8206_pretest_error)
-            Trace.TraceError("Error : " & Ex1.ToString)
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU1x8206_pretest_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw Ex1
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest
@@ -423,11 +423,11 @@ Friend Class AU1x8206
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim Ex1 As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            Ex1.ErrorNumber = CInt(enuExceptionNumber.AU1x8206_test_error)
-            Trace.TraceError("Error : " & Ex1.ToString)
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU1x8206_test_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw Ex1
+            Throw newEx
         Finally
 
         End Try
@@ -485,11 +485,11 @@ Friend Class AU1x8206
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim Ex1 As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            Ex1.ErrorNumber = CInt(enuExceptionNumber.AU1x8206_testcomplete_error)
-            Trace.TraceError("Error : " & Ex1.ToString)
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU1x8206_testcomplete_error)
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw Ex1
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete

@@ -91,11 +91,11 @@ Class AU1x8402
             TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim lioEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, ex)
-            lioEx.ErrorNumber = enuExceptionNumber.AU1x8402_preinit_error
-            Trace.TraceError("Error : " & lioEx.ToString)
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8402_preinit_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
-            Throw lioEx
+            Throw newEx
         End Try
         ' Fin
         TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
@@ -136,11 +136,11 @@ Class AU1x8402
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim lioEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
-            lioEx.ErrorNumber = enuExceptionNumber.AU1x8402_init_error
-            Trace.TraceError("Error : " & lioEx.ToString)
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8402_init_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
-            Throw lioEx
+            Throw newEx
         Finally
             file = Nothing
         End Try
@@ -193,11 +193,11 @@ Class AU1x8402
             TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim lioEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
-            lioEx.ErrorNumber = enuExceptionNumber.AU1x8402_initcomplete_error
-            Trace.TraceError("Error : " & lioEx.ToString)
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8402_initcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
-            Throw lioEx
+            Throw newEx
         Finally
             myForm = Nothing
         End Try
@@ -296,11 +296,11 @@ Class AU1x8402
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim lioEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, ex)
-            lioEx.ErrorNumber = enuExceptionNumber.AU1x8402_pretest_error
-            Trace.TraceError("Error : " & lioEx.ToString)
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8402_pretest_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
-            Throw lioEx
+            Throw newEx
         End Try
         ' Fin 
         TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -348,11 +348,11 @@ Class AU1x8402
             TraceHelp.FinTrace(Me.GetType().ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim lioEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, ex)
-            lioEx.ErrorNumber = enuExceptionNumber.AU1x8402_test_error
-            Trace.TraceError("Error : " & lioEx.ToString)
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8402_test_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "Test")
-            Throw lioEx
+            Throw newEx
         Finally
             myForm = Nothing
             myControl = Nothing
@@ -413,11 +413,11 @@ Class AU1x8402
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim lioEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, ex)
-            lioEx.ErrorNumber = enuExceptionNumber.AU1x8402_testcomplete_error
-            Trace.TraceError("Error : " & lioEx.ToString)
+            Dim newEx As New Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8402_testcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
-            Throw lioEx
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

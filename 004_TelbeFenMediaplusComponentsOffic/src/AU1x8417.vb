@@ -112,12 +112,12 @@ Friend Class AU1x8417
             ' Only other exceptions are wrapped with this step's own number.
             Throw
         Catch ex As Exception
-            Dim vbex As WindowsApplicationException
-            vbex = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            vbex.ErrorNumber = enuExceptionNumber.AU1x8417_preinit_error
-            Trace.TraceError("Error : " & vbex.ToString)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8417_preinit_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw vbex
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         ' The base step is called only on the success path. Every early return above skips it.
@@ -164,13 +164,13 @@ Friend Class AU1x8417
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim vbex As WindowsApplicationException
-            vbex = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
             ' VB names are not case sensitive, so this is the same member as AU1x8417_init_error.
-            vbex.ErrorNumber = enuExceptionNumber.AU1x8417_Init_error
-            Trace.TraceError("Error : " & vbex.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8417_Init_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw vbex
+            Throw newEx
         Finally
             initFile = Nothing
         End Try
@@ -216,14 +216,14 @@ Friend Class AU1x8417
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim vbex As WindowsApplicationException
+            Dim newEx As WindowsApplicationException
             ' The message text is the same as in Init; only the error number tells the two steps
             ' apart in the log.
-            vbex = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            vbex.ErrorNumber = enuExceptionNumber.AU1x8417_initcomplete_error
-            Trace.TraceError("Error : " & vbex.ToString)
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8417_initcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw vbex
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete()
@@ -331,12 +331,12 @@ Friend Class AU1x8417
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim vbex As WindowsApplicationException
-            vbex = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            vbex.ErrorNumber = enuExceptionNumber.AU1x8417_pretest_error
-            Trace.TraceError("Error : " & vbex.ToString)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8417_pretest_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw vbex
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
@@ -390,12 +390,12 @@ Friend Class AU1x8417
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim vbex As WindowsApplicationException
-            vbex = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            vbex.ErrorNumber = enuExceptionNumber.AU1x8417_test_error
-            Trace.TraceError("Error : " & vbex.ToString)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8417_test_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw vbex
+            Throw newEx
         Finally
             ' Drops the reference to the Line object whether Test returned early, passed or threw.
             Line = Nothing
@@ -458,12 +458,12 @@ Friend Class AU1x8417
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim vbex As WindowsApplicationException
-            vbex = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            vbex.ErrorNumber = enuExceptionNumber.AU1x8417_testcomplete_error
-            Trace.TraceError("Error : " & vbex.ToString)
+            Dim newEx As WindowsApplicationException
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8417_testcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw vbex
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

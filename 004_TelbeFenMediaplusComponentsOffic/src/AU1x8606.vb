@@ -72,13 +72,13 @@ Friend Class AU1x8606
         Catch ex As System.Exception
             ' Any other exception is wrapped with this phase's own error number, and the
             ' original is kept as the inner exception.
-            Dim enex As New WindowsApplicationException(
+            Dim newEx As New WindowsApplicationException(
                     "Une erreur est survenue durant la phase de pré - initialisation de la classe : " _
                     + MyBase.GetType.ToString, ex)
-            enex.ErrorNumber = enuExceptionNumber.AU1x8606_preinit_error
-            Trace.TraceError("Error : " & enex.ToString())
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8606_preinit_error
+            Trace.TraceError("Error : " & newEx.ToString())
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreInit")
-            Throw enex
+            Throw newEx
         End Try
         tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
@@ -118,13 +118,13 @@ Friend Class AU1x8606
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim enex As New WindowsApplicationException(
+            Dim newEx As New WindowsApplicationException(
                     "Une erreur est survenue durant la phase d'initialisation de la classe : " _
                     + MyBase.GetType.ToString, ex)
-            enex.ErrorNumber = enuExceptionNumber.AU1x8606_init_error
-            Trace.TraceError("Error : " & enex.ToString())
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8606_init_error
+            Trace.TraceError("Error : " & newEx.ToString())
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "Init")
-            Throw enex
+            Throw newEx
         End Try
         tools.traceHelp.finTrace(MyBase.GetType.ToString, "Init")
         Return MyBase.Init()
@@ -161,13 +161,13 @@ Friend Class AU1x8606
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim enex As New WindowsApplicationException(
+            Dim newEx As New WindowsApplicationException(
                     "Une erreur est survenue durant la phase d'initialisation de la classe : " _
                     + MyBase.GetType.ToString, ex)
-            enex.ErrorNumber = enuExceptionNumber.AU1x8606_initcomplete_error
-            Trace.TraceError("Error : " & enex.ToString())
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8606_initcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString())
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "InitComplete")
-            Throw enex
+            Throw newEx
         End Try
         tools.traceHelp.finTrace(MyBase.GetType.ToString, "InitComplete")
         Return MyBase.InitComplete()
@@ -290,13 +290,13 @@ Friend Class AU1x8606
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim enex As New WindowsApplicationException(
+            Dim newEx As New WindowsApplicationException(
                     "Une erreur est survenue durant la phase de pré-test de la classe : " _
                     + MyBase.GetType.ToString, ex)
-            enex.ErrorNumber = enuExceptionNumber.AU1x8606_pretest_error
-            Trace.TraceError("Error : " & enex.ToString())
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8606_pretest_error
+            Trace.TraceError("Error : " & newEx.ToString())
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
-            Throw enex
+            Throw newEx
         End Try
         tools.traceHelp.finTrace(MyBase.GetType.ToString, "PreTest")
         Return MyBase.PreTest()
@@ -497,13 +497,13 @@ Friend Class AU1x8606
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim enex As New WindowsApplicationException(
+            Dim newEx As New WindowsApplicationException(
                     "Une erreur est survenue durant la phase du test de la classe : " _
                     + MyBase.GetType.ToString, ex)
-            enex.ErrorNumber = enuExceptionNumber.AU1x8606_test_error
-            Trace.TraceError("Error : " & enex.ToString())
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8606_test_error
+            Trace.TraceError("Error : " & newEx.ToString())
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "Test")
-            Throw enex
+            Throw newEx
         End Try
         tools.traceHelp.finTrace(MyBase.GetType.ToString, "Test", "Ok")
         Return New ReadyState(ReadyState.enuReadyState.Ok)
@@ -556,13 +556,13 @@ Friend Class AU1x8606
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim enex As New WindowsApplicationException(
+            Dim newEx As New WindowsApplicationException(
                     "Une erreur est survenue durant la phase du testcomplete de la classe : " _
                     + MyBase.GetType.ToString, ex)
-            enex.ErrorNumber = enuExceptionNumber.AU1x8606_testcomplete_error
-            Trace.TraceError("Error : " & enex.ToString())
+            newEx.ErrorNumber = enuExceptionNumber.AU1x8606_testcomplete_error
+            Trace.TraceError("Error : " & newEx.ToString())
             tools.traceHelp.finTrace(MyBase.GetType.ToString, "TestComplete")
-            Throw enex
+            Throw newEx
         End Try
         tools.traceHelp.finTrace(MyBase.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

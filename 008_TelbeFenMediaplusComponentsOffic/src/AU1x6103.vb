@@ -89,7 +89,7 @@ Friend Class AU1x6103
             ' Tâches finales
             My.Component.PreInit.FinalTasks(userParameters)
 
-        Catch exec As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' A WindowsApplicationException is rethrown as it is, so it keeps its own
             ' ErrorNumber. Any other exception is wrapped below with this class's phase
             ' number. FinTrace runs on every exit path to pair with DebutTrace.
@@ -99,13 +99,13 @@ Friend Class AU1x6103
         Catch ex As Exception
             ' The original exception is kept as the inner exception, so its details appear in
             ' the traced ToString output.
-            Dim exec As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            exec.ErrorNumber = enuExceptionNumber.AU1x6103_PreInit_Error
-            Trace.TraceError("Error : " & exec.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6103_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString())
 
             ' Affiche les valeurs de sortie
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
-            Throw exec
+            Throw newEx
 
         End Try
 
@@ -156,16 +156,16 @@ Friend Class AU1x6103
             ' Taches finales
             My.Component.Init.FinalTasks()
 
-        Catch exec As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
 
         Catch ex As Exception
-            Dim exec As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            exec.ErrorNumber = enuExceptionNumber.AU1x6103_Init_Error
-            Trace.TraceError("Error : " & exec.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6103_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
-            Throw exec
+            Throw newEx
         Finally
             ' Finally runs on the early not-Ok return as well, so both locals are cleared on
             ' every path.
@@ -209,18 +209,18 @@ Friend Class AU1x6103
                 Return ReadyState
             End If
 
-        Catch exec As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
             Throw
 
         Catch ex As Exception
-            Dim exec As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            exec.ErrorNumber = enuExceptionNumber.AU1x6103_InitComplete_Error
-            Trace.TraceError("Error : " & exec.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6103_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
 
             ' Affiche les valeurs de sortie
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
-            Throw exec
+            Throw newEx
 
         End Try
 
@@ -285,18 +285,18 @@ Friend Class AU1x6103
                 Return ReadyState
             End If
 
-        Catch exec As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw
 
         Catch ex As Exception
-            Dim exec As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            exec.ErrorNumber = enuExceptionNumber.AU1x6103_PreTest_Error
-            Trace.TraceError("Error : " & exec.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6103_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString())
 
             ' Affiche les valeurs de sortie
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
-            Throw exec
+            Throw newEx
 
         End Try
 
@@ -368,16 +368,16 @@ Friend Class AU1x6103
             result.Score = 100
             result.Message = My.Component.Resources.AuResources.HtmlWellDone
 
-        Catch exec As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
             Throw
 
         Catch ex As Exception
-            Dim exec As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            exec.ErrorNumber = enuExceptionNumber.AU1x6103_Test_Error
-            Trace.TraceError("Error : " & exec.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6103_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
-            Throw exec
+            Throw newEx
 
         Finally
             ' The TableDef reference is released on every exit path, including the early
@@ -449,17 +449,17 @@ Friend Class AU1x6103
             ' Tâches finales
             My.Component.TestComplete.finalTasks(Me.Paths.WorkingFolder)
 
-        Catch exec As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
 
         Catch ex As Exception
-            Dim exec As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            exec.ErrorNumber = enuExceptionNumber.AU1x6103_TestComplete_Error
-            Trace.TraceError("Error : " & exec.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6103_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             ' Affiche les valeurs de sortie
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
-            Throw exec
+            Throw newEx
 
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

@@ -115,12 +115,12 @@ Friend Class AU1x6116
         Catch ex As System.Exception
             ' Any other exception is wrapped with this phase's error number and the original kept
             ' as the inner exception.
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, ex)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString, ex)
 
-            vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_PreInit_Error
-            Trace.TraceError("Error : " & vioBaseException.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6116_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
-            Throw vioBaseException
+            Throw newEx
         End Try
         ' Every exit from a phase calls FinTrace once to balance the DebutTrace at its start.
         TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -171,12 +171,12 @@ Friend Class AU1x6116
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch ex As System.Exception
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
 
-            vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_Init_Error
-            Trace.TraceError("Error : " & vioBaseException.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6116_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
-            Throw vioBaseException
+            Throw newEx
 
         Finally
             vioFileInfos = Nothing
@@ -221,12 +221,12 @@ Friend Class AU1x6116
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
         Catch ex As System.Exception
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString, ex)
 
-            vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_InitComplete_Error
-            Trace.TraceError("Error : " & vioBaseException.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6116_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
-            Throw vioBaseException
+            Throw newEx
         End Try
 
 
@@ -281,12 +281,12 @@ Friend Class AU1x6116
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch ex As System.Exception
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, ex)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString, ex)
 
-            vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_PreTest_Error
-            Trace.TraceError("Error : " & vioBaseException.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6116_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
-            Throw vioBaseException
+            Throw newEx
         End Try
 
 
@@ -328,12 +328,12 @@ Friend Class AU1x6116
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch ex As System.Exception
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, ex)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString, ex)
 
-            vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_Test_Error
-            Trace.TraceError("Error : " & vioBaseException.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6116_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-            Throw vioBaseException
+            Throw newEx
         End Try
 
 
@@ -403,12 +403,12 @@ Friend Class AU1x6116
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
         Catch ex As System.Exception
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, ex)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString, ex)
 
-            vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_TestComplete_Error
-            Trace.TraceError("Error : " & vioBaseException.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6116_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-            Throw vioBaseException
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
@@ -470,12 +470,12 @@ Friend Class AU1x6116
             TraceHelp.FinTrace("AU1x6116", "GetDatabase116")
             Throw
         Catch ex As System.Exception
-            Dim vioBaseException As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la fonction getDatabase116 du point 116", ex)
+            Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la fonction getDatabase116 du point 116", ex)
 
-            vioBaseException.ErrorNumber = enuExceptionNumber.AU1x6116_GetDatabase116
-            Trace.TraceError("Error : " & vioBaseException.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6116_GetDatabase116
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace("AU1x6116", "GetDatabase116")
-            Throw vioBaseException
+            Throw newEx
         End Try
 
     End Function

@@ -119,11 +119,11 @@ Friend Class AU1x6208
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
         Catch ex As System.Exception
-            Dim oWS As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
-            oWS.ErrorNumber = enuExceptionNumber.AU1x6208_PreInit_Error
-            Trace.TraceError("Error : " & oWS.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6208_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
-            Throw oWS
+            Throw newEx
         End Try
         ' The inherited PreInit runs only when every step above succeeded; each early return skips
         ' it.
@@ -172,11 +172,11 @@ Friend Class AU1x6208
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch ex As System.Exception
-            Dim oWS As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-            oWS.ErrorNumber = enuExceptionNumber.AU1x6208_Init_Error
-            Trace.TraceError("Error : " & oWS.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6208_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
-            Throw oWS
+            Throw newEx
 
         Finally
             fi = Nothing
@@ -227,11 +227,11 @@ Friend Class AU1x6208
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
         Catch ex As System.Exception
-            Dim oWS As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-            oWS.ErrorNumber = enuExceptionNumber.AU1x6208_InitComplete_Error
-            Trace.TraceError("Error : " & oWS.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6208_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
-            Throw oWS
+            Throw newEx
 
         End Try
         ' The inherited InitComplete is skipped when either CommonTasks or FinalTasks returns a
@@ -330,11 +330,11 @@ Friend Class AU1x6208
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch ex As System.Exception
-            Dim oWS As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
-            oWS.ErrorNumber = enuExceptionNumber.AU1x6208_PreTest_Error
-            Trace.TraceError("Error : " & oWS.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6208_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
-            Throw oWS
+            Throw newEx
         End Try
         ' The inherited PreTest runs only after every check has passed.
         TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -382,11 +382,11 @@ Friend Class AU1x6208
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch ex As System.Exception
-            Dim oWS As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
-            oWS.ErrorNumber = enuExceptionNumber.AU1x6208_Test_Error
-            Trace.TraceError("Error : " & oWS.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6208_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-            Throw oWS
+            Throw newEx
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Ok")
         Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -447,11 +447,11 @@ Friend Class AU1x6208
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
         Catch ex As System.Exception
-            Dim oWS As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
-            oWS.ErrorNumber = enuExceptionNumber.AU1x6208_TestComplete_Error
-            Trace.TraceError("Error : " & oWS.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6208_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-            Throw oWS
+            Throw newEx
 
         End Try
         ' The inherited TestComplete runs only after all files are closed and the working folder

@@ -169,11 +169,11 @@ Class AU1x6303
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim lioEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
-            lioEx.ErrorNumber = enuExceptionNumber.AU1x6303_PreInit_Error
-            Trace.TraceError("Error : " & lioEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6303_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw lioEx
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -230,11 +230,11 @@ Class AU1x6303
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim lioEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            lioEx.ErrorNumber = enuExceptionNumber.AU1x6303_Init_Error
-            Trace.TraceError("Error : " & lioEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6303_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw lioEx
+            Throw newEx
         Finally
             lioFileinfos = Nothing
             lioFolderInfos = Nothing
@@ -309,11 +309,11 @@ Class AU1x6303
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim lioEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            lioEx.ErrorNumber = enuExceptionNumber.AU1x6303_InitComplete_Error
-            Trace.TraceError("Error : " & lioEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6303_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw lioEx
+            Throw newEx
         Finally
             liofrm = Nothing
             liocontrol = Nothing
@@ -435,11 +435,11 @@ Class AU1x6303
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim lioEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            lioEx.ErrorNumber = enuExceptionNumber.AU1x6303_PreTest_Error
-            Trace.TraceError("Error : " & lioEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6303_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw lioEx
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -490,11 +490,11 @@ Class AU1x6303
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim lioEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            lioEx.ErrorNumber = enuExceptionNumber.AU1x6303_Test_Error
-            Trace.TraceError("Error : " & lioEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6303_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw lioEx
+            Throw newEx
         Finally
             liofrm = Nothing
         End Try
@@ -565,11 +565,11 @@ Class AU1x6303
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim lioEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            lioEx.ErrorNumber = enuExceptionNumber.AU1x6303_TestComplete_Error
-            Trace.TraceError("Error : " & lioEx.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6303_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw lioEx
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

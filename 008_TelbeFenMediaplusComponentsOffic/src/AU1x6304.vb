@@ -109,19 +109,19 @@ Friend Class AU1x6304
             Throw
         Catch ErrorException As System.Exception
             ' Création d'un exception utilisable par le client
-            Dim aioWindowsApplicationException As WindowsApplicationException
+            Dim newEx As WindowsApplicationException
 
             ' A WindowsApplicationException is rethrown unchanged, keeping its own error
             ' number. Any other exception is wrapped and tagged with this phase's number.
             ' Every phase uses this same pattern.
-            aioWindowsApplicationException = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString), ErrorException)
-            aioWindowsApplicationException.ErrorNumber = enuExceptionNumber.AU1x6304_PreInit_Error
-            Diagnostics.Trace.TraceError("Error : " & aioWindowsApplicationException.ToString)
+            newEx = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType.ToString), ErrorException)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6304_PreInit_Error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' On relance une erreur
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 
-            Throw aioWindowsApplicationException
+            Throw newEx
 
         End Try
 
@@ -179,14 +179,14 @@ Friend Class AU1x6304
             Throw
         Catch ErrorException As System.Exception
             ' Création d'un exception utilisable par le client
-            Dim aioWindowsApplicationException As WindowsApplicationException
+            Dim newEx As WindowsApplicationException
 
-            aioWindowsApplicationException = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString), ErrorException)
-            aioWindowsApplicationException.ErrorNumber = enuExceptionNumber.AU1x6304_Init_Error
-            Diagnostics.Trace.TraceError(String.Concat("Error : ", aioWindowsApplicationException.ToString))
+            newEx = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString), ErrorException)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6304_Init_Error
+            Diagnostics.Trace.TraceError(String.Concat("Error : ", newEx.ToString))
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             ' On relance une erreur
-            Throw aioWindowsApplicationException
+            Throw newEx
         Finally
             ' Clearing the locals drops this method's references to the file and folder
             ' descriptors.
@@ -246,17 +246,17 @@ Friend Class AU1x6304
             Throw
         Catch ErrorException As System.Exception
             ' Création d'un exception utilisable par le client
-            Dim aioWindowsApplicationException As WindowsApplicationException
+            Dim newEx As WindowsApplicationException
 
             ' The message text matches the Init phase, but the error number identifies
             ' InitComplete.
-            aioWindowsApplicationException = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString), ErrorException)
-            aioWindowsApplicationException.ErrorNumber = enuExceptionNumber.AU1x6304_InitComplete_Error
-            Diagnostics.Trace.TraceError(String.Concat("Error : ", aioWindowsApplicationException.ToString))
+            newEx = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType.ToString), ErrorException)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6304_InitComplete_Error
+            Diagnostics.Trace.TraceError(String.Concat("Error : ", newEx.ToString))
 
             ' On relance une erreur
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw aioWindowsApplicationException
+            Throw newEx
 
         Finally
             ' Releases the references to the Access form and control so this method holds none
@@ -377,14 +377,14 @@ Friend Class AU1x6304
             Throw
         Catch ErrorException As System.Exception
             ' Création d'un exception utilisable par le client
-            Dim aioWindowsApplicationException As WindowsApplicationException
+            Dim newEx As WindowsApplicationException
 
-            aioWindowsApplicationException = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType.ToString), ErrorException)
-            aioWindowsApplicationException.ErrorNumber = enuExceptionNumber.AU1x6304_PreTest_Error
-            Diagnostics.Trace.TraceError(String.Concat("Error : ", aioWindowsApplicationException.ToString))
+            newEx = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType.ToString), ErrorException)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6304_PreTest_Error
+            Diagnostics.Trace.TraceError(String.Concat("Error : ", newEx.ToString))
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             ' On relance une erreur
-            Throw aioWindowsApplicationException
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -434,15 +434,15 @@ Friend Class AU1x6304
             Throw
         Catch ErrorException As System.Exception
             ' Création d'un exception utilisable par le client
-            Dim aioWindowsApplicationException As WindowsApplicationException
+            Dim newEx As WindowsApplicationException
 
-            aioWindowsApplicationException = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ErrorException)
-            aioWindowsApplicationException.ErrorNumber = enuExceptionNumber.AU1x6304_Test_Error
-            Diagnostics.Trace.TraceError("Error : " & aioWindowsApplicationException.ToString)
+            newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ErrorException)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6304_Test_Error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' On relance une erreur
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw aioWindowsApplicationException
+            Throw newEx
         Finally
             aioForm = Nothing
         End Try
@@ -519,14 +519,14 @@ Friend Class AU1x6304
             Throw
         Catch ErrorException As System.Exception
             ' Création d'un exception utilisable par le client
-            Dim aioWindowsApplicationException As WindowsApplicationException
+            Dim newEx As WindowsApplicationException
 
-            aioWindowsApplicationException = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType.ToString), ErrorException)
-            aioWindowsApplicationException.ErrorNumber = enuExceptionNumber.AU1x6304_TestComplete_Error
-            Diagnostics.Trace.TraceError(String.Concat("Error : ", aioWindowsApplicationException.ToString))
+            newEx = New WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType.ToString), ErrorException)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6304_TestComplete_Error
+            Diagnostics.Trace.TraceError(String.Concat("Error : ", newEx.ToString))
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             ' On relance une erreur
-            Throw aioWindowsApplicationException
+            Throw newEx
 
 
         End Try

@@ -97,18 +97,18 @@ Friend Class AU1x6410
 
             TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.PreInit.FinalTasks(userParameters)
 
-        Catch exc1 As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
             Throw
         Catch exc As System.Exception
 
-            Dim exc6 As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType().ToString(), exc)
-            exc6.ErrorNumber = CInt(enuExceptionNumber.AU1x6410_PreInit_Error)
-            System.Diagnostics.Trace.TraceError("Error : " + exc6.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType().ToString(), exc)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU1x6410_PreInit_Error)
+            System.Diagnostics.Trace.TraceError("Error : " + newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
-            Throw exc6
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
         Return MyBase.PreInit()
@@ -143,17 +143,17 @@ Friend Class AU1x6410
             TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.ApplicationManager.Application.OpenCurrentDatabase(Paths.Item("File_DestinationName_1"), False, "")
 
             TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Init.FinalTasks()
-        Catch excbase As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch exc As System.Exception
 
-            Dim excFinal As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType().ToString(), exc)
-            excFinal.ErrorNumber = CInt(enuExceptionNumber.AU1x6410_Init_Error)
-            System.Diagnostics.Trace.TraceError("Error : " + excFinal.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType().ToString(), exc)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU1x6410_Init_Error)
+            System.Diagnostics.Trace.TraceError("Error : " + newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
 
-            Throw excFinal
+            Throw newEx
         Finally
             ' Only the local references are cleared; they are not needed after the copy.
             fileInfos = Nothing
@@ -188,16 +188,16 @@ Friend Class AU1x6410
                 Return myReturn
             End If
 
-        Catch exc1 As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 
             Throw
         Catch exc As System.Exception
-            Dim exc6 As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType().ToString(), exc)
-            exc6.ErrorNumber = CInt(enuExceptionNumber.AU1x6410_InitComplete_Error)
-            System.Diagnostics.Trace.TraceError("Error : " + exc6.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType().ToString(), exc)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU1x6410_InitComplete_Error)
+            System.Diagnostics.Trace.TraceError("Error : " + newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
-            Throw exc6
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
         Return MyBase.InitComplete()
@@ -310,18 +310,18 @@ Friend Class AU1x6410
                 Return myReturn
             End If
 
-        Catch exc1 As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
             Throw
         Catch exc As System.Exception
 
-            Dim exc7 As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType().ToString(), exc)
-            exc7.ErrorNumber = CInt(enuExceptionNumber.AU1x6410_PreTest_Error)
-            System.Diagnostics.Trace.TraceError("Error : " + exc7.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType().ToString(), exc)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU1x6410_PreTest_Error)
+            System.Diagnostics.Trace.TraceError("Error : " + newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
-            Throw exc7
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return MyBase.PreTest()
@@ -364,15 +364,15 @@ Friend Class AU1x6410
                 result.Message = TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.Resources.AuResources.HtmlWellDone
             End If
 
-        Catch exc1 As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch exc As System.Exception
-            Dim exc8 As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType().ToString(), exc)
-            exc8.ErrorNumber = CInt(enuExceptionNumber.AU1x6410_Test_Error)
-            System.Diagnostics.Trace.TraceError("Error : " + exc8.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType().ToString(), exc)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU1x6410_Test_Error)
+            System.Diagnostics.Trace.TraceError("Error : " + newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-            Throw exc8
+            Throw newEx
         Finally
             ' Only the local COM references are dropped; the form stays open in Access.
             myForm = Nothing
@@ -432,18 +432,18 @@ Friend Class AU1x6410
             ' Termine le programme "iOffice" si besoin
             TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.My.Component.TestComplete.finalTasks(Paths.WorkingFolder)
 
-        Catch exc1 As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
             Throw
         Catch exc As System.Exception
 
-            Dim exc7 As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType().ToString(), exc)
-            exc7.ErrorNumber = CInt(enuExceptionNumber.AU1x6410_TestComplete_Error)
-            System.Diagnostics.Trace.TraceError("Error : " + exc7.ToString())
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType().ToString(), exc)
+            newEx.ErrorNumber = CInt(enuExceptionNumber.AU1x6410_TestComplete_Error)
+            System.Diagnostics.Trace.TraceError("Error : " + newEx.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
-            Throw exc7
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return MyBase.TestComplete()

@@ -71,14 +71,14 @@ Friend Class AU1x6420
 			Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 			Throw
 		Catch ex As Exception
-			Dim win As TelbeFen.Common.Exceptions.WindowsApplicationException
-			win = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & _
+			Dim newEx As TelbeFen.Common.Exceptions.WindowsApplicationException
+			newEx = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & _
 			Me.GetType.ToString, ex)
-			win.ErrorNumber = [enuExceptionNumber].AU1x6420_PreInit_Error
-			Trace.TraceError("Error : " & win.ToString)
+			newEx.ErrorNumber = [enuExceptionNumber].AU1x6420_PreInit_Error
+			Trace.TraceError("Error : " & newEx.ToString)
 			
 			Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-			Throw win
+			Throw newEx
 		End Try
 		Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
 		Return MyBase.PreInit
@@ -116,13 +116,13 @@ Friend Class AU1x6420
 			Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 			Throw
 		Catch ex As Exception
-			Dim win As TelbeFen.Common.Exceptions.WindowsApplicationException
-			win = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-			win.ErrorNumber = [enuExceptionNumber].AU1x6420_Init_Error
-			Trace.TraceError("Error : " & win.ToString)
+			Dim newEx As TelbeFen.Common.Exceptions.WindowsApplicationException
+			newEx = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+			newEx.ErrorNumber = [enuExceptionNumber].AU1x6420_Init_Error
+			Trace.TraceError("Error : " & newEx.ToString)
 			
 			Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-			Throw win
+			Throw newEx
 		Finally
 			fils = Nothing
 			frs = Nothing
@@ -161,13 +161,13 @@ Friend Class AU1x6420
 			Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 			Throw
 		Catch ex As Exception
-			Dim win As TelbeFen.Common.Exceptions.WindowsApplicationException
-			win = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-			win.ErrorNumber = [enuExceptionNumber].AU1x6420_InitComplete_Error
-			Trace.TraceError("Error : " & win.ToString)
+			Dim newEx As TelbeFen.Common.Exceptions.WindowsApplicationException
+			newEx = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+			newEx.ErrorNumber = [enuExceptionNumber].AU1x6420_InitComplete_Error
+			Trace.TraceError("Error : " & newEx.ToString)
 			
 			Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-			Throw win
+			Throw newEx
 		End Try
 
 		Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -303,13 +303,13 @@ Friend Class AU1x6420
 			Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 			Throw
 		Catch ex As Exception
-			Dim win As TelbeFen.Common.Exceptions.WindowsApplicationException
-			win = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-			win.ErrorNumber = [enuExceptionNumber].AU1x6420_PreTest_Error
-			Trace.TraceError("Error : " & win.ToString)
+			Dim newEx As TelbeFen.Common.Exceptions.WindowsApplicationException
+			newEx = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+			newEx.ErrorNumber = [enuExceptionNumber].AU1x6420_PreTest_Error
+			Trace.TraceError("Error : " & newEx.ToString)
 			
 			Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-			Throw win
+			Throw newEx
 		End Try
 
 		Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -388,12 +388,12 @@ Friend Class AU1x6420
 			Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
 			Throw
 		Catch ex As Exception
-			Dim win As WindowsApplicationException
-			win = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-			win.ErrorNumber = [enuExceptionNumber].AU1x6420_Test_Error
-			Trace.TraceError("Error : " & win.ToString)
+			Dim newEx As WindowsApplicationException
+			newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+			newEx.ErrorNumber = [enuExceptionNumber].AU1x6420_Test_Error
+			Trace.TraceError("Error : " & newEx.ToString)
 			Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
-			Throw win
+			Throw newEx
 		Finally
 			appReport = Nothing
 			sectReport = Nothing
@@ -448,13 +448,13 @@ Friend Class AU1x6420
 			Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 			Throw
 		Catch ex As Exception
-			Dim win As TelbeFen.Common.Exceptions.WindowsApplicationException
-			win = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-			win.ErrorNumber = [enuExceptionNumber].AU1x6420_TestComplete_Error
-			Trace.TraceError("Error : " & win.ToString)
+			Dim newEx As TelbeFen.Common.Exceptions.WindowsApplicationException
+			newEx = New TelbeFen.Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+			newEx.ErrorNumber = [enuExceptionNumber].AU1x6420_TestComplete_Error
+			Trace.TraceError("Error : " & newEx.ToString)
 			
 			Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-			Throw win
+			Throw newEx
 		End Try
 		Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 		Return MyBase.TestComplete

@@ -104,11 +104,11 @@ Class AU1x6421
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim erreurOnDemand As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            erreurOnDemand.ErrorNumber = enuExceptionNumber.AU1x6421_PreInit_Error
-            Trace.TraceError("Error : " & erreurOnDemand.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6421_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw erreurOnDemand
+            Throw newEx
 
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -156,11 +156,11 @@ Class AU1x6421
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim erreurOnDemand As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            erreurOnDemand.ErrorNumber = enuExceptionNumber.AU1x6421_Init_Error
-            Trace.TraceError("Error : " & erreurOnDemand.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6421_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw erreurOnDemand
+            Throw newEx
         Finally
             ' Cleared whether the copy succeeded or threw.
             UserFileInfo = Nothing
@@ -204,11 +204,11 @@ Class AU1x6421
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim erreurOnDemand As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            erreurOnDemand.ErrorNumber = enuExceptionNumber.AU1x6421_InitComplete_Error
-            Trace.TraceError("Error : " & erreurOnDemand.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6421_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw erreurOnDemand
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 
@@ -316,11 +316,11 @@ Class AU1x6421
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim erreurOnDemand As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            erreurOnDemand.ErrorNumber = enuExceptionNumber.AU1x6421_PreTest_Error
-            Trace.TraceError("Error : " & erreurOnDemand.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6421_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw erreurOnDemand
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 
@@ -390,11 +390,11 @@ Class AU1x6421
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim erreurOnDemand As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            erreurOnDemand.ErrorNumber = enuExceptionNumber.AU1x6421_Test_Error
-            Trace.TraceError("Error : " & erreurOnDemand.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6421_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw erreurOnDemand
+            Throw newEx
         Finally
             ObjectReport = Nothing
             detailSection = Nothing
@@ -457,12 +457,12 @@ Class AU1x6421
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim erreurOnDemand As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            erreurOnDemand.ErrorNumber = enuExceptionNumber.AU1x6421_TestComplete_Error
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6421_TestComplete_Error
 
-            Trace.TraceError("Error : " & erreurOnDemand.ToString)
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw erreurOnDemand
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 

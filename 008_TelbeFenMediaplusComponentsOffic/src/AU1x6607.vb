@@ -97,13 +97,13 @@ Friend Class AU1x6607
             ' phase's number.
             Throw ' Renvoi de l'erreur
         Catch ex As Exception
-            Dim _e As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
             ' Each phase has its own number in enuExceptionNumber, so a logged error shows
             ' which phase failed.
-            _e.ErrorNumber = enuExceptionNumber.AU1x6607_PreInit_Error
-            Trace.TraceError("Error : " & _e.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6607_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw _e
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -152,11 +152,11 @@ Friend Class AU1x6607
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw ' Renvoi de l'erreur
         Catch ex As Exception
-            Dim _e As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            _e.ErrorNumber = enuExceptionNumber.AU1x6607_Init_Error
-            Trace.TraceError("Error : " & _e.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6607_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw _e
+            Throw newEx
         Finally
             ' Runs on every exit, including rethrows, so the copy descriptors are not held
             ' after Init.
@@ -209,11 +209,11 @@ Friend Class AU1x6607
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw ' Renvoi de l'erreur
         Catch ex As Exception
-            Dim _e As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            _e.ErrorNumber = enuExceptionNumber.AU1x6607_InitComplete_Error
-            Trace.TraceError("Error : " & _e.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6607_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw _e
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -346,11 +346,11 @@ Friend Class AU1x6607
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw ' Renvoi de l'erreur
         Catch ex As Exception
-            Dim _e As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            _e.ErrorNumber = enuExceptionNumber.AU1x6607_PreTest_Error
-            Trace.TraceError("Error : " & _e.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6607_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw _e
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -432,11 +432,11 @@ Friend Class AU1x6607
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw ' Renvoi de l'erreur
         Catch ex As Exception
-            Dim _e As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            _e.ErrorNumber = enuExceptionNumber.AU1x6607_Test_Error
-            Trace.TraceError("Error : " & _e.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6607_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw _e
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
@@ -504,11 +504,11 @@ Friend Class AU1x6607
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw ' Renvoi de l'erreur
         Catch ex As Exception
-            Dim _e As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            _e.ErrorNumber = enuExceptionNumber.AU1x6607_TestComplete_Error
-            Trace.TraceError("Error : " & _e.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU1x6607_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw _e
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

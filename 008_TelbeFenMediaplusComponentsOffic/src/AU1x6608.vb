@@ -99,12 +99,12 @@ Friend Class AU1x6608
       Throw 
 
     Catch exp As Exception
-      Dim exep As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " &
+      Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " &
           Me.GetType.ToString, exp)
-      exep.ErrorNumber = enuExceptionNumber.AU1x6608_PreInit_Error
-      Trace.TraceError("Error : " & exep.ToString)
+      newEx.ErrorNumber = enuExceptionNumber.AU1x6608_PreInit_Error
+      Trace.TraceError("Error : " & newEx.ToString)
       AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-      Throw exep
+      Throw newEx
     End Try
 
 
@@ -170,11 +170,11 @@ Friend Class AU1x6608
       Throw ' Passe l'exception au niveau supérieur
 
     Catch exp As Exception
-      Dim exep As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exp)
-      exep.ErrorNumber = enuExceptionNumber.AU1x6608_Init_Error
-      Trace.TraceError("Error : " & exep.ToString)
+      Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exp)
+      newEx.ErrorNumber = enuExceptionNumber.AU1x6608_Init_Error
+      Trace.TraceError("Error : " & newEx.ToString)
       AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-      Throw exep
+      Throw newEx
     Finally
       'libere la mémoire liée aux paramètres de la copie
 
@@ -237,11 +237,11 @@ Friend Class AU1x6608
       Throw ' Passe l'exception au niveau supérieur
 
     Catch exp As Exception
-      Dim exep As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exp)
-      exep.ErrorNumber = enuExceptionNumber.AU1x6608_InitComplete_Error
-      Trace.TraceError("Error : " & exep.ToString)
+      Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exp)
+      newEx.ErrorNumber = enuExceptionNumber.AU1x6608_InitComplete_Error
+      Trace.TraceError("Error : " & newEx.ToString)
       AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-      Throw exep
+      Throw newEx
     End Try
 
     AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -373,11 +373,11 @@ Friend Class AU1x6608
       Throw ' Passe l'exception au niveau supérieur
 
     Catch exp As Exception
-      Dim exep As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, exp)
-      exep.ErrorNumber = enuExceptionNumber.AU1x6608_PreTest_Error
-      Trace.TraceError("Error : " & exep.ToString)
+      Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, exp)
+      newEx.ErrorNumber = enuExceptionNumber.AU1x6608_PreTest_Error
+      Trace.TraceError("Error : " & newEx.ToString)
       AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-      Throw exep
+      Throw newEx
     End Try
 
     AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -426,11 +426,11 @@ Friend Class AU1x6608
       Throw ' Passe l'exception au niveau supérieur
 
     Catch exp As Exception
-      Dim exep As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, exp)
-      exep.ErrorNumber = enuExceptionNumber.AU1x6608_Test_Error
-      Trace.TraceError("Error : " & exep.ToString)
+      Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, exp)
+      newEx.ErrorNumber = enuExceptionNumber.AU1x6608_Test_Error
+      Trace.TraceError("Error : " & newEx.ToString)
       AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-      Throw exep
+      Throw newEx
     End Try
 
     AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
@@ -513,11 +513,11 @@ Friend Class AU1x6608
       Throw ' Passe l'exception au niveau supérieur
 
     Catch exp As Exception
-      Dim exep As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, exp)
-      exep.ErrorNumber = enuExceptionNumber.AU1x6608_TestComplete_Error
-      Trace.TraceError("Error : " & exep.ToString)
+      Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, exp)
+      newEx.ErrorNumber = enuExceptionNumber.AU1x6608_TestComplete_Error
+      Trace.TraceError("Error : " & newEx.ToString)
       AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-      Throw exep
+      Throw newEx
     End Try
 
     AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -112,12 +112,12 @@ Namespace My.Component
             Catch ex As Exception
                 ' Any other exception is wrapped with this method's own number from
                 ' enuExceptionNumber, and the original is kept as the inner exception.
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_CommonTasks_Error
-                Trace.TraceError("Error : " & info2.ToString)
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_CommonTasks_Error
+                Trace.TraceError("Error : " & newEx.ToString)
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_CommonTasks_Error_1
-                Throw info2
+                Throw newEx
 
             End Try
         End Function
@@ -141,12 +141,12 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_FinalTasks_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                         "Une erreur est survenue durant la fonction FinalTasks du PreTest", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_FinalTasks_Error
-                Trace.TraceError("Error : " & info2.ToString)
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_FinalTasks_Error
+                Trace.TraceError("Error : " & newEx.ToString)
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_FinalTasks_Error_2
-                Throw info2
+                Throw newEx
             End Try
         End Function
 
@@ -203,12 +203,12 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_IsDatabaseOpened_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_IsDatabaseOpened_Error
-                Trace.TraceError("Error : " & info2.ToString)
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_IsDatabaseOpened_Error
+                Trace.TraceError("Error : " & newEx.ToString)
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_IsDatabaseOpened_Error_2
-                Throw info2
+                Throw newEx
             Finally
                 ' Drops the reference to the COM Database object; this does not close the
                 ' database.
@@ -285,12 +285,12 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_IsInEditMode_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune isInEditMode de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_IsInEditMode_Error
-                Trace.TraceError("Error : " & info2.ToString)
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_IsInEditMode_Error
+                Trace.TraceError("Error : " & newEx.ToString)
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_IsInEditMode_Error_1
-                Throw info2
+                Throw newEx
             Finally
                 form = Nothing
             End Try
@@ -366,11 +366,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isObjectExist_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_isObjectExist_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_isObjectExist_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isObjectExist_Error
-                Throw info2
+                Throw newEx
             End Try
         End Function
 
@@ -416,11 +416,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isObjectOpened_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_isObjectOpened_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_isObjectOpened_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isObjectOpened_Error
-                Throw info2
+                Throw newEx
             End Try
         End Function
 
@@ -472,11 +472,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isObjectActivated_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_isObjectActivated_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_isObjectActivated_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isObjectActivated_Error
-                Throw info2
+                Throw newEx
             Finally
             End Try
         End Function
@@ -513,11 +513,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_FieldTableOK_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune FieldTableOk de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_FieldTableOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_FieldTableOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_FieldTableOK_Error_2
-                Throw info2
+                Throw newEx
             Finally
                 ListOfFields = Nothing
             End Try
@@ -558,11 +558,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isTableViewOk_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_isTableViewOk_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_isTableViewOk_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isTableViewOk_Error_2
-                Throw info2
+                Throw newEx
             End Try
         End Function
 
@@ -600,11 +600,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_IsValidPrimaryKey_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_IsValidPrimaryKey_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_IsValidPrimaryKey_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_IsValidPrimaryKey_Error_2
-                Throw info2
+                Throw newEx
             Finally
             End Try
         End Function
@@ -639,12 +639,12 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_CountRecord_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_CountRecord_Error
-                Trace.TraceError("Error : " & info2.ToString())
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_CountRecord_Error
+                Trace.TraceError("Error : " & newEx.ToString())
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_CountRecord_Error_2
-                Throw info2
+                Throw newEx
             End Try
         End Function
 #End Region
@@ -682,11 +682,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_SourceFormOK_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_SourceFormOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_SourceFormOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_SourceFormOK_Error_2
-                Throw info2
+                Throw newEx
             Finally
                 common = Nothing
             End Try
@@ -721,11 +721,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_SourceFormOK_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_SourceFormOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_SourceFormOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_SourceFormOK_Error_2
-                Throw info2
+                Throw newEx
             Finally
                 accessObject = Nothing
             End Try
@@ -765,11 +765,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_ControlFormOK_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_ControlFormOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_ControlFormOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_ControlFormOK_Error_2
-                Throw info2
+                Throw newEx
             Finally
                 ActualControlForm = Nothing
             End Try
@@ -805,11 +805,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_ControlFormOK_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_ControlFormOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_ControlFormOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_ControlFormOK_Error_2
-                Throw info2
+                Throw newEx
             Finally
                 ActualControlSubForm = Nothing
             End Try
@@ -857,11 +857,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isControlExist_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_isControlExist_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_isControlExist_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isControlExist_Error_2
-                Throw info2
+                Throw newEx
 
             Finally
                 common = Nothing
@@ -902,11 +902,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isSectionFormExist_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_isSectionFormExist_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_isSectionFormExist_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isSectionFormExist_Error_2
-                Throw info2
+                Throw newEx
 
             Finally
             End Try
@@ -949,11 +949,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_SQLQueryOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_SQLQueryOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
-                Throw info2
+                Throw newEx
             Finally
             End Try
         End Function
@@ -990,11 +990,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_hasQueryField_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_hasQueryField_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
-                Throw info2
+                Throw newEx
             Finally
             End Try
         End Function
@@ -1034,11 +1034,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune SourceQueryOK de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_SourceQueryOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_SourceQueryOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
-                Throw info2
+                Throw newEx
             Finally
             End Try
         End Function
@@ -1073,11 +1073,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_TypeQueryOK_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_TypeQueryOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_TypeQueryOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_TypeQueryOK_Error_2
-                Throw info2
+                Throw newEx
             End Try
         End Function
 #End Region
@@ -1116,11 +1116,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_SourceReportOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_SourceReportOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
-                Throw info2
+                Throw newEx
             End Try
         End Function
 
@@ -1161,11 +1161,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_isLabelReportOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_isLabelReportOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
-                Throw info2
+                Throw newEx
             End Try
         End Function
 
@@ -1198,11 +1198,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_countSectionsReportOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_countSectionsReportOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
-                Throw info2
+                Throw newEx
             End Try
         End Function
 
@@ -1252,11 +1252,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_countSectionsReportOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_countSectionsReportOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME)
-                Throw info2
+                Throw newEx
             End Try
         End Function
 
@@ -1291,11 +1291,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isSectionReportExist_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_isSectionReportExist_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_isSectionReportExist_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isSectionReportExist_Error_2
-                Throw info2
+                Throw newEx
             End Try
         End Function
 
@@ -1342,11 +1342,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isControlExist_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_isControlExist_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_isControlExist_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_isControlExist_Error_2
-                Throw info2
+                Throw newEx
 
             Finally
                 common = Nothing
@@ -1390,11 +1390,11 @@ Namespace My.Component
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_TextLabelOK_Error_1
                 Throw
             Catch ex As Exception
-                Dim info2 As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
+                Dim newEx As New TelbeFen.Common.Exceptions.WindowsApplicationException( _
                     "Une erreur est survenue durant l'appel de la méthode commune " & METHOD_NAME & " de pré-test d'une AU", ex)
-                info2.ErrorNumber = enuExceptionNumber.PreTest_TextLabelOK_Error
+                newEx.ErrorNumber = enuExceptionNumber.PreTest_TextLabelOK_Error
                 TraceHelp.FinTrace(CLASS_NAME, METHOD_NAME) 'PreTest_TextLabelOK_Error_2
-                Throw info2
+                Throw newEx
             End Try
         End Function
 #End Region

@@ -311,10 +311,10 @@ Friend Class AU1x8116
                 ' Only when the failed state's numeric value is 0 are the working folder's files
                 ' closed first. If that call returns anything other than 1, its state is returned
                 ' in place of the original.
-                If result.ReadyState = 0 Then
+                If result.ReadyState = enuState.None Then
                     Dim _result As ReadyState
                     _result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If _result.ReadyState <> 1 Then
+                    If _result.ReadyState <> enuState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return _result
                     End If

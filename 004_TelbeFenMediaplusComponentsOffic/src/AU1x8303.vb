@@ -101,14 +101,14 @@ Friend Class AU1x8303
 
             'pre-initialisation
             Dim RS As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return RS
             End If
 
             'Vérifie la version de l'office
             RS = My.Component.PreInit.IsValidApplication
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return RS
             End If
@@ -164,7 +164,7 @@ Friend Class AU1x8303
 
             'tâches communes
             Dim RS As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return RS
             End If
@@ -217,7 +217,7 @@ Friend Class AU1x8303
 
             'tâches communes
             Dim RS As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return RS
             End If
@@ -245,7 +245,7 @@ Friend Class AU1x8303
             RS = My.Component.InitComplete.FinalTasks()
             ' Final tasks can still refuse readiness after the snapshots are taken; the
             ' snapshots are kept either way.
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return RS
             End If
@@ -282,7 +282,7 @@ Friend Class AU1x8303
 
             'tâches communes
             Dim RS As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
@@ -295,28 +295,28 @@ Friend Class AU1x8303
             ' Checks run in order and stop at the first one not ready: database, then
             ' existence of table, form and expected query, then form open and active, then
             ' modes, then the InitComplete snapshots.
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
 
             'Vérifie si la Table existe
             RS = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
 
             'Vérifie si la Form existe
             RS = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
 
             'Vérifie si la requête source attendue existe
             RS = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_EndSourceForm"), Microsoft.Office.Interop.Access.AcObjectType.acQuery)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
@@ -324,7 +324,7 @@ Friend Class AU1x8303
 
             'Vérifie si la Form est ouverte
             RS = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
@@ -332,7 +332,7 @@ Friend Class AU1x8303
 
             'Vérifie si la Form est activée
             RS = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
@@ -340,14 +340,14 @@ Friend Class AU1x8303
 
             'Vérifie que l'application n'est pas en mode édition
             RS = My.Component.PreTest.IsInEditMode(False)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
 
             'controle le mode pour la form
             RS = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), Microsoft.Office.Interop.Access.AcObjectType.acForm)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
@@ -355,28 +355,28 @@ Friend Class AU1x8303
 
             'controle le mode pour la table
             RS = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
 
             'controle fieldTable 
             RS = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
 
             'controle initControlForm
             RS = My.Component.PreTest.ControlFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), initControlForm)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
 
             'tâches finales
             RS = My.Component.PreTest.FinalTasks()
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return RS
             End If
@@ -417,16 +417,16 @@ Friend Class AU1x8303
             If form.RecordSource.ToLower = My.Component.Resources.AuResources.GetStringValue("Var_Table").ToLower Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
-                ' Ready state 1 means the test ran, not that the learner passed; the grade
+                ' Ready state Ok means the test ran, not that the learner passed; the grade
                 ' travels in result.
-                Return New AssignedUnit.ReadyState(1)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'source of form is the expected one ?
             If form.RecordSource.ToLower <> My.Component.Resources.AuResources.GetStringValue("Var_EndSourceForm").ToLower Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(1)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only when the record source is the expected query and not the table.
@@ -448,7 +448,7 @@ Friend Class AU1x8303
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
         ' Reached only after both record-source checks passed and the score was set to 100.
-        Return New AssignedUnit.ReadyState(1)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -463,14 +463,14 @@ Friend Class AU1x8303
 
             'tâches communes
             Dim RS As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When common tasks report state 0, files in the working folder are still
                 ' closed before returning; any other not-ready state returns at once without
                 ' closing them.
-                If RS.ReadyState = 0 Then
+                If RS.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' Its result replaces the common tasks' state only when closing fails.
                     Dim closeRS As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeRS.ReadyState <> 1 Then
+                    If closeRS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeRS
                     End If
@@ -487,7 +487,7 @@ Friend Class AU1x8303
 
             'ferme tout autre document
             RS = My.Component.TestComplete.CloseOtherFiles()
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return RS
             End If
@@ -497,7 +497,7 @@ Friend Class AU1x8303
 
             'Ferme tous les fichiers d'JalraLor
             RS = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If RS.ReadyState <> 1 Then
+            If RS.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return RS
             End If

@@ -82,12 +82,12 @@ Friend Class AU1x8307
             readyStateReturned = My.Component.PreInit.initAU(Resources)
             ' Any ReadyState other than 1 stops the phase at once and is returned as is,
             ' skipping the later steps and the base method. Every phase follows the same rule.
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyStateReturned
             End If
             readyStateReturned = My.Component.PreInit.IsValidApplication()
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
                 Return readyStateReturned
             End If
@@ -140,7 +140,7 @@ Friend Class AU1x8307
             Dim readyStateReturned As AssignedUnit.ReadyState
 
             readyStateReturned = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
                 Return readyStateReturned
             End If
@@ -195,7 +195,7 @@ Friend Class AU1x8307
             Dim readyStateReturned As AssignedUnit.ReadyState
 
             readyStateReturned = My.Component.InitComplete.CommonTasks()
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return readyStateReturned
             End If
@@ -223,7 +223,7 @@ Friend Class AU1x8307
             SqlInitString = My.Component.ApplicationManager.Application.CurrentDb().QueryDefs(My.Component.Resources.AuResources.GetStringValue("Var_QueryAdressesClients")).SQL
 
             readyStateReturned = My.Component.InitComplete.FinalTasks()
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
                 Return readyStateReturned
             End If
@@ -266,7 +266,7 @@ Friend Class AU1x8307
 
             ' général
             readyStateReturned = My.Component.PreTest.CommonTasks()
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
@@ -274,38 +274,38 @@ Friend Class AU1x8307
             ' Access is activated before the open-database check and the object checks below.
             My.Component.ApplicationManager.Activate()
             readyStateReturned = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             ' objetcts
             readyStateReturned = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_TableCommandes"), AcObjectType.acTable)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_TableClients"), AcObjectType.acTable)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_SourceForm"), AcObjectType.acForm)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm1"), AcObjectType.acForm)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm2"), AcObjectType.acForm)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
@@ -313,94 +313,94 @@ Friend Class AU1x8307
             ' The form must be open, then active, then in a valid mode before its controls and
             ' sources are compared.
             readyStateReturned = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
             readyStateReturned = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.IsInEditMode(True)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             ' form
             readyStateReturned = My.Component.PreTest.ControlFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), initControlForm)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.ControlFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SubForm1"), My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm1"), initControlSubForm1)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.ControlFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SubForm2"), My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm2"), initControlSubForm2)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SourceForm"))
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SubForm1"), My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm1"))
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.SourceFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), My.Component.Resources.AuResources.GetStringValue("Var_SubForm2"), My.Component.Resources.AuResources.GetStringValue("Var_SourceSubForm2"))
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             ' tables
             readyStateReturned = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_TableCommandes"), initFieldTableCommandes)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_TableClients"), initFieldTableClients)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             readyStateReturned = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_TableLignesCommandes"), initFieldTableLignesCommandes)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             'querydef
             readyStateReturned = My.Component.PreTest.SQLQueryOK(My.Component.Resources.AuResources.GetStringValue("Var_QueryAdressesClients"), SqlInitString)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
 
             'final task
             readyStateReturned = My.Component.PreTest.FinalTasks()
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                 Return readyStateReturned
             End If
@@ -453,10 +453,10 @@ Friend Class AU1x8307
             If tableCommandeRecord.RecordCount = 0 Or tableLigneCommandeRecord.RecordCount = 0 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                ' A wrong answer still returns ReadyState 1. The outcome travels in result,
+                ' A wrong answer still returns ReadyState Ok. The outcome travels in result,
                 ' whose Score stays as New AssignedUnit.Result left it; only a full pass sets
                 ' 100.
-                Return New AssignedUnit.ReadyState(1)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Fields 1 to 4 are looked up in the Commandes table and fields 5 to 7 in the line
@@ -467,7 +467,7 @@ Friend Class AU1x8307
                 If IsDBNull(tableCommandeRecord.Fields(My.Component.Resources.AuResources.GetStringValue("Var_Field" & i & "_Name")).Value) Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                    Return New AssignedUnit.ReadyState(1)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -475,7 +475,7 @@ Friend Class AU1x8307
                 If IsDBNull(tableLigneCommandeRecord.Fields(My.Component.Resources.AuResources.GetStringValue("Var_Field" & i & "_Name")).Value) Then
                     result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                     TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                    Return New AssignedUnit.ReadyState(1)
+                    Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
                 End If
             Next
 
@@ -497,7 +497,7 @@ Friend Class AU1x8307
                tableLigneCommandeRecord.Fields(My.Component.Resources.AuResources.GetStringValue("Var_Field7_Name")).Value.ToString().ToLower <> "2" Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_SRF")
                 TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Html_Response_SRF")
-                Return New AssignedUnit.ReadyState(1)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' Reached only when every check above has passed.
@@ -521,7 +521,7 @@ Friend Class AU1x8307
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "Test", "Ok")
 
-        Return New AssignedUnit.ReadyState(1)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
 #End Region
@@ -542,13 +542,13 @@ Friend Class AU1x8307
             Dim readyStateReturned As AssignedUnit.ReadyState
 
             readyStateReturned = My.Component.TestComplete.CommonTasks()
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' Only a state of 0 leads to closing the files in the working folder. Other
                 ' non-ready states return with the files left as they are. If closing fails,
                 ' its state is returned instead of the 0.
-                If readyStateReturned.ReadyState = 0 Then
+                If readyStateReturned.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If closeResult.ReadyState <> 1 Then
+                    If closeResult.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                         Return closeResult
                     End If
@@ -564,7 +564,7 @@ Friend Class AU1x8307
             My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
             readyStateReturned = My.Component.TestComplete.CloseOtherFiles()
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return readyStateReturned
             End If
@@ -572,7 +572,7 @@ Friend Class AU1x8307
             My.Component.TestComplete.RestoreParamUser(userParameters)
 
             readyStateReturned = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-            If readyStateReturned.ReadyState <> 1 Then
+            If readyStateReturned.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
                 Return readyStateReturned
             End If

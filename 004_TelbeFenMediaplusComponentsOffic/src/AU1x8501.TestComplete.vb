@@ -23,7 +23,7 @@ Partial Friend Class AU1x8501
                 ' Only a state whose value is 0 also closes the files in the working folder
                 ' before returning. Any other non-Ok state returns at once without closing
                 ' them.
-                If returnValue.ReadyState = 0 Then
+                If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeValue As AssignedUnit.ReadyState
                     closeValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
 

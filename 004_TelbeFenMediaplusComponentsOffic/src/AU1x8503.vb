@@ -66,7 +66,7 @@ Class AU1x8503
             Dim ReadyStateVar As AssignedUnit.ReadyState = My.Component.PreInit.initAU(Resources)
             ' Any state other than 1 stops the phase and is passed back to the caller as it
             ' is. The same rule applies after every step in every phase.
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return ReadyStateVar
             End If
@@ -74,7 +74,7 @@ Class AU1x8503
             ' The application is checked only after the resource strings are initialised. This
             ' runs before the working folder is touched.
             ReadyStateVar = My.Component.PreInit.IsValidApplication()
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return ReadyStateVar
@@ -129,7 +129,7 @@ Class AU1x8503
         Try
             ' common code off the  init
             Dim ReadyStateVar As AssignedUnit.ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return ReadyStateVar
@@ -192,7 +192,7 @@ Class AU1x8503
 
             ' common code at the initcomplete step
             Dim ReadyStateVar As AssignedUnit.ReadyState = My.Component.InitComplete.CommonTasks()
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return ReadyStateVar
@@ -215,7 +215,7 @@ Class AU1x8503
             End If
             ' perform the final tasks of the initcomplete step
             ReadyStateVar = My.Component.InitComplete.FinalTasks()
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return ReadyStateVar
@@ -254,7 +254,7 @@ Class AU1x8503
         Try
             ' common code at the PreTest step
             Dim ReadyStateVar As AssignedUnit.ReadyState = My.Component.PreTest.CommonTasks()
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyStateVar
@@ -267,7 +267,7 @@ Class AU1x8503
 
             ' is the database open or not
             ReadyStateVar = My.Component.PreTest.IsDatabaseOpened(Me.Paths("File_DestinationName_1"), Me.Paths)
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyStateVar
@@ -275,7 +275,7 @@ Class AU1x8503
 
             'check if the table Clients exist
             ReadyStateVar = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyStateVar
@@ -283,7 +283,7 @@ Class AU1x8503
 
             'verify the existence of the report
             ReadyStateVar = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyStateVar
@@ -291,7 +291,7 @@ Class AU1x8503
 
             ' is the report window open or not
             ReadyStateVar = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyStateVar
@@ -299,7 +299,7 @@ Class AU1x8503
 
             'verify the activation of the report
             ReadyStateVar = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyStateVar
@@ -307,7 +307,7 @@ Class AU1x8503
 
             ' is the focus on the ribbon or not 
             ReadyStateVar = My.Component.PreTest.IsInEditMode(False)
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyStateVar
@@ -315,7 +315,7 @@ Class AU1x8503
 
             ' check the mode of the table Clients
             ReadyStateVar = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Microsoft.Office.Interop.Access.AcObjectType.acTable)
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyStateVar
@@ -323,7 +323,7 @@ Class AU1x8503
 
             'test the mode of the report
             ReadyStateVar = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), Microsoft.Office.Interop.Access.AcObjectType.acReport)
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyStateVar
@@ -331,7 +331,7 @@ Class AU1x8503
 
             'test the field value in the table
             ReadyStateVar = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyStateVar
@@ -339,7 +339,7 @@ Class AU1x8503
 
             'test the data source of the report
             ReadyStateVar = My.Component.PreTest.SourceReportOK(My.Component.Resources.AuResources.GetStringValue("var_ReportClientsDep_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyStateVar
@@ -347,7 +347,7 @@ Class AU1x8503
 
             ' do the final tasks
             ReadyStateVar = My.Component.PreTest.FinalTasks()
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return ReadyStateVar
@@ -500,15 +500,15 @@ Class AU1x8503
         Try
             ' common code 
             Dim ReadyStateVar As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A common-task state of 0 still closes the files left in the working folder
                 ' before returning. Any other state other than 1 returns straight away without
                 ' closing anything.
-                If ReadyStateVar.ReadyState = 0 Then
+                If ReadyStateVar.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' The working folder is the same one PreInit emptied and Init copied the
                     ' database into.
                     Dim ReadyStateVarClose As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If ReadyStateVarClose.ReadyState <> 1 Then
+                    If ReadyStateVarClose.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'Logs
                         TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         ' If closing fails, that failure is returned in place of the
@@ -528,7 +528,7 @@ Class AU1x8503
 
             ' close other files: Access and all other files opened for instance
             ReadyStateVar = My.Component.TestComplete.CloseOtherFiles()
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return ReadyStateVar
@@ -539,7 +539,7 @@ Class AU1x8503
 
             ' close files again in working folder
             ReadyStateVar = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If ReadyStateVar.ReadyState <> 1 Then
+            If ReadyStateVar.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'Logs
                 TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return ReadyStateVar

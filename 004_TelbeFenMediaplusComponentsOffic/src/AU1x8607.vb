@@ -92,13 +92,13 @@ Class AU1x8607
 
             ' A ReadyState other than 1 stops the phase, and that state is passed back to the
             ' caller unchanged.
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return rdstate
             End If
 
             rdstate = My.Component.PreInit.IsValidApplication
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
                 Return rdstate
             End If
@@ -144,7 +144,7 @@ Class AU1x8607
 
             Dim rdstate As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
 
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "Init")
                 Return rdstate
             End If
@@ -193,7 +193,7 @@ Class AU1x8607
 
             Dim rdstate As ReadyState = My.Component.InitComplete.CommonTasks
 
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return rdstate
             End If
@@ -210,7 +210,7 @@ Class AU1x8607
 
             rdstate = My.Component.InitComplete.FinalTasks()
 
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
                 Return rdstate
             End If
@@ -240,7 +240,7 @@ Class AU1x8607
 
             Dim rdstate As ReadyState = My.Component.PreTest.CommonTasks()
 
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
@@ -252,64 +252,64 @@ Class AU1x8607
             ' returns its state, so later checks can rely on earlier ones. For example, the
             ' query exists before its type or its source is read.
             rdstate = My.Component.PreTest.IsDatabaseOpened(Paths("File_DestinationName_1"), Paths)
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
 
             rdstate = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
 
             rdstate = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
 
             rdstate = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
 
             rdstate = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
 
             ' The False argument is passed to IsInEditMode as the expected state.
             rdstate = My.Component.PreTest.IsInEditMode(False)
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
 
             rdstate = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
 
             rdstate = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), AcObjectType.acQuery)
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
 
             ' The customer query must still be a select query.
             rdstate = My.Component.PreTest.TypeQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), QueryDefTypeEnum.dbQSelect)
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
 
             ' The customer query must still draw from the customer table.
             rdstate = My.Component.PreTest.SourceQueryOK(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"))
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
@@ -317,7 +317,7 @@ Class AU1x8607
             ' The contact-date field must still be in the query, because Test looks for a sort
             ' on it.
             rdstate = My.Component.PreTest.hasQueryField(My.Component.Resources.AuResources.GetStringValue("var_queryClients_Name"), My.Component.Resources.AuResources.GetStringValue("var_fieldDate_Name"))
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
@@ -325,13 +325,13 @@ Class AU1x8607
             ' The learner must not have changed the table's fields compared with the snapshot
             ' from InitComplete.
             rdstate = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), initFieldTable)
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
 
             rdstate = My.Component.PreTest.FinalTasks()
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return rdstate
             End If
@@ -429,12 +429,12 @@ Class AU1x8607
         Try
 
             Dim rdstate As ReadyState = My.Component.TestComplete.CommonTasks
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 ' A state of 0 from CommonTasks still closes the files in the working folder
                 ' before returning. Any other failing state returns without closing them.
-                If rdstate.ReadyState = 0 Then
+                If rdstate.ReadyState = ReadyState.EnuReadyState.None Then
                     Dim rdstateClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                    If rdstateClose.ReadyState <> 1 Then
+                    If rdstateClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                         Return rdstateClose
                     End If
@@ -451,7 +451,7 @@ Class AU1x8607
             My.Component.TestComplete.CloseWorkingFile(Paths("File_DestinationName_1"), Paths)
 
             rdstate = My.Component.TestComplete.CloseOtherFiles()
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return rdstate
             End If
@@ -462,7 +462,7 @@ Class AU1x8607
             ' Ferme les fichiers 'access' de la AU et PF pour ne pas bloqué la phase de reset
             rdstate = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
 
-            If rdstate.ReadyState <> 1 Then
+            If rdstate.ReadyState <> ReadyState.EnuReadyState.Ok Then
 
                 TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
                 Return rdstate

@@ -113,7 +113,7 @@ Class AU1x6303
             lioReadyState = My.Component.PreInit.initAU(Me.Resources)
             ' A ReadyState other than 1 means not ready. It is returned unchanged and every
             ' later step is skipped; the checks below follow the same rule.
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return lioReadyState
             End If
@@ -126,7 +126,7 @@ Class AU1x6303
             lioReadyState = My.Component.PreInit.IsValidApplication()
             ' Access must be valid before the working folder is emptied and the settings are
             ' saved. Returning here leaves both untouched.
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return lioReadyState
             End If
@@ -198,7 +198,7 @@ Class AU1x6303
             ' *** traitements communs  propres à l'AU
             ' *****************************************************************
             lioReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return lioReadyState
             End If
@@ -262,7 +262,7 @@ Class AU1x6303
             ' *****************************************************************
 
             lioReadyState = My.Component.InitComplete.CommonTasks()
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return lioReadyState
             End If
@@ -300,7 +300,7 @@ Class AU1x6303
             lioReadyState = My.Component.InitComplete.FinalTasks()
             ' FinalTasks can still fail after the snapshots are taken; the snapshots stay
             ' filled.
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return lioReadyState
             End If
@@ -337,7 +337,7 @@ Class AU1x6303
         Try
 
             lioReadyState = My.Component.PreTest.CommonTasks()
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
@@ -347,20 +347,20 @@ Class AU1x6303
             ' La base de donnée est ouverte
             lioReadyState = My.Component.PreTest.IsDatabaseOpened(Me.Paths("File_DestinationName_1"), Me.Paths)
             ' Checks against the path of the copy opened in Init, not the source file.
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
 
             ' objet
             lioReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
 
             lioReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
@@ -368,42 +368,42 @@ Class AU1x6303
             ' The query named by "Var_EndSourceForm" must exist, since Test only scores when
             ' the form's RecordSource names it.
             lioReadyState = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("Var_EndSourceForm"), AcObjectType.acQuery)
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
 
             ' Ouverture
             lioReadyState = My.Component.PreTest.isObjectOpened(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
 
             ' Activation
             lioReadyState = My.Component.PreTest.isObjectActivated(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
 
             ' BD et form pas en mode creation d'enregistrement
             lioReadyState = My.Component.PreTest.IsInEditMode(False)
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
 
             ' La form est bien en lecture modifiable
             lioReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
 
             ' La table est bien en lecture modifiable
             lioReadyState = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
@@ -412,7 +412,7 @@ Class AU1x6303
             lioReadyState = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("Var_Table"), initFieldTable)
             ' initFieldTable and initControlForm hold what InitComplete recorded, so
             ' InitComplete has to run first on this instance.
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
@@ -420,13 +420,13 @@ Class AU1x6303
 
             ' ControlFormOK
             lioReadyState = My.Component.PreTest.ControlFormOK(My.Component.Resources.AuResources.GetStringValue("Var_Form"), initControlForm)
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
 
             lioReadyState = My.Component.PreTest.FinalTasks()
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return lioReadyState
             End If
@@ -467,16 +467,16 @@ Class AU1x6303
             ' ignored ("Orders" matches "orders"). A RecordSource still equal to the table
             ' name gives Html_Response_A. Any other name except the end query gives
             ' Html_Response_B. Only the end query name reaches the score of 100. Both failing
-            ' branches still return ReadyState(1): the test ran, result.Message carries the
+            ' branches still return ReadyState Ok: the test ran, result.Message carries the
             ' outcome, and Score is not set here.
             If liofrm.RecordSource.ToLower = My.Component.Resources.AuResources.GetStringValue("Var_Table").ToLower Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New AssignedUnit.ReadyState(1)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             ElseIf liofrm.RecordSource.ToLower <> My.Component.Resources.AuResources.GetStringValue("Var_EndSourceForm").ToLower Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New AssignedUnit.ReadyState(1)
+                Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' *****************************************************************
@@ -500,7 +500,7 @@ Class AU1x6303
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New AssignedUnit.ReadyState(1)
+        Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
     End Function
 
     ''' <summary>
@@ -520,10 +520,10 @@ Class AU1x6303
             ' When CommonTasks returns 0, the working-folder files are still closed before
             ' returning. If that cleanup fails, its state is returned instead of the original
             ' one. Any other value except 1 returns at once without cleanup.
-            If lioReadyState.ReadyState <> 1 Then
-                If lioReadyState.ReadyState = 0 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                If lioReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim lioReadyState2 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If lioReadyState2.ReadyState <> 1 Then
+                    If lioReadyState2.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return lioReadyState2
                     End If
@@ -542,7 +542,7 @@ Class AU1x6303
             My.Component.TestComplete.CloseWorkingFile(Me.Paths("File_DestinationName_1"), Me.Paths)
 
             lioReadyState = My.Component.TestComplete.CloseOtherFiles()
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lioReadyState
             End If
@@ -551,7 +551,7 @@ Class AU1x6303
             ' *****************************************************************
             My.Component.TestComplete.RestoreParamUser(userParameters)
             lioReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If lioReadyState.ReadyState <> 1 Then
+            If lioReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return lioReadyState
             End If

@@ -69,14 +69,14 @@ Friend Class AU1x6305
             Dim reply As ReadyState = My.Component.PreInit.initAU(Resources)
             ' A ReadyState of 1 means carry on. Any other value is handed back unchanged and ends
             ' the phase, so the base PreInit is not reached.
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return reply
             End If
 
             'Check if Access is actived
             reply = My.Component.PreInit.IsValidApplication
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return reply
             End If
@@ -126,7 +126,7 @@ Friend Class AU1x6305
         Try
             'add coomon task
             Dim reply As ReadyState = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return reply
             End If
@@ -178,7 +178,7 @@ Friend Class AU1x6305
         Try
             'add coomon task
             Dim reply As ReadyState = My.Component.InitComplete.CommonTasks()
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return reply
             End If
@@ -200,7 +200,7 @@ Friend Class AU1x6305
 
             'add coomon final task
             reply = My.Component.InitComplete.FinalTasks()
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return reply
             End If
@@ -236,7 +236,7 @@ Friend Class AU1x6305
         Try
             'add coomon task
             Dim reply As ReadyState = My.Component.PreTest.CommonTasks()
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
@@ -246,7 +246,7 @@ Friend Class AU1x6305
 
             ''Check if the database is opened
             reply = My.Component.PreTest.IsDatabaseOpened(Paths.Item("File_DestinationName_1"), Paths)
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
@@ -254,14 +254,14 @@ Friend Class AU1x6305
             'On vérifie l'existance des objets initialement crées
             'test de l'existance de la table
             reply = My.Component.PreTest.isObjectExist(i18n.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
 
             'test de l'existance de la form
             reply = My.Component.PreTest.isObjectExist(i18n.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
@@ -269,7 +269,7 @@ Friend Class AU1x6305
             'On vérifie l'ouverture des objets ayants été ouverts : Table et requêtes doivent être fermés, seule la form doit être ouverte.
             'test que la form est ouverte
             reply = My.Component.PreTest.isObjectOpened(i18n.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
@@ -277,7 +277,7 @@ Friend Class AU1x6305
             'On vérifie que l'objet seul ayant été ouvert lors de l'application AU soit bien activé : Seule la form doit être activée
             'test que la form est activée
             reply = My.Component.PreTest.isObjectActivated(i18n.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
@@ -285,7 +285,7 @@ Friend Class AU1x6305
             'On vérifie si la base est en mode édition
             'We check if the database is in edit mode
             reply = My.Component.PreTest.IsInEditMode(False)
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
@@ -293,12 +293,12 @@ Friend Class AU1x6305
             'On vérifie que les objets ont bien été ouverts en mode Design
             'Test Design View
             reply = My.Component.PreTest.IsValidMode(i18n.AuResources.GetStringValue("Var_Form"), AcObjectType.acForm)
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
             reply = My.Component.PreTest.IsValidMode(i18n.AuResources.GetStringValue("Var_Table"), AcObjectType.acTable)
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
@@ -307,7 +307,7 @@ Friend Class AU1x6305
             'Test Source
             'test des noms + types de form et report
             reply = My.Component.PreTest.SourceFormOK(i18n.AuResources.GetStringValue("Var_Form"), i18n.AuResources.GetStringValue("Var_SourceForm"))
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
@@ -316,7 +316,7 @@ Friend Class AU1x6305
             'Test sources
             'teste des noms + types de champs de la table
             reply = My.Component.PreTest.FieldTableOK(i18n.AuResources.GetStringValue("Var_Table"), initFieldTable)
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
@@ -324,14 +324,14 @@ Friend Class AU1x6305
             ' Compares the current form controls with the name and type pairs recorded in
             ' InitComplete.
             reply = My.Component.PreTest.ControlFormOK(i18n.AuResources.GetStringValue("Var_Form"), initControlForm)
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
 
             'add coomon task
             reply = My.Component.PreTest.FinalTasks()
-            If reply.ReadyState <> 1 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return reply
             End If
@@ -363,10 +363,10 @@ Friend Class AU1x6305
 
             ' When the common task result is not 1, a value of 0 still closes the files in the
             ' working folder before returning. Any other value returns at once.
-            If reply.ReadyState <> 1 Then
-                If reply.ReadyState = 0 Then
+            If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                If reply.ReadyState = ReadyState.EnuReadyState.None Then
                    Dim closeResult As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-                   If closeResult.ReadyState <> 1 Then
+                   If closeResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                       TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                       Return closeResult
                    End If
@@ -384,7 +384,7 @@ Friend Class AU1x6305
             ' If this fails, RestoreParamUser and the folder cleanup below are skipped.
             reply = My.Component.TestComplete.CloseOtherFiles()
             'autoclose result from  listbox or template file
-           If reply.ReadyState <> 1 Then
+           If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return reply
             End If
@@ -394,7 +394,7 @@ Friend Class AU1x6305
 
             'close other file in the jalralor folder
            reply = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
-           If reply.ReadyState <> 1 Then
+           If reply.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return reply
             End If

@@ -65,13 +65,13 @@ Friend Class AU1x6601
         Try
 
             Dim r = My.Component.PreInit.initAU(Me.Resources)
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return r
             End If
 
             r = My.Component.PreInit.IsValidApplication()
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return r
             End If
@@ -126,7 +126,7 @@ Friend Class AU1x6601
 
             ' common tasks
             Dim r = My.Component.Init.CommonTasks(My.Component.Resources.AuResources)
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
                 Return r
             End If
@@ -176,7 +176,7 @@ Friend Class AU1x6601
         Try
 
             Dim r = My.Component.InitComplete.CommonTasks()
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return r
             End If
@@ -189,7 +189,7 @@ Friend Class AU1x6601
 
             ' final tasks
             r = My.Component.InitComplete.FinalTasks()
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
                 Return r
             End If
@@ -216,7 +216,7 @@ Friend Class AU1x6601
         Try
 
             Dim r = My.Component.PreTest.CommonTasks()
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return r
             End If
@@ -226,28 +226,28 @@ Friend Class AU1x6601
             ' check if the database is open
             r = My.Component.PreTest.IsDatabaseOpened(Me.Paths.Item("File_DestinationName_1"), Me.Paths)
             ' Grading needs the working copy to still be the open database.
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return r
             End If
 
             ' is tableClients exist
             r = My.Component.PreTest.isObjectExist(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return r
             End If
 
             ' is the database in edit mode
             r = My.Component.PreTest.IsInEditMode(False)
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return r
             End If
 
             ' is one object already selected
             r = My.Component.PreTest.IsValidMode(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), AcObjectType.acTable)
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return r
             End If
@@ -260,7 +260,7 @@ Friend Class AU1x6601
                 ' object type it is skipped, and Test reports the missing query with response
                 ' G.
                 r = My.Component.PreTest.IsValidMode(My.Component.ApplicationManager.Application.CurrentObjectName, My.Component.ApplicationManager.Application.CurrentObjectType)
-                If r.ReadyState <> 1 Then
+                If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     Return r
                 End If
@@ -271,14 +271,14 @@ Friend Class AU1x6601
             r = My.Component.PreTest.FieldTableOK(My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name"), Me.initFieldTable)
             ' The clients table fields are compared with the snapshot taken in InitComplete,
             ' so a trainee who edits the table is stopped before grading.
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return r
             End If
 
             ' final tasks
             r = My.Component.PreTest.FinalTasks()
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return r
             End If
@@ -300,7 +300,7 @@ Friend Class AU1x6601
     End Function
 
     ''' <summary>
-    ''' Every graded outcome, pass or fail, returns ReadyState 1, because a wrong answer is not
+    ''' Every graded outcome, pass or fail, returns ReadyState Ok, because a wrong answer is not
     ''' an error. Checks run in a fixed order and the first failure sets the message and
     ''' returns. Only a full pass sets Score; result is replaced on every call.
     ''' </summary>
@@ -315,7 +315,7 @@ Friend Class AU1x6601
             If My.Component.ApplicationManager.Application.CurrentObjectType <> AcObjectType.acQuery Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-                Return New Base.AssignedUnit.ReadyState(1)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'is Query saved 
@@ -326,14 +326,14 @@ Friend Class AU1x6601
                 ' A new query that was never saved has the acObjStateNew bit.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_G")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_G")
-                Return New Base.AssignedUnit.ReadyState(1)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             'is Query in Design View
             If My.Component.ApplicationManager.Application.CurrentData.AllQueries.Item(My.Component.ApplicationManager.Application.CurrentObjectName).CurrentView <> AcCurrentView.acCurViewDesign Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_A")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_A")
-                Return New Base.AssignedUnit.ReadyState(1)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' is query type
@@ -343,7 +343,7 @@ Friend Class AU1x6601
             If query.Type <> Dao.QueryDefTypeEnum.dbQSelect Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_H")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_H")
-                Return New Base.AssignedUnit.ReadyState(1)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' is one table only
@@ -351,7 +351,7 @@ Friend Class AU1x6601
             If tablesList.Count = 0 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_B")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_B")
-                Return New Base.AssignedUnit.ReadyState(1)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' The query must use exactly one table, compared without case, so "clients" and
@@ -360,7 +360,7 @@ Friend Class AU1x6601
             If tablesList.Count <> 1 OrElse tablesList(0).ToLower <> My.Component.Resources.AuResources.GetStringValue("var_tableClients_Name").ToLower Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")
-                Return New Base.AssignedUnit.ReadyState(1)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' list of the fields
@@ -370,7 +370,7 @@ Friend Class AU1x6601
             If fieldsList.Count <> 6 Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
-                Return New Base.AssignedUnit.ReadyState(1)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             Dim listName As New List(Of String)
@@ -387,7 +387,7 @@ Friend Class AU1x6601
             If errors <> "" Then
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_E").Replace("#1", errors)
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_E")
-                Return New Base.AssignedUnit.ReadyState(1)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             ' has sort, group or criteria
@@ -399,7 +399,7 @@ Friend Class AU1x6601
                 ' used rather than OrElse, all three helpers always run.
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_F")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_F")
-                Return New Base.AssignedUnit.ReadyState(1)
+                Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
             result.Score = 100
@@ -417,7 +417,7 @@ Friend Class AU1x6601
         End Try
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
-        Return New Base.AssignedUnit.ReadyState(1)
+        Return New Base.AssignedUnit.ReadyState(Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
     End Function
 
@@ -432,12 +432,12 @@ Friend Class AU1x6601
         Try
 
             Dim r As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks()
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' A state of 0 from CommonTasks still closes files in the working folder. If
                 ' that closing fails, its own state is returned instead of r.
-                If r.ReadyState = 0 Then
+                If r.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim closeState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-                    If closeState.ReadyState <> 1 Then
+                    If closeState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return closeState
                     End If
@@ -456,7 +456,7 @@ Friend Class AU1x6601
             r = My.Component.TestComplete.CloseOtherFiles()
             ' A failure here returns early, so user parameters are not restored and the
             ' working folder is not cleared.
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return r
             End If
@@ -466,7 +466,7 @@ Friend Class AU1x6601
 
             ' Close files that are opened into the Jalralor folder
             r = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder)
-            If r.ReadyState <> 1 Then
+            If r.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return r
             End If

@@ -319,7 +319,7 @@ Friend Class AU1x8203
     ''' Operations a effectuer lors du test
     ''' </summary>
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim Tfield As Microsoft.Office.Interop.Access.Dao.TableDef
+        Dim tdfCommandes As Microsoft.Office.Interop.Access.Dao.TableDef
         Dim fieldCodCli As Boolean = False
         Dim itemCodCli As Microsoft.Office.Interop.Access.Dao.DataTypeEnum
         ' These stay 0 until CodeCli is found. They are read only after fieldCodCli is
@@ -341,35 +341,35 @@ Friend Class AU1x8203
 
         Try
 
-            ' Définir la variable Tfield sur objet de definition de la table Commandes
-            Tfield = My.Component.ApplicationManager.Application.CurrentDb.TableDefs((My.Component.Resources.AuResources).GetStringValue("var_tableCommandes_Name"))
+            ' Définir la variable tdfCommandes sur objet de definition de la table Commandes
+            tdfCommandes = My.Component.ApplicationManager.Application.CurrentDb.TableDefs((My.Component.Resources.AuResources).GetStringValue("var_tableCommandes_Name"))
 
             ' Controle si le nombre des champs de la table Commandes est de 4
-            If Tfield.Fields.Count <> 4 Then
+            If tdfCommandes.Fields.Count <> 4 Then
                 result.Message = (My.Component.Resources.AuResources).GetStringValue("Html_Response_SRF")
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_SRF")
                 Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
             ' Analyse des champs de la table Commandes
-            For i As Integer = 0 To Tfield.Fields.Count - 1
+            For i As Integer = 0 To tdfCommandes.Fields.Count - 1
                 ' Controle si il existe un champ "CodeCli"
-                If Tfield.Fields.Item(i).Name.ToLower = (My.Component.Resources.AuResources).GetStringValue("var_FieldCodeCli_Name").ToLower Then
+                If tdfCommandes.Fields.Item(i).Name.ToLower = (My.Component.Resources.AuResources).GetStringValue("var_FieldCodeCli_Name").ToLower Then
                     fieldCodCli = True
-                    itemCodCli = Tfield.Fields.Item(i).Type
-                    FieldCodCliSize = Tfield.Fields.Item(i).Size
+                    itemCodCli = tdfCommandes.Fields.Item(i).Type
+                    FieldCodCliSize = tdfCommandes.Fields.Item(i).Size
                     FieldCodCliPos = i
                 End If
 
                 ' Identifier la position ordinale des champs qui fait l'objet d'un PreTest
-                If Tfield.Fields.Item(i).Name.ToLower = (My.Component.Resources.AuResources).GetStringValue("var_FieldNumCom_Name").ToLower Then
+                If tdfCommandes.Fields.Item(i).Name.ToLower = (My.Component.Resources.AuResources).GetStringValue("var_FieldNumCom_Name").ToLower Then
                     FieldNumCom = i
                 End If
 
-                If Tfield.Fields.Item(i).Name.ToLower = (My.Component.Resources.AuResources).GetStringValue("var_FieldDateCom_Name").ToLower Then
+                If tdfCommandes.Fields.Item(i).Name.ToLower = (My.Component.Resources.AuResources).GetStringValue("var_FieldDateCom_Name").ToLower Then
                     FieldDateCom = i
                 End If
 
-                If Tfield.Fields.Item(i).Name.ToLower = (My.Component.Resources.AuResources).GetStringValue("var_FieldRegle_Name").ToLower Then
+                If tdfCommandes.Fields.Item(i).Name.ToLower = (My.Component.Resources.AuResources).GetStringValue("var_FieldRegle_Name").ToLower Then
                     FieldRegle = i
                 End If
             Next

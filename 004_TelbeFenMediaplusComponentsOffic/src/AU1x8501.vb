@@ -194,20 +194,20 @@ Partial Friend Class AU1x8501
             '-- Copie et Ouverture du fichier Source
             '-------------------------------------------------------------------------------
             '-- Definit la structure ListOfFileInfo
-            Dim pLofi As New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos
+            Dim folderInfos As New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FolderInfos
             ' The copy lands in the working folder that PreInit emptied, so no file left from
             ' an earlier run is reopened.
-            pLofi.SourceFolder = Paths.SourceFilePath
-            pLofi.DestinationFolder = Paths.WorkingFolder
+            folderInfos.SourceFolder = Paths.SourceFilePath
+            folderInfos.DestinationFolder = Paths.WorkingFolder
 
             '-- Fichier 1
             pFi = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(My.Component.Resources.AuResources.GetStringValue("File_SourceName_1"), My.Component.Resources.AuResources.GetStringValue("File_DestinationName_1"))
             ' Only one file is listed. Its destination key is the one used later with
             ' Paths.Item to open, test and close the database.
-            pLofi.FileInfosList.Add(pFi)
+            folderInfos.FileInfosList.Add(pFi)
 
             '-- copie le fichier
-            TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(pLofi, False)
+            TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileSystem.FileCopy(folderInfos, False)
 
             '-------------------------------------------------------------------------------
             '-- Ouvre le fichier de travail.

@@ -358,9 +358,9 @@ Friend Class AU1x8102
             End If
 
             'Verifier le mode d'affichage du formulaire
-            If (My.Component.ApplicationManager.Application.Forms.Item(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName")).CurrentView = Microsoft.Office.Interop.Access.AcFormView.acNormal) Or _
-                (My.Component.ApplicationManager.Application.Forms.Item(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName")).CurrentView = Microsoft.Office.Interop.Access.AcFormView.acFormDS) Or _
-                (My.Component.ApplicationManager.Application.Forms.Item(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName")).CurrentView = Microsoft.Office.Interop.Access.AcFormView.acFormPivotTable) Then
+            If (My.Component.ApplicationManager.Application.Forms.Item(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName")).CurrentView = Microsoft.Office.Interop.Access.AcCurrentView.acCurViewDesign) Or _
+                (My.Component.ApplicationManager.Application.Forms.Item(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName")).CurrentView = Microsoft.Office.Interop.Access.AcCurrentView.acCurViewPivotTable) Or _
+                (My.Component.ApplicationManager.Application.Forms.Item(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName")).CurrentView = Microsoft.Office.Interop.Access.AcCurrentView.acCurViewPivotChart) Then
 
                 ' Initialisation des variables pour la recuperation des messages html 
                 result.Score = 0

@@ -288,7 +288,7 @@ Friend Class AU1x8301
 
 			' 0 is the Single Form default view. Continuous, datasheet and other views are
 			' rejected.
-			If mofrmObject.DefaultView <> 0 Then
+			If mofrmObject.DefaultView <> AcFormView.acNormal Then
 				result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_D")
 				TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
 				Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)

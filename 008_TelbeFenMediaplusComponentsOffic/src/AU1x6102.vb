@@ -266,7 +266,7 @@ Friend Class AU1x6102
             ' Views 0, 3 and 4 score zero, and every other view of the open form passes. Or
             ' does not short-circuit, so all three CurrentView reads always run against the
             ' form.
-            If My.Component.ApplicationManager.Application.Forms(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName")).CurrentView = 0 Or My.Component.ApplicationManager.Application.Forms(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName")).CurrentView = 3 Or My.Component.ApplicationManager.Application.Forms(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName")).CurrentView = 4 Then
+            If My.Component.ApplicationManager.Application.Forms(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName")).CurrentView = AcCurrentView.acCurViewDesign Or My.Component.ApplicationManager.Application.Forms(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName")).CurrentView = AcCurrentView.acCurViewPivotTable Or My.Component.ApplicationManager.Application.Forms(My.Component.Resources.AuResources.GetStringValue("Var_ObjectName")).CurrentView = AcCurrentView.acCurViewPivotChart Then
                 result.Score = 0
                 result.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                 TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_C")

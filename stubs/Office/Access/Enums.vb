@@ -33,6 +33,7 @@ Namespace Global.Microsoft.Office.Interop.Access
         acCurViewFormBrowse = 1
         acCurViewDatasheet = 2
         acCurViewPivotTable = 3
+        acCurViewPivotChart = 4
         acCurViewPreview = 5
         acCurViewReportBrowse = 6
         acCurViewLayout = 7

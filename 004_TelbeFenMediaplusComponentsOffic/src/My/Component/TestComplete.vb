@@ -153,7 +153,7 @@ Namespace My.Component
 
                 End If
 
-            Catch bEx As WindowsApplicationException
+            Catch wae As WindowsApplicationException
 
                 TraceHelp.FinTrace("TestComplete", "CloseWorkingFile")
                 Throw

@@ -372,10 +372,10 @@ Public Overrides Function TestComplete() As Client.Plugin.Base.AssignedUnit.Read
         Dim oReadyState1 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
         If oReadyState1.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-            ' Only the state whose underlying value is 0 also closes the files in the Jalralor
+            ' Only the None state also closes the files in the Jalralor
             ' folders before returning. If that close fails, its state replaces the original
             ' one.
-            If oReadyState1.ReadyState = CType(0, Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState) Then
+            If oReadyState1.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                 Dim oReadyState2 As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
 
                 If oReadyState2.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then

@@ -62,9 +62,9 @@ Class AU4x8210
         Try
             ' Validation que l'application est valide
             Dim ret As AU.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            ' Any ready state other than 1 is returned unchanged, which skips the remaining steps
+            ' Any ready state other than Ok is returned unchanged, which skips the remaining steps
             ' and MyBase.PreInit.
-            If ret.ReadyState <> 1 Then
+            If ret.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "PreInit")
                 Return ret
             End If
@@ -245,7 +245,7 @@ Class AU4x8210
         Try
             ' Appel de la fonction de validation du pre test
             Dim Result As AU.ReadyState = My.Component.PreTest.CommonTasks(Resources)
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return (Result)
             End If
@@ -255,7 +255,7 @@ Class AU4x8210
 
             ' Si l'application est en mode edition
             Result = My.Component.PreTest.IsInEditMode(Resources)
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return (Result)
             End If
@@ -263,56 +263,56 @@ Class AU4x8210
             ' Test si il y a un Workbook
             Result = My.Component.PreTest.GetWorkBook(Resources, excelWorkBook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
             ' The checks after this one use excelWorkBook, so this check must stay ahead of them.
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return (Result)
             End If
 
             ' Test si un Workbook est visible
             Result = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return (Result)
             End If
 
             ' Test si le Workbook est Active
             Result = My.Component.PreTest.IsWorkBookActive(Resources, excelWorkBook)
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return (Result)
             End If
 
             ' Test si le nombre de Sheets dans le workBook bon
             Result = My.Component.PreTest.IsSheetNumberOK(Resources, excelWorkBook, workbookManager.SheetsCount)
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return (Result)
             End If
 
             ' Test si les noms des Sheets sont bon 
             Result = My.Component.PreTest.IsSheetsNameOK(Resources, excelWorkBook, workbookManager.SheetsNames)
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return (Result)
             End If
 
             ' Test si la sheet1 est Active 
             Result = My.Component.PreTest.IsSheetActive(Resources, DirectCast(excelWorkBook.Sheets(1), ExcelInterop.Worksheet))
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return (Result)
             End If
 
             ' Teste si la cellule est correcte [A5]
             Result = My.Component.PreTest.IsValidCell(Resources, DirectCast(excelWorkBook.Sheets(1), ExcelInterop.Worksheet), "A5")
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return (Result)
             End If
 
             ' Test si le commentaire de cellule sont conformes
             Result = My.Component.PreTest.IsCommentOK(Resources, excelWorkBook, workbookManager.CommentCells)
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "PreTest")
                 Return (Result)
             End If
@@ -466,14 +466,14 @@ Class AU4x8210
         Try
             ' Appel de la procedure commune que cloture
             Dim Result As AU.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
 
-                ' Only a ready state of 0 closes the open files in the folders before returning. A
+                ' Only a ready state of None closes the open files in the folders before returning. A
                 ' failure while closing replaces the original result.
-                If Result.ReadyState = 0 Then
+                If Result.ReadyState = AU.ReadyState.EnuReadyState.None Then
                     ' Fermeture des fichiers ouverts
                     Dim GlobalResult As AU.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If GlobalResult.ReadyState <> 1 Then
+                    If GlobalResult.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                         FinTrace(MyBase.GetType().ToString, "TestComplete")
                         Return GlobalResult
                     End If
@@ -486,7 +486,7 @@ Class AU4x8210
 
             ' Si l'application est en mode edition
             Result = My.Component.PreTest.IsInEditMode(Resources)
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "TestComplete")
                 Return (Result)
             End If
@@ -496,7 +496,7 @@ Class AU4x8210
 
             ' Fermeture des fichiers additionnels
             Result = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "TestComplete")
                 Return Result
             End If
@@ -506,7 +506,7 @@ Class AU4x8210
 
             ' Fermeture des fichiers ouverts
             Result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If Result.ReadyState <> 1 Then
+            If Result.ReadyState <> AU.ReadyState.EnuReadyState.Ok Then
                 FinTrace(MyBase.GetType().ToString, "TestComplete")
                 Return Result
             End If

@@ -67,9 +67,9 @@ Friend Class AU4x8505
 
             'Test si EXCEL avec en cours d'execution avec la ligne d'appel
             Dim result As Plugin.Base.AssignedUnit.ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            ' Any state other than 1 goes straight back to the caller, and the later steps in
+            ' Any state other than Ok goes straight back to the caller, and the later steps in
             ' this phase are skipped.
-            If result.ReadyState <> 1 Then
+            If result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -79,7 +79,7 @@ Friend Class AU4x8505
 
             'Test si imprimante par defaut
             result = My.Component.ApplicationManager.IsPrinterExist(Resources)
-            If result.ReadyState <> 1 Then
+            If result.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
@@ -257,7 +257,7 @@ Friend Class AU4x8505
             ' The checks run in this order and return the first state that is not ready. The
             ' workbook checks come after GetWorkBook because they use the workbook it returns.
             rst = My.Component.PreTest.CommonTasks(Resources)
-            If rst.ReadyState <> 1 Then
+            If rst.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rst
             End If
@@ -267,28 +267,28 @@ Friend Class AU4x8505
 
             'Tests en mode edition et imprimante par defaut.
             rst = My.Component.PreTest.IsInEditMode(Resources)
-            If rst.ReadyState <> 1 Then
+            If rst.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rst
             End If
 
             'Test si imprimante par defaut
             rst = My.Component.ApplicationManager.IsPrinterExist(Resources)
-            If rst.ReadyState <> 1 Then
+            If rst.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rst
             End If
 
             'recupere le classeur , le chemin et le workbook
             rst = My.Component.PreTest.GetWorkBook(Resources, excelWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If rst.ReadyState <> 1 Then
+            If rst.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rst
             End If
 
             'test si le workbook est masque
             rst = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If rst.ReadyState <> 1 Then
+            If rst.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rst
             End If
@@ -296,28 +296,28 @@ Friend Class AU4x8505
 
             'test si le workbook est actif
             rst = My.Component.PreTest.IsWorkBookActive(Resources, excelWorkbook)
-            If rst.ReadyState <> 1 Then
+            If rst.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rst
             End If
 
             'Verification du nombre de feuilles
             rst = My.Component.PreTest.IsSheetNumberOK(Resources, excelWorkbook, workbookManager.SheetsCount)
-            If rst.ReadyState <> 1 Then
+            If rst.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rst
             End If
 
             'Verification du nom des feuilles
             rst = My.Component.PreTest.IsSheetsNameOK(Resources, excelWorkbook, workbookManager.SheetsNames)
-            If rst.ReadyState <> 1 Then
+            If rst.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rst
             End If
 
             'Verification du commentaire sur H24 pour chaque onglet
             rst = My.Component.PreTest.IsCommentOK(Resources, excelWorkbook, workbookManager.CommentCells)
-            If rst.ReadyState <> 1 Then
+            If rst.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return rst
             End If
@@ -490,13 +490,13 @@ Friend Class AU4x8505
             Dim rtsValues As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
 
             'test de l'etat du fichier
-            If rtsValues.ReadyState <> 1 Then
-                ' Only state 0 closes the files in the working and template folders before
+            If rtsValues.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                ' Only state None closes the files in the working and template folders before
                 ' returning. Any other non-ready state is returned with the files left open.
-                If rtsValues.ReadyState = 0 Then
+                If rtsValues.ReadyState = Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     Dim rst As Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     'le reste du fichier
-                    If rst.ReadyState <> 1 Then
+                    If rst.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                         Return rst
                     End If
@@ -509,7 +509,7 @@ Friend Class AU4x8505
 
             'test si le testcomplete est en mode edition
             rtsValues = My.Component.PreTest.IsInEditMode(Resources)
-            If rtsValues.ReadyState <> 1 Then
+            If rtsValues.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rtsValues
             End If
@@ -521,7 +521,7 @@ Friend Class AU4x8505
 
             'Fermeture des fichiers ouverts hors jalralor
             rtsValues = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If rtsValues.ReadyState <> 1 Then
+            If rtsValues.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rtsValues
             End If
@@ -531,7 +531,7 @@ Friend Class AU4x8505
 
             'le reste du fichier
             rtsValues = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-            If rtsValues.ReadyState <> 1 Then
+            If rtsValues.ReadyState <> Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return rtsValues
             End If

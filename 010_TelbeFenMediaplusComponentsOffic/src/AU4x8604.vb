@@ -315,7 +315,7 @@ Class AU4x8604
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                     ' A hidden header row and data below row 91 both return the same
                     ' General_Message_D warning.
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(2, content)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, content)
                 End If
 
                 ' Column D must end at or above row 91: the scan goes up from D500 to the last
@@ -328,7 +328,7 @@ Class AU4x8604
                     content.Buttons = Windows.Forms.MessageBoxButtons.OK
                     content.Icon = Windows.Forms.MessageBoxIcon.Warning
                     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(2, content)
+                    Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, content)
                 End If
             End With
 

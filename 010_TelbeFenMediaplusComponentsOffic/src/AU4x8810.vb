@@ -61,9 +61,9 @@ Friend Class AU4x8810
 		Try
 			'On teste le Guid pour voir si c'est la bonne application
 			Dim retour As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-			' A ReadyState of 1 means the phase may go on. Any other value is returned unchanged
+			' A ReadyState of Ok means the phase may go on. Any other value is returned unchanged
 			' and the phase stops there.
-			If retour.ReadyState <> 1 Then
+			If retour.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				FinTrace(Me.GetType.ToString, "PreInit")
 				Return retour
 			End If
@@ -229,7 +229,7 @@ Friend Class AU4x8810
 
 			' The checks run in this order and stop at the first failing state. The sheet and
 			' comment checks below use the oWorkbook passed to GetWorkBook.
-			If retval.ReadyState <> 1 Then
+			If retval.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				FinTrace(Me.GetType.ToString, "PreTest")
 				Return retval
 			End If
@@ -240,49 +240,49 @@ Friend Class AU4x8810
 			'On vérifie avant le test que l'on est bien en mode edition
             retval = My.Component.PreTest.IsInEditMode(Resources)
 
-            If retval.ReadyState <> 1 Then
+            If retval.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return retval
             End If
 
 			'Le WorkBook est-il bien actif
             retval = My.Component.PreTest.GetWorkBook(Resources, oWorkbook, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
-            If retval.ReadyState <> 1 Then
+            If retval.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return retval
             End If
 
 			'Vérifier si le worbook est caché (pour ne pas être forcé à chaque fois qu'un test se lance de le laisser visible)
             retval = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If retval.ReadyState <> 1 Then
+            If retval.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return retval
             End If
 
 			'Le WorkBook est-il bien actif
             retval = My.Component.PreTest.IsWorkBookActive(Resources, oWorkbook)
-            If retval.ReadyState <> 1 Then
+            If retval.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return retval
             End If
 
 			'Vérifier que nb de feuilles identique
             retval = My.Component.PreTest.IsSheetNumberOK(Resources, oWorkbook, oWorkbookManager.SheetsCount)
-            If retval.ReadyState <> 1 Then
+            If retval.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return retval
             End If
 
 			'Vérifier que nom feuilles identique
             retval = My.Component.PreTest.IsSheetsNameOK(Resources, oWorkbook, oWorkbookManager.SheetsNames)
-            If retval.ReadyState <> 1 Then
+            If retval.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return retval
             End If
 
 			'Vérifier que on retrouve bien le commentaire sur la cellule L13 de la page 1 et le commentaire sur la cellule J16 de la page 2
             retval = My.Component.PreTest.IsCommentOK(Resources, oWorkbook, oWorkbookManager.CommentCells)
-            If retval.ReadyState <> 1 Then
+            If retval.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "PreTest")
                 Return retval
             End If
@@ -360,13 +360,13 @@ Friend Class AU4x8810
 		Try
 			'On commence par vérifier que tout est OKy
 			Dim retval As ReadyState = My.Component.TestComplete.CommonTasks(Resources)
-			If retval.ReadyState <> 1 Then
-				' Only a state of 0 also closes the files in the working and template folders
+			If retval.ReadyState <> ReadyState.EnuReadyState.Ok Then
+				' Only a state of None also closes the files in the working and template folders
 				' before returning. Any other failing state returns without closing anything.
-				If retval.ReadyState = 0 Then
+				If retval.ReadyState = ReadyState.EnuReadyState.None Then
 					'Fermer aussi les modèles JalralorSurDemande si Template pas bon
                     Dim retvalClose As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-					If retvalClose.ReadyState <> 1 Then
+					If retvalClose.ReadyState <> ReadyState.EnuReadyState.Ok Then
 						FinTrace(Me.GetType.ToString, "TestComplete")
 						Return retvalClose
 					End If
@@ -376,7 +376,7 @@ Friend Class AU4x8810
 			End If
 
             retval = My.Component.PreTest.IsInEditMode(Resources)
-            If retval.ReadyState <> 1 Then
+            If retval.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retval
             End If
@@ -386,7 +386,7 @@ Friend Class AU4x8810
             ' closed last.
             My.Component.TestComplete.CloseWorkingFile(Resources, 1, True)
             retval = My.Component.TestComplete.CloseOtherFiles(Resources)
-            If retval.ReadyState <> 1 Then
+            If retval.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retval
             End If
@@ -396,7 +396,7 @@ Friend Class AU4x8810
 
             'Fermture des classeurs ouverts maintenant par l'utilisateur dans le repertoire de travail et de Templates
             retval = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.TemplateFolder(Resources), Resources)
-            If retval.ReadyState <> 1 Then
+            If retval.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 FinTrace(Me.GetType.ToString, "TestComplete")
                 Return retval
             End If

@@ -83,8 +83,8 @@ Class AU4x8818
         Try
             ' Verification que l'application soit un tableur Excel
             Dim appState As ReadyState = My.Component.PreInit.IsValidApplication(Resources)
-            ' Any state other than 1 is returned as is, and the user parameters are not saved.
-            If Not (appState.ReadyState = 1) Then
+            ' Any state other than Ok is returned as is, and the user parameters are not saved.
+            If Not (appState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return appState
             End If
@@ -217,7 +217,7 @@ Class AU4x8818
 
 #Region "PRE-TEST"
     ''' <summary>
-    ''' Each check returns its own state as soon as it is not 1, so the base PreTest runs only
+    ''' Each check returns its own state as soon as it is not Ok, so the base PreTest runs only
     ''' after every check has passed. The order matters: the application must be out of edit
     ''' mode before the workbook is fetched, and Wb1 is filled by GetWorkBook before any check
     ''' reads it.
@@ -230,50 +230,50 @@ Class AU4x8818
             Dim state As ReadyState
             state = My.Component.PreTest.CommonTasks(Resources)
             ' Traitement du PreTest Commun
-            If Not (state.ReadyState = 1) Then
+            If Not (state.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             ' The application is brought forward before the edit-mode check.
             My.Component.ApplicationManager.Activate()
             state = My.Component.PreTest.IsInEditMode(Resources)
-            If Not (state.ReadyState = 1) Then
+            If Not (state.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
             state = My.Component.PreTest.GetWorkBook(Resources, Wb1, Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")), Paths)
 
-            If Not (state.ReadyState = 1) Then
+            If Not (state.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsWorkBookHide(Resources, Resources.GetStringValue("File_DestinationName_1"))
-            If Not (state.ReadyState = 1) Then
+            If Not (state.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsWorkBookActive(Resources, Wb1)
-            If Not (state.ReadyState = 1) Then
+            If Not (state.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsSheetNumberOK(Resources, Wb1, workbookManager.SheetsCount)
-            If Not (state.ReadyState = 1) Then
+            If Not (state.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsSheetsNameOK(Resources, Wb1, workbookManager.SheetsNames)
-            If Not (state.ReadyState = 1) Then
+            If Not (state.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
 
             state = My.Component.PreTest.IsCommentOK(Resources, Wb1, workbookManager.CommentCells)
-            If Not (state.ReadyState = 1) Then
+            If Not (state.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -281,7 +281,7 @@ Class AU4x8818
             ' The ranges B5:E5 and B4:E4 on the first sheet are passed to IsValidCell. Sheet 1
             ' is also the sheet Test inspects.
             state = My.Component.PreTest.IsValidCell(Resources, CType(Wb1.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet), New String() {"B5:E5", "B4:E4"})
-            If Not (state.ReadyState = 1) Then
+            If Not (state.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return state
             End If
@@ -492,7 +492,7 @@ Class AU4x8818
             ' Dans se cas , il faut fermer le fichier xls.
             ' -------------------------------------------------------------------------------
             Dim appState As ReadyState = My.Component.PreTest.IsInEditMode(Resources)
-            If Not (appState.ReadyState = 1) Then
+            If Not (appState.ReadyState = ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return appState
             End If

@@ -269,11 +269,11 @@ Friend Class _AUModel
             'Test common Tasks
             state = My.Component.TestComplete.CommonTasks(Resources)
             If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                ' When CommonTasks fails with ReadyState 0, leftover working files are closed
+                ' When CommonTasks fails with ReadyState None, leftover working files are closed
                 ' first. If that close succeeds, state now holds its result, and that result is
                 ' returned below instead of the CommonTasks state. The base TestComplete is not
                 ' called on this path.
-                If state.ReadyState = 0 Then
+                If state.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(MyBase.GetType.ToString(), "TestComplete")

@@ -64,11 +64,11 @@ Friend Class AU4x6215
         Catch ex As Exception
             ' Exceptions already of type WindowsApplicationException are rethrown as they are.
             ' Any other exception is wrapped with this phase's error number.
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU4x6215_PreInit_Error
-            Trace.TraceError("Error : " & weex.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x6215_PreInit_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw weex
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
@@ -102,11 +102,11 @@ Friend Class AU4x6215
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU4x6215_Init_Error
-            Trace.TraceError("Error : " & weex.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x6215_Init_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw weex
+            Throw wae
 
         Finally
             oAppliWord = Nothing
@@ -144,11 +144,11 @@ Friend Class AU4x6215
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU4x6215_InitComplete_Error
-            Trace.TraceError("Error : " & weex.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x6215_InitComplete_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw weex
+            Throw wae
         Finally
             oAppliWord = Nothing
 
@@ -202,11 +202,11 @@ Friend Class AU4x6215
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU4x6215_PreTest_Error
-            Trace.TraceError("Error : " & weex.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x6215_PreTest_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw weex
+            Throw wae
 
         Finally
             oAppliWord = Nothing
@@ -263,11 +263,11 @@ Friend Class AU4x6215
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU4x6215_Test_Error
-            Trace.TraceError("Error : " & weex.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x6215_Test_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw weex
+            Throw wae
         Finally
             wbApp = Nothing
         End Try
@@ -322,11 +322,11 @@ Friend Class AU4x6215
             Throw
 
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU4x6215_TestComplete_Error
-            Trace.TraceError("Error : " & weex.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x6215_TestComplete_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw weex
+            Throw wae
         Finally
             ' Runs on every exit, including early returns. After TestComplete, Test and its
             ' helpers cannot run again on this instance, because they read workbookManager.
@@ -373,11 +373,11 @@ Friend Class AU4x6215
             TraceHelp.FinTrace(Me.GetType.ToString, "HasSheetName")
             Throw
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction HasSheetName de la classe : " & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU4x6215_HasSheetName_Error
-            Trace.TraceError("Error : " & weex.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction HasSheetName de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x6215_HasSheetName_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "HasSheetName")
-            Throw weex
+            Throw wae
         Finally
             worksheet = Nothing
         End Try
@@ -405,11 +405,11 @@ Friend Class AU4x6215
             TraceHelp.FinTrace(Me.GetType.ToString, "IsSheetRenamed")
             Throw
         Catch ex As Exception
-            Dim weex As New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction IsSheetRenamed de la classe : " & Me.GetType.ToString, ex)
-            weex.ErrorNumber = enuExceptionNumber.AU4x6215_IsSheetRenamed_Error
-            Trace.TraceError("Error : " & weex.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction IsSheetRenamed de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x6215_IsSheetRenamed_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "IsSheetRenamed")
-            Throw weex
+            Throw wae
         Finally
             worksheet = Nothing
         End Try

@@ -94,7 +94,7 @@ Friend Class AU4x6302
             savedUserParameters = My.Component.PreInit.SaveUserParameters()
 
 
-        Catch weae As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             ' Exceptions already of the application type are rethrown as they are, so their
             ' error number survives. Any other exception is wrapped below with this phase's
             ' number. Every method here repeats this pattern.
@@ -144,7 +144,7 @@ Friend Class AU4x6302
             ' Tache finale de l'unité
             My.Component.Init.FinalTasks(Paths(Resources))
 
-        Catch weae As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "Init")
             Throw
         Catch ex As Exception
@@ -191,7 +191,7 @@ Friend Class AU4x6302
             ' Saved so the workbook on disk already holds the placed comment.
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch weae As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "InitComplete")
             Throw
         Catch ex As Exception
@@ -270,7 +270,7 @@ Friend Class AU4x6302
                 Return returnValue
             End If
 
-        Catch weae As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
             Throw
         Catch ex As Exception
@@ -374,7 +374,7 @@ Friend Class AU4x6302
             result.Score = 100
             result.Message = Resources.HtmlWellDone
 
-        Catch weae As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "Test")
             Throw
         Catch ex As Exception
@@ -451,7 +451,7 @@ Friend Class AU4x6302
             End If
 
 
-        Catch weae As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
             Throw
         Catch ex As Exception
@@ -499,7 +499,7 @@ Friend Class AU4x6302
                     Return False
                 End If
             End If
-        Catch weae As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "StrictSup")
             Throw
         Catch ex As Exception
@@ -571,7 +571,7 @@ Friend Class AU4x6302
 
             End If
 
-        Catch weae As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "FormuleOK")
             Throw
         Catch ex As Exception

@@ -77,11 +77,11 @@ Friend Class AU4x6406
             ' with this phase's error number. Every phase follows this pattern.
             Throw
         Catch ex As System.Exception
-            Dim wapae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            wapae.ErrorNumber = enuExceptionNumber.AU4x6406_PreInit_Error
-            Trace.TraceError("Error : " & wapae.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6406_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw wapae
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -132,11 +132,11 @@ Friend Class AU4x6406
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As System.Exception
-            Dim wapae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            wapae.ErrorNumber = enuExceptionNumber.AU4x6406_Init_Error
-            Trace.TraceError("Error : " & wapae.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6406_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw wapae
+            Throw newEx
         Finally
             ' Clearing these locals only drops the .NET references. The COM objects stay alive
             ' until the runtime collects their wrappers.
@@ -197,11 +197,11 @@ Friend Class AU4x6406
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As System.Exception
-            Dim wapae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            wapae.ErrorNumber = enuExceptionNumber.AU4x6406_InitComplete_Error
-            Trace.TraceError("Error : " & wapae.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6406_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw wapae
+            Throw newEx
         Finally
             Workbook = Nothing
             Worksheet = Nothing
@@ -315,11 +315,11 @@ Friend Class AU4x6406
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As System.Exception
-            Dim wapae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            wapae.ErrorNumber = enuExceptionNumber.AU4x6406_PreTest_Error
-            Trace.TraceError("Error : " & wapae.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6406_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw wapae
+            Throw newEx
         Finally
             Workbook = Nothing
         End Try
@@ -380,11 +380,11 @@ Friend Class AU4x6406
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As System.Exception
-            Dim wapae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            wapae.ErrorNumber = enuExceptionNumber.AU4x6406_Test_Error
-            Trace.TraceError("Error : " & wapae.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6406_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw wapae
+            Throw newEx
         Finally
             ' Test clears chart on every exit. A second Test therefore needs a new PreTest first;
             ' otherwise reading the font throws and surfaces as Test_Error.
@@ -454,11 +454,11 @@ Friend Class AU4x6406
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As System.Exception
-            Dim wapae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            wapae.ErrorNumber = enuExceptionNumber.AU4x6406_TestComplete_Error
-            Trace.TraceError("Error : " & wapae.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6406_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw wapae
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -513,11 +513,11 @@ Friend Class AU4x6406
             TraceHelp.FinTrace(Me.GetType.ToString, "LabelOK")
             Throw
         Catch ex As System.Exception
-            Dim wapae As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction LabelOK du point : " & Me.GetType.ToString, ex)
-            wapae.ErrorNumber = enuExceptionNumber.AU4x6406_LabelOK_Error
-            Trace.TraceError("Error : " & wapae.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction LabelOK du point : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6406_LabelOK_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "LabelOK")
-            Throw wapae
+            Throw newEx
         Finally
             Axis = Nothing
             TickLabels = Nothing

@@ -91,18 +91,18 @@ Friend Class AU4x6408
             'Sauvegarde des paramétres utilisateurs et mise en forme de la vue
             Me.userParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch EnfOuverture As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' An error that already has an ErrorNumber is rethrown unchanged so its number
             ' survives. Anything else is wrapped below with this phase's number.
             Call TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch exc As Exception
-            Dim EnfAU4x6403_PreInit_Error As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, exc)
-            EnfAU4x6403_PreInit_Error.ErrorNumber = enuExceptionNumber.AU4x6408_PreInit_Error
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6408_PreInit_Error
 
-            Trace.TraceError("Error : " & EnfAU4x6403_PreInit_Error.ToString)
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw EnfAU4x6403_PreInit_Error
+            Throw newEx
         End Try
 
         Call TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -147,16 +147,16 @@ Friend Class AU4x6408
 
             Call My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 
-        Catch EnfInit As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch exc As Exception
-            Dim EnfAU4x6403_Init_Error As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exc)
-            EnfAU4x6403_Init_Error.ErrorNumber = enuExceptionNumber.AU4x6408_Init_Error
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6408_Init_Error
 
-            Trace.TraceError("Error : " & EnfAU4x6403_Init_Error.ToString)
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw EnfAU4x6403_Init_Error
+            Throw newEx
         Finally
             ' Setting these to Nothing only drops this method's references. The workbook stays
             ' open in Excel.
@@ -215,16 +215,16 @@ Friend Class AU4x6408
             ' starting state.
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch EnfInitComplete As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch exc As Exception
-            Dim EnfAU4x6403_InitComplete_Error As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exc)
-            EnfAU4x6403_InitComplete_Error.ErrorNumber = enuExceptionNumber.AU4x6408_InitComplete_Error
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6408_InitComplete_Error
 
-            Trace.TraceError("Error : " & EnfAU4x6403_InitComplete_Error.ToString)
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw EnfAU4x6403_InitComplete_Error
+            Throw newEx
         Finally
             wkbWorkBook = Nothing
             wksWorkSheet = Nothing
@@ -351,16 +351,16 @@ Friend Class AU4x6408
                 Return myReadyState
             End If
 
-        Catch EnfPreTest As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch exc As Exception
-            Dim EnfAU4x6403_PreTest_Error As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, exc)
-            EnfAU4x6403_PreTest_Error.ErrorNumber = enuExceptionNumber.AU4x6408_PreTest_Error
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6408_PreTest_Error
 
-            Trace.TraceError("Error : " & EnfAU4x6403_PreTest_Error.ToString)
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw EnfAU4x6403_PreTest_Error
+            Throw newEx
         Finally
             wkbWorkBook = Nothing
         End Try
@@ -465,16 +465,16 @@ Friend Class AU4x6408
             result.Score = 100
             result.Message = Me.Resources.HtmlWellDone
 
-        Catch EnfTest As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch exc As Exception
-            Dim EnfAU4x6403_Test_Error As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, exc)
-            EnfAU4x6403_Test_Error.ErrorNumber = enuExceptionNumber.AU4x6408_Test_Error
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6408_Test_Error
 
-            Trace.TraceError("Error : " & EnfAU4x6403_Test_Error.ToString)
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw EnfAU4x6403_Test_Error
+            Throw newEx
 
         Finally
 
@@ -552,16 +552,16 @@ Friend Class AU4x6408
                 Return myReadyState
             End If
 
-        Catch EnfTestComplete As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch exc As Exception
-            Dim EnfAU4x6403_TestComplete_Error As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, exc)
-            EnfAU4x6403_TestComplete_Error.ErrorNumber = enuExceptionNumber.AU4x6408_TestComplete_Error
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6408_TestComplete_Error
 
-            Trace.TraceError("Error : " & EnfAU4x6403_TestComplete_Error.ToString)
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw EnfAU4x6403_TestComplete_Error
+            Throw newEx
         End Try
 
         Call TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -618,16 +618,16 @@ Friend Class AU4x6408
                 'Test passé avec réussite
             End If
 
-        Catch EnfDataLabel2OK As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType.ToString, "DataLabel2OK")
             Throw
         Catch exc As Exception
-            Dim EnfUser_SavePreferences_Error As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction LabelOK du point : " & Me.GetType.ToString, exc)
-            EnfUser_SavePreferences_Error.ErrorNumber = enuExceptionNumber.AU4x6408_DataLabel2OK_Error
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction LabelOK du point : " & Me.GetType.ToString, exc)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6408_DataLabel2OK_Error
 
-            Trace.TraceError("Error : " & EnfUser_SavePreferences_Error.ToString)
+            Trace.TraceError("Error : " & newEx.ToString)
             Call TraceHelp.FinTrace(Me.GetType.ToString, "DataLabel2OK")
-            Throw EnfUser_SavePreferences_Error
+            Throw newEx
         Finally
             srSerie = Nothing
             pntsPoint = Nothing

@@ -84,15 +84,15 @@ Friend Class AU4x6501
             userParameters = My.Component.PreInit.SaveUserParameters
 
 
-        Catch exceptGEN As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim exceptGEN2 As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            exceptGEN2.ErrorNumber = enuExceptionNumber.AU4x6501_PreInit_Error
-            Trace.TraceError("Error : " & exceptGEN2.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6501_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw exceptGEN2
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
@@ -130,15 +130,15 @@ Friend Class AU4x6501
             My.Component.Init.FinalTasks(Paths(Resources))
 
 
-        Catch exceptGEN As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim exceptGEN2 As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            exceptGEN2.ErrorNumber = enuExceptionNumber.AU4x6501_Init_Error
-            Trace.TraceError("Error : " & exceptGEN2.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6501_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw exceptGEN2
+            Throw newEx
         Finally
             d = Nothing
             pioFileInfos = Nothing
@@ -182,16 +182,16 @@ Friend Class AU4x6501
             ' Saves the added comment and the active cell into the working file.
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch exceptGEN As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
 
         Catch ex As Exception
-            Dim exceptGEN2 As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            exceptGEN2.ErrorNumber = enuExceptionNumber.AU4x6501_InitComplete_Error
-            Trace.TraceError("Error : " & exceptGEN2.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6501_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw exceptGEN2
+            Throw newEx
         Finally
             d = Nothing
         End Try
@@ -271,15 +271,15 @@ Friend Class AU4x6501
                 Return enuReadyState
             End If
 
-        Catch exceptGEN As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim exceptGEN2 As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            exceptGEN2.ErrorNumber = enuExceptionNumber.AU4x6501_PreTest_Error
-            Trace.TraceError("Error : " & exceptGEN2.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6501_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw exceptGEN2
+            Throw newEx
         Finally
             d = Nothing
         End Try
@@ -354,15 +354,15 @@ Friend Class AU4x6501
 
             End If
 
-        Catch exceptGEN As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim exceptGEN2 As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            exceptGEN2.ErrorNumber = enuExceptionNumber.AU4x6501_Test_Error
-            Trace.TraceError("Error : " & exceptGEN2.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6501_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw exceptGEN2
+            Throw newEx
         Finally
             d = Nothing
             feuille = Nothing
@@ -426,15 +426,15 @@ Friend Class AU4x6501
                 Return enuReadyState
             End If
 
-        Catch exceptGEN As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim exceptGEN2 As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            exceptGEN2.ErrorNumber = enuExceptionNumber.AU4x6501_TestComplete_Error
-            Trace.TraceError("Error : " & exceptGEN2.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6501_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw exceptGEN2
+            Throw newEx
         Finally
             ' Runs on every exit, including the early returns.
             workbookManager = Nothing

@@ -102,7 +102,7 @@ Friend Class AU4x6611
             My.Component.PreInit.CommonTasks(inProcessName, ioAU101)
             userParameters = My.Component.PreInit.SaveUserParameters
 
-        Catch ioWee As WindowsApplicationException
+        Catch ioWAEx As WindowsApplicationException
             ' An exception that is already a WindowsApplicationException is rethrown
             ' unchanged, so its error number is kept. Any other exception is wrapped below
             ' with this phase's number.

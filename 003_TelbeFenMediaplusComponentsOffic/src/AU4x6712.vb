@@ -101,12 +101,12 @@ Friend Class AU4x6712
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             ' Already carries its own error number, so it is rethrown rather than wrapped again.
             Throw
-        Catch generate As Exception
-            Dim exceptionGenerate As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, generate)
-            exceptionGenerate.ErrorNumber = enuExceptionNumber.AU4x6712_PreInit_Error
-            Trace.TraceError("Error : " & exceptionGenerate.ToString)
+        Catch wae As Exception
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, wae)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6712_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw exceptionGenerate
+            Throw newEx
 
         End Try
         ' MyBase.PreInit is reached only when every check above has passed.
@@ -164,12 +164,12 @@ Friend Class AU4x6712
         Catch exception As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
-        Catch generate As Exception
-            Dim exceptionGenerate As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, generate)
-            exceptionGenerate.ErrorNumber = enuExceptionNumber.AU4x6712_Init_Error
-            Trace.TraceError("Error : " & exceptionGenerate.ToString)
+        Catch wae As Exception
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, wae)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6712_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw exceptionGenerate
+            Throw newEx
         Finally
             ' This only drops the local references. The workbook stays open in Excel for the later
             ' phases.
@@ -252,12 +252,12 @@ Friend Class AU4x6712
             ' sheet in the workbook would make that cast throw.
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
-        Catch generate As Exception
-            Dim exceptionGenerate As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, generate)
-            exceptionGenerate.ErrorNumber = enuExceptionNumber.AU4x6712_InitComplete_Error
-            Trace.TraceError("Error : " & exceptionGenerate.ToString)
+        Catch wae As Exception
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, wae)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6712_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw exceptionGenerate
+            Throw newEx
         Finally
             workBook = Nothing
             workSheet = Nothing
@@ -363,12 +363,12 @@ Friend Class AU4x6712
         Catch exception As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
-        Catch generate As Exception
-            Dim exceptionGenerate As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, generate)
-            exceptionGenerate.ErrorNumber = enuExceptionNumber.AU4x6712_PreTest_Error
-            Trace.TraceError("Error : " & exceptionGenerate.ToString)
+        Catch wae As Exception
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, wae)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6712_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw exceptionGenerate
+            Throw newEx
         Finally
             workBook = Nothing
         End Try
@@ -455,12 +455,12 @@ Friend Class AU4x6712
         Catch exception As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
-        Catch generate As Exception
-            Dim exceptionGenerate As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, generate)
-            exceptionGenerate.ErrorNumber = enuExceptionNumber.AU4x6712_Test_Error
-            Trace.TraceError("Error : " & exceptionGenerate.ToString)
+        Catch wae As Exception
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, wae)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6712_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw exceptionGenerate
+            Throw newEx
         Finally
             workBook = Nothing
             workSheet = Nothing
@@ -540,12 +540,12 @@ Friend Class AU4x6712
         Catch exception As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
-        Catch generate As Exception
-            Dim exceptionGenerate As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, generate)
-            exceptionGenerate.ErrorNumber = enuExceptionNumber.AU4x6712_TestComplete_Error
-            Trace.TraceError("Error : " & exceptionGenerate.ToString)
+        Catch wae As Exception
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, wae)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6712_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw exceptionGenerate
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -89,7 +89,7 @@ Friend Class AU4x6807
             'Enregistrement des paramètres de l'application
             Me.userParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch veExeption As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
@@ -162,7 +162,7 @@ Friend Class AU4x6807
 
             My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 
-        Catch veExeption As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
@@ -233,7 +233,7 @@ Friend Class AU4x6807
             'Sauvegarde
             classeur.Save()
 
-        Catch veExeption As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
@@ -358,7 +358,7 @@ Friend Class AU4x6807
                 Return iReadyState
             End If
 
-        Catch veExeption As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
@@ -509,7 +509,7 @@ Friend Class AU4x6807
             result.Score = 100
             result.Message = Me.Resources.HtmlWellDone
 
-        Catch veExeption As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
@@ -606,7 +606,7 @@ Friend Class AU4x6807
                 Return readyState
             End If
 
-        Catch veExeption As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
@@ -784,7 +784,7 @@ Friend Class AU4x6807
                 End If
             Next
 
-        Catch veExeption As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "GetQueryCount")
             Throw
@@ -841,7 +841,7 @@ Friend Class AU4x6807
                 End If
             Next
 
-        Catch veExeption As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "IsCorrectRefName")
             Throw

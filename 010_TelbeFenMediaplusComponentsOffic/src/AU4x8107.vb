@@ -101,7 +101,7 @@ Friend Class AU4x8107
             My.Component.PreInit.CommonTasks(appName, AU101)
             'Sauvegarde de tous les paramètres utilisateur
             userParameters = My.Component.PreInit.SaveUserParameters()
-        Catch uex As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             ' A WindowsApplicationException raised by a helper is rethrown unchanged and keeps
             ' its own error number. Only other exceptions are wrapped with this class's number
             ' for the phase.
@@ -149,7 +149,7 @@ Friend Class AU4x8107
 
             'Tâches finales
             My.Component.Init.FinalTasks(Paths(Resources))
-        Catch uex As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
@@ -224,7 +224,7 @@ Friend Class AU4x8107
             ' Sauve les changements réalisés sur le fichier
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch uex As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
@@ -332,7 +332,7 @@ Friend Class AU4x8107
                 Return readyStateResult
             End If
 
-        Catch uex As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
@@ -378,7 +378,7 @@ Friend Class AU4x8107
             result.Score = 100
             result.Message = Resources.HtmlWellDone
 
-        Catch uex As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
@@ -453,7 +453,7 @@ Friend Class AU4x8107
                 Return readyStateResult
             End If
 
-        Catch uex As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception

@@ -83,7 +83,7 @@ Friend Class AU4x8114
             ' Save modification user Excel
             userParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch exFmkInsta As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
@@ -132,7 +132,7 @@ Friend Class AU4x8114
             ' Lancement de l'appel du bilan excel pour avoir les erreurs
             My.Component.Init.FinalTasks(Paths(Resources))
 
-        Catch exFmkInsta As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
@@ -186,7 +186,7 @@ Friend Class AU4x8114
 
             ' Saves the workbook with the comments and active cells just created.
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
-        Catch exFmkInsta As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             'erreur fatale géré par le framework numéro 0
             Throw
@@ -306,7 +306,7 @@ Friend Class AU4x8114
                 Return valid
             End If
 
-        Catch exFmkInsta As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             'erreur fatale géré par le framework numéro 0
             Throw
@@ -365,7 +365,7 @@ Friend Class AU4x8114
             result.Score = 100
             result.Message = Resources.HtmlWellDone
 
-        Catch exFmkInsta As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             'erreur fatale géré par le framework numéro 0
             Throw
@@ -438,7 +438,7 @@ Friend Class AU4x8114
                 Return valid
             End If
 
-        Catch exFmkInsta As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             'erreur fatale géré par le framework numéro 0
             Throw
@@ -498,7 +498,7 @@ Friend Class AU4x8114
                 End If
             Next
 
-        Catch exFmkInsta As TelbeFen.Common.Exceptions.WindowsApplicationException
+        Catch wae As TelbeFen.Common.Exceptions.WindowsApplicationException
             'erreur fatale géré par le framework numéro 0
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "isNumberFormatCorrect")
             Throw
@@ -534,7 +534,7 @@ Friend Class AU4x8114
                 Return False
             End If
 
-        Catch exFmkInsta As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'erreur fatale géré par le framework numéro 0
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "NumberFormatAdjacentCells")
             Throw

@@ -330,7 +330,7 @@ Friend Class AU4x8121
             result.Score = 100
             result.Message = Resources.HtmlWellDone
 
-        Catch workbookexists As WindowsApplicationException
+        Catch appException As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch ex As Exception

@@ -101,7 +101,7 @@ Friend Class AU4x8407
             'Save userparameters
             userParameters = My.Component.PreInit.SaveUserParameters
 
-        Catch webAppEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
 
             ' A WindowsApplicationException is rethrown untouched so that it keeps its own
@@ -154,7 +154,7 @@ Friend Class AU4x8407
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
             End If
             My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
-        Catch webAppEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
 
             Throw
@@ -208,7 +208,7 @@ Friend Class AU4x8407
             ' Saving writes the added comment and active cell into the working copy on disk.
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch webAppEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 
             Throw
@@ -344,7 +344,7 @@ Friend Class AU4x8407
             End If
 
 
-        Catch webAppEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
             Throw
@@ -401,7 +401,7 @@ Friend Class AU4x8407
                 result.Message = Resources.HtmlWellDone
             End If
 
-        Catch webAppEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
 
             Throw
@@ -486,7 +486,7 @@ Friend Class AU4x8407
             End If
 
 
-        Catch webAppEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 
             Throw
@@ -534,7 +534,7 @@ Friend Class AU4x8407
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, popupContent)
             End If
 
-        Catch webAppEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "hasLegend")
 
             Throw

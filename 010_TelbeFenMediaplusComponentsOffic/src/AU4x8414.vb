@@ -90,7 +90,7 @@ Friend Class AU4x8414
             ' Sauvegarde les paramètres utilisateur si ils ne l'ont pas été.
             userParameters = My.Component.PreInit.SaveUserParameters
 
-        Catch soapExcp As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' Exceptions that are already WindowsApplicationException are rethrown untouched, so
             ' their own ErrorNumber is kept. Only other exceptions are wrapped with this class's
             ' number.
@@ -153,7 +153,7 @@ Friend Class AU4x8414
             My.Component.Init.FinalTasks(Paths.WorkingFolder(Resources))
 
 
-        Catch soapExcp As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(MyBase.GetType.ToString, "Init")
             '  Object Exceptions.WindowsApplicationException
             Throw
@@ -211,7 +211,7 @@ Friend Class AU4x8414
             ' Enregistre le fichier.
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch soapExcp As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(MyBase.GetType.ToString, "InitComplete")
             '  Object Exceptions.WindowsApplicationException
             Throw
@@ -334,7 +334,7 @@ Friend Class AU4x8414
             End If
 
 
-        Catch soapExcp As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(MyBase.GetType.ToString, "PreTest")
             '  Object Exceptions.WindowsApplicationException
             Throw
@@ -417,7 +417,7 @@ Friend Class AU4x8414
             result.Score = 100
             result.Message = Resources.HtmlWellDone
 
-        Catch soapExcp As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(MyBase.GetType.ToString, "Test")
             '  Object Exceptions.WindowsApplicationException
             Throw
@@ -500,7 +500,7 @@ Friend Class AU4x8414
                 Return result
             End If
 
-        Catch soapExcp As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
             '  Object Exceptions.WindowsApplicationException
             Throw

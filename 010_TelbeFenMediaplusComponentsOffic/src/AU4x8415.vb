@@ -93,15 +93,15 @@ Friend Class AU4x8415
 
             'save UserParameters
             userParameters = My.Component.PreInit.SaveUserParameters()
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim weae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            weae.ErrorNumber = enuExceptionNumber.AU4x8415_PreInit_Error
-            Trace.TraceError("Error : " & weae.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8415_PreInit_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw weae
+            Throw wae
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return MyBase.PreInit()
@@ -129,15 +129,15 @@ Friend Class AU4x8415
             End If
 
             My.Component.Init.FinalTasks(Paths(Resources))
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim weae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            weae.ErrorNumber = enuExceptionNumber.AU4x8415_Init_Error
-            Trace.TraceError("Error : " & weae.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8415_Init_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw weae
+            Throw wae
         Finally
             ' Only clears the local reference. The copied file and the open workbook are left
             ' in place for later phases.
@@ -183,15 +183,15 @@ Friend Class AU4x8415
             ' made above.
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim weae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            weae.ErrorNumber = enuExceptionNumber.AU4x8415_InitComplete_Error
-            Trace.TraceError("Error : " & weae.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8415_InitComplete_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw weae
+            Throw wae
         Finally
             tmpWorkbook = Nothing
             tmpRange = Nothing
@@ -275,15 +275,15 @@ Friend Class AU4x8415
                 Return tmpReadyState
             End If
 
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim weae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            weae.ErrorNumber = enuExceptionNumber.AU4x8415_PreTest_Error
-            Trace.TraceError("Error : " & weae.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8415_PreTest_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw weae
+            Throw wae
         Finally
             tmpWorkbook = Nothing
         End Try
@@ -330,15 +330,15 @@ Friend Class AU4x8415
             End If
             result.Score = 100
             result.Message = Resources.HtmlWellDone
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim weae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            weae.ErrorNumber = enuExceptionNumber.AU4x8415_Test_Error
-            Trace.TraceError("Error : " & weae.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8415_Test_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw weae
+            Throw wae
         Finally
             tmpRange = Nothing
         End Try
@@ -394,15 +394,15 @@ Friend Class AU4x8415
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
                 Return tmpReadyState
             End If
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim weae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            weae.ErrorNumber = enuExceptionNumber.AU4x8415_TestComplete_Error
-            Trace.TraceError("Error : " & weae.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8415_TestComplete_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw weae
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -450,15 +450,15 @@ Friend Class AU4x8415
 
             TraceHelp.FinTrace(Me.GetType.ToString, "IsSparklineOk", "Ok")
             Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "IsSparklineOk")
             Throw
         Catch ex As Exception
-            Dim weae As New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode isValuesCorrect", ex)
-            weae.ErrorNumber = enuExceptionNumber.AU4x8415_IsSparklineOk_Error
-            Trace.TraceError("Error : " & weae.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant l'appel de la méthode isValuesCorrect", ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8415_IsSparklineOk_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "IsSparklineOk")
-            Throw weae
+            Throw wae
         Finally
             tmpRange = Nothing
         End Try

@@ -103,7 +103,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ' Nothing.
             savedUserParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch ewae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
@@ -152,7 +152,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             End If
             My.Component.Init.FinalTasks(Paths(Resources))
 
-        Catch ewae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
@@ -231,7 +231,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             ' the prepared state.
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch ewae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
@@ -345,7 +345,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
                 Return state
             End If
 
-        Catch ewae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
@@ -397,7 +397,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
             result.Message = Resources.HtmlWellDone
 
 
-        Catch ewae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
@@ -477,7 +477,7 @@ Friend Class AU4x8421 : Inherits AssignedUnitModel
                 Return state
             End If
 
-        Catch ewae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception

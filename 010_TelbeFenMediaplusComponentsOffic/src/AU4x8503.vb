@@ -99,7 +99,7 @@ Friend Class AU4x8503
             ' early, this line never runs and userParameters stays Nothing.
             userParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch wine As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' A WindowsApplicationException is rethrown unchanged so the error number it already
             ' carries is kept. Only other exceptions are wrapped with this class's own number.
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -152,7 +152,7 @@ Friend Class AU4x8503
 
             ' Called last, after the copy and open, with the same destination folder.
             My.Component.Init.FinalTasks(Paths(Resources))
-        Catch wine As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
@@ -223,7 +223,7 @@ Friend Class AU4x8503
             'Sauvegarder les changements faits lors de la phase Init
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch wine As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
 
@@ -328,7 +328,7 @@ Friend Class AU4x8503
                 Return rState
             End If
 
-        Catch wine As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
@@ -566,7 +566,7 @@ Friend Class AU4x8503
                 result.Message = Resources.HtmlWellDone
             End If
 
-        Catch wine As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
@@ -642,7 +642,7 @@ Friend Class AU4x8503
                 Return rState
             End If
 
-        Catch wine As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
@@ -685,7 +685,7 @@ Friend Class AU4x8503
                 Return True
             End If
 
-        Catch wine As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "IsEmptyCell")
             Throw
         Catch ex As Exception

@@ -86,7 +86,7 @@ Friend Class AU4x8505
 
             userParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch stkEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             ' On ajoute des informations ici
 
@@ -99,15 +99,15 @@ Friend Class AU4x8505
         Catch ex As Exception
 
             'On cree notre exception
-            Dim stkEx As New WindowsApplicationException( _
+            Dim wae As New WindowsApplicationException( _
                         "Une erreur est survenue durant la phase de pré - " & _
                         "initialisation de la classe : " & _
                         Me.GetType.ToString, ex)
-            stkEx.ErrorNumber = enuExceptionNumber.AU4x8505_PreInit_Error
-            Trace.TraceError("Error : " & stkEx.ToString)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8505_PreInit_Error
+            Trace.TraceError("Error : " & wae.ToString)
 
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw stkEx
+            Throw wae
 
         End Try
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -141,7 +141,7 @@ Friend Class AU4x8505
             End If
             My.Component.Init.FinalTasks(Paths(Resources))
 
-        Catch stkEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             ' On ajoute des informations ici
 
@@ -152,19 +152,19 @@ Friend Class AU4x8505
         Catch ex As Exception
 
             'On cree notre exception
-            Dim stkEx As New WindowsApplicationException( _
+            Dim wae As New WindowsApplicationException( _
                         "Une erreur est survenue durant la phase d'initialisation" & _
                         " de la classe : " & _
                         Me.GetType.ToString, ex)
-            stkEx.ErrorNumber = enuExceptionNumber.AU4x8505_Init_Error
+            wae.ErrorNumber = enuExceptionNumber.AU4x8505_Init_Error
 
 
-            Trace.TraceError("Error : " & stkEx.ToString)
+            Trace.TraceError("Error : " & wae.ToString)
 
 
 
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw stkEx
+            Throw wae
 
         Finally
             destFilesInfos = Nothing
@@ -210,7 +210,7 @@ Friend Class AU4x8505
             'sauvegarde du classeur
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch stkEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
 
             ' On propage
@@ -220,19 +220,19 @@ Friend Class AU4x8505
         Catch ex As Exception
 
             'On cree notre exception
-            Dim stkEx As New WindowsApplicationException( _
+            Dim wae As New WindowsApplicationException( _
                         "Une erreur est survenue durant la phase d'initialisation" & _
                         " de la classe : " & _
                         Me.GetType.ToString, ex)
-            stkEx.ErrorNumber = enuExceptionNumber.AU4x8505_InitComplete_Error
+            wae.ErrorNumber = enuExceptionNumber.AU4x8505_InitComplete_Error
 
 
-            Trace.TraceError("Error : " & stkEx.ToString)
+            Trace.TraceError("Error : " & wae.ToString)
 
 
 
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw stkEx
+            Throw wae
 
         Finally
             excelWorkbook = Nothing
@@ -322,7 +322,7 @@ Friend Class AU4x8505
                 Return rst
             End If
 
-        Catch stkEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
 
             ' On propage
@@ -332,18 +332,18 @@ Friend Class AU4x8505
         Catch ex As Exception
 
             'On cree notre exception
-            Dim stkEx As New WindowsApplicationException( _
+            Dim wae As New WindowsApplicationException( _
                         "Une erreur est survenue durant la phase de pré-test" & _
                         " de la classe : " & _
                         Me.GetType.ToString, ex)
-            stkEx.ErrorNumber = enuExceptionNumber.AU4x8505_PreTest_Error
+            wae.ErrorNumber = enuExceptionNumber.AU4x8505_PreTest_Error
 
 
-            Trace.TraceError("Error : " & stkEx.ToString)
+            Trace.TraceError("Error : " & wae.ToString)
 
 
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw stkEx
+            Throw wae
 
         Finally
             excelWorkbook = Nothing
@@ -449,7 +449,7 @@ Friend Class AU4x8505
             result.Score = 100
             result.Message = Resources.HtmlWellDone
 
-        Catch stkEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
 
             ' On propage
@@ -459,17 +459,17 @@ Friend Class AU4x8505
         Catch ex As Exception
 
             'On cree notre exception
-            Dim stkEx As New WindowsApplicationException( _
+            Dim wae As New WindowsApplicationException( _
                         "Une erreur est survenue durant la phase" & _
                         " du test de la classe : " & _
                         Me.GetType.ToString, ex)
-            stkEx.ErrorNumber = enuExceptionNumber.AU4x8505_Test_Error
+            wae.ErrorNumber = enuExceptionNumber.AU4x8505_Test_Error
 
 
-            Trace.TraceError("Error : " & stkEx.ToString)
+            Trace.TraceError("Error : " & wae.ToString)
 
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw stkEx
+            Throw wae
 
         Finally
             excelWorkbook = Nothing
@@ -536,24 +536,24 @@ Friend Class AU4x8505
                 Return rtsValues
             End If
 
-        Catch stkEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 
         Catch ex As Exception
 
             'On cree notre exception
-            Dim stkEx As New WindowsApplicationException( _
+            Dim wae As New WindowsApplicationException( _
                         "Une erreur est survenue durant la phase du testcomplete " & _
                         "de la classe : " & _
                         Me.GetType.ToString, ex)
-            stkEx.ErrorNumber = enuExceptionNumber.AU4x8505_TestComplete_Error
+            wae.ErrorNumber = enuExceptionNumber.AU4x8505_TestComplete_Error
 
 
-            Trace.TraceError("Error : " & stkEx.ToString)
+            Trace.TraceError("Error : " & wae.ToString)
 
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw stkEx
+            Throw wae
         Finally
             ' After TestComplete, the sheet count, names, comment cells and active cells
             ' recorded in InitComplete are gone. InitComplete and PreTest need a new instance
@@ -584,23 +584,23 @@ Friend Class AU4x8505
                     Return True
                 End If
             Next
-        Catch stkEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "HasCustomView")
             Throw
 
         Catch ex As Exception
 
             'On cree notre exception
-            Dim stkEx As New WindowsApplicationException( _
+            Dim wae As New WindowsApplicationException( _
                         "Une erreur est survenue durant la vérification " & _
                         "de la fonction HasCustomView du point : " & _
                         Me.GetType.ToString, ex)
-            stkEx.ErrorNumber = enuExceptionNumber.AU4x8505_HasCustomView_Error
+            wae.ErrorNumber = enuExceptionNumber.AU4x8505_HasCustomView_Error
 
-            Trace.TraceError("Error : " & stkEx.ToString)
+            Trace.TraceError("Error : " & wae.ToString)
 
             TraceHelp.FinTrace(Me.GetType.ToString, "HasCustomView")
-            Throw stkEx
+            Throw wae
         Finally
 
         End Try

@@ -98,15 +98,15 @@ Friend Class AU4x8605
             '3- Sauvegarde des paramètres utilisateurs
             userParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch saex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim saex As New WindowsApplicationException(String.Format("Une erreur est survenue durant la phase de pré - initialisation de la classe : {0}", Me.GetType().ToString), ex)
-            saex.ErrorNumber = enuExceptionNumber.AU4x8605_PreInit_Error
-            Trace.TraceError(String.Format("Error : {0}", saex.ToString()))
+            Dim wae As New WindowsApplicationException(String.Format("Une erreur est survenue durant la phase de pré - initialisation de la classe : {0}", Me.GetType().ToString), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8605_PreInit_Error
+            Trace.TraceError(String.Format("Error : {0}", wae.ToString()))
             Call TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
-            Throw saex
+            Throw wae
         End Try
 
         'trace fin méthode
@@ -153,15 +153,15 @@ Friend Class AU4x8605
             '3- Taches communes avec les autres init.
             My.Component.Init.FinalTasks(Me.Paths(Me.Resources))
 
-        Catch saex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType().ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim saex As New WindowsApplicationException(String.Format("Une erreur est survenue durant la phase d'initialisation de la classe : {0}", Me.GetType().ToString), ex)
-            saex.ErrorNumber = enuExceptionNumber.AU4x8605_Init_Error
-            Trace.TraceError(String.Format("Error : {0}", saex.ToString))
+            Dim wae As New WindowsApplicationException(String.Format("Une erreur est survenue durant la phase d'initialisation de la classe : {0}", Me.GetType().ToString), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8605_Init_Error
+            Trace.TraceError(String.Format("Error : {0}", wae.ToString))
             Call TraceHelp.FinTrace(Me.GetType().ToString, "Init")
-            Throw saex
+            Throw wae
         Finally
             sfi = Nothing
         End Try
@@ -202,15 +202,15 @@ Friend Class AU4x8605
             ' Saved after the active cell is set, so the file on disk holds that state.
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch saex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim saex As New WindowsApplicationException(String.Format("Une erreur est survenue durant la phase d'initialisation de la classe : {0}", Me.GetType().ToString), ex)
-            saex.ErrorNumber = enuExceptionNumber.AU4x8605_InitComplete_Error
-            Trace.TraceError(String.Format("Error : {0}", saex.ToString))
+            Dim wae As New WindowsApplicationException(String.Format("Une erreur est survenue durant la phase d'initialisation de la classe : {0}", Me.GetType().ToString), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8605_InitComplete_Error
+            Trace.TraceError(String.Format("Error : {0}", wae.ToString))
             Call TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
-            Throw saex
+            Throw wae
         Finally
             oWB = Nothing
         End Try
@@ -303,15 +303,15 @@ Friend Class AU4x8605
                 Return oReadyState
             End If
 
-        Catch saex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim saex As New WindowsApplicationException(String.Format("Une erreur est survenue durant la phase de pré-test de la classe : {0}", Me.GetType().ToString), ex)
-            saex.ErrorNumber = enuExceptionNumber.AU4x8605_PreTest_Error
-            Trace.TraceError(String.Format("Error : {0}", saex.ToString))
+            Dim wae As New WindowsApplicationException(String.Format("Une erreur est survenue durant la phase de pré-test de la classe : {0}", Me.GetType().ToString), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8605_PreTest_Error
+            Trace.TraceError(String.Format("Error : {0}", wae.ToString))
             Call TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
-            Throw saex
+            Throw wae
         Finally
             WorkBook = Nothing
         End Try
@@ -532,15 +532,15 @@ Friend Class AU4x8605
             ' Reached only when every check above has passed.
             result.Message = Resources.HtmlWellDone
 
-        Catch saex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType().ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim saex As New WindowsApplicationException(String.Format("Une erreur est survenue durant la phase du test de la classe : {0}", Me.GetType().ToString), ex)
-            saex.ErrorNumber = enuExceptionNumber.AU4x8605_Test_Error
-            Trace.TraceError(String.Format("Error : {0}", saex.ToString))
+            Dim wae As New WindowsApplicationException(String.Format("Une erreur est survenue durant la phase du test de la classe : {0}", Me.GetType().ToString), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8605_Test_Error
+            Trace.TraceError(String.Format("Error : {0}", wae.ToString))
             Call TraceHelp.FinTrace(Me.GetType().ToString, "Test")
-            Throw saex
+            Throw wae
         Finally
             oSheet = Nothing
             oSheetResponse = Nothing
@@ -608,15 +608,15 @@ Friend Class AU4x8605
                 Return oReadyState
             End If
 
-        Catch saex As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Call TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim saex As New WindowsApplicationException(String.Format("Une erreur est survenue durant la phase du testcomplete de la classe : {0}", Me.GetType().ToString), ex)
-            saex.ErrorNumber = enuExceptionNumber.AU4x8605_TestComplete_Error
-            Trace.TraceError(String.Format("Error : {0}", saex.ToString))
+            Dim wae As New WindowsApplicationException(String.Format("Une erreur est survenue durant la phase du testcomplete de la classe : {0}", Me.GetType().ToString), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8605_TestComplete_Error
+            Trace.TraceError(String.Format("Error : {0}", wae.ToString))
             Call TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
-            Throw saex
+            Throw wae
         Finally
             ' Runs on every exit, early returns included. After this method, the sheet count and
             ' names recorded by InitComplete are no longer held.

@@ -84,7 +84,7 @@ Friend Class AU4x8609
             ' Save user preferences
             Me.userParameters = My.Component.PreInit.SaveUserParameters()
             '
-        Catch wExpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' Already posted
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
@@ -132,7 +132,7 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
             '
             My.Component.Init.FinalTasks(Me.Paths(Me.Resources))
             '
-        Catch wExpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' Already posted
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
@@ -190,7 +190,7 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
             '
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
             '
-        Catch wExpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' Already posted
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
@@ -289,7 +289,7 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
                 Return oState
             End If
             '
-        Catch wExpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' Already posted
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
@@ -418,7 +418,7 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
             result.Message = Me.Resources.HtmlWellDone
 
 
-        Catch wExpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' Already posted
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
@@ -492,7 +492,7 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
                 Return oState
             End If
             '
-        Catch wExpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' Already posted
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
@@ -536,7 +536,7 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
                 End If
             End If
             '
-        Catch wExpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "IsEmpty")
             Throw
         Catch ex As Exception

@@ -91,7 +91,7 @@ Friend Class AU4x8610
             ' Sauvegarde de paramètres de l'utilisateur
             savedParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch secw As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             ' Rethrown unchanged so the number set where it was raised is kept. Any other
             ' exception is wrapped below with this phase's number.
@@ -149,7 +149,7 @@ Friend Class AU4x8610
 
             My.Component.Init.FinalTasks(Paths(Resources))
 
-        Catch secw As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
             Throw
@@ -221,7 +221,7 @@ Friend Class AU4x8610
             ' Save document 
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch secw As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
             Throw
@@ -336,7 +336,7 @@ Friend Class AU4x8610
                 Return returnValue
             End If
 
-        Catch secw As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Throw
@@ -505,7 +505,7 @@ Friend Class AU4x8610
             result.Score = 100
             result.Message = MyBase.Resources.HtmlWellDone
 
-        Catch secw As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             TraceHelp.FinTrace(Me.GetType().ToString, "Test")
             Throw
@@ -585,7 +585,7 @@ Friend Class AU4x8610
                 Return returnValue
             End If
 
-        Catch secw As WindowsApplicationException
+        Catch wae As WindowsApplicationException
 
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw

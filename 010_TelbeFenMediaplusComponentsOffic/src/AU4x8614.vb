@@ -72,7 +72,7 @@ Friend Class AU4x8614
             ' settings back.
             userParameters = PreInitComponent.SaveUserParameters()
 
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreInit))
             Throw
         Catch ex As Exception
@@ -109,7 +109,7 @@ Friend Class AU4x8614
             ' Maximizing the active window shows the just-activated workbook full size.
             If wb IsNot Nothing Then ApplicationManagerComponent.Application.ActiveWindow.WindowState = XlWindowState.xlMaximized
             InitComponent.FinalTasks(Paths(Resources))
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Init))
             Throw
         Catch ex As Exception
@@ -162,7 +162,7 @@ Friend Class AU4x8614
             ' works on. The sheet count and names are recorded from the same state.
             ApplicationManagerComponent.Application.ActiveWorkbook.Save()
 
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, NameOf(InitComplete))
             Throw
         Catch ex As Exception
@@ -251,7 +251,7 @@ Friend Class AU4x8614
                 Return lreadyState
             End If
 
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
             Throw
         Catch ex As Exception
@@ -302,7 +302,7 @@ Friend Class AU4x8614
                     Return New ReadyState(ReadyState.EnuReadyState.Ok)
             End Select
 
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, NameOf(Test))
             Throw
         Catch ex As Exception
@@ -369,7 +369,7 @@ Friend Class AU4x8614
                 Return lreadyState
             End If
 
-        Catch weae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
             Throw
         Catch ex As Exception

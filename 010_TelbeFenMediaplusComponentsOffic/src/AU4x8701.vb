@@ -86,7 +86,7 @@ Friend Class AU4x8701
             'Saving user parameters
             userParameters = My.Component.PreInit.SaveUserParameters
 
-        Catch eE As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
 
@@ -146,7 +146,7 @@ Friend Class AU4x8701
             'Tasks Common
             My.Component.Init.FinalTasks(Me.Paths(Me.Resources))
 
-        Catch eE As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
 
@@ -227,7 +227,7 @@ Friend Class AU4x8701
             'Sauvegarde du fichier
             My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
-        Catch eE As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
 
@@ -366,7 +366,7 @@ Friend Class AU4x8701
                 Return oReadyState
             End If
 
-        Catch eE As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
 
@@ -477,7 +477,7 @@ Friend Class AU4x8701
             result.Message = Me.Resources.HtmlWellDone
 
 
-        Catch eE As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
 
@@ -563,7 +563,7 @@ Friend Class AU4x8701
                 Return oReadyState
             End If
 
-        Catch eE As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 
@@ -640,7 +640,7 @@ Friend Class AU4x8701
 
             Return New Client.Plugin.Base.AssignedUnit.ReadyState(Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
 
-        Catch eE As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "ContentCellsOk")
             Throw
 

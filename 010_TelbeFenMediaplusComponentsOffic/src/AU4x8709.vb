@@ -61,7 +61,7 @@ Friend Class AU4x8709
             ' RestoreUserParameters.
             Me.userParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch treater As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' An exception already of this type is rethrown unchanged so the error number set
             ' deeper down is kept. Any other exception is wrapped below with this phase's
             ' number.
@@ -109,7 +109,7 @@ Friend Class AU4x8709
 
             My.Component.Init.FinalTasks(Me.Paths(Me.Resources))
 
-        Catch treater As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
             Throw
         Catch generalexception As Exception
@@ -174,7 +174,7 @@ Friend Class AU4x8709
             ' file on disk.
             CType(My.Component.ApplicationManager.Application.ActiveWorkbook(), Microsoft.Office.Interop.Excel.Workbook).Save()
 
-        Catch treater As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
             Throw
         Catch generalexception As Exception
@@ -271,7 +271,7 @@ Friend Class AU4x8709
                 End If
             Next
 
-        Catch treater As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
             Throw
         Catch generalexception As Exception
@@ -371,7 +371,7 @@ Friend Class AU4x8709
             ' Reached only when every check above has passed.
             result.Score = 100
             result.Message = Me.Resources.HtmlWellDone
-        Catch treater As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
             Throw
         Catch generalexception As Exception
@@ -439,7 +439,7 @@ Friend Class AU4x8709
                 Return objReadyState
             End If
 
-        Catch treater As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), strMethodName)
             Throw
         Catch generalexception As Exception

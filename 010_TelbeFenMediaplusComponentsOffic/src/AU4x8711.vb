@@ -56,7 +56,7 @@ Friend Class AU4x8711
             'Get User Parameters
             userParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch ewae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' Exceptions that are already WindowsApplicationException are rethrown as is,
             ' keeping their own error number. Any other exception is wrapped with this class's
             ' number for the current phase.
@@ -110,7 +110,7 @@ Friend Class AU4x8711
             'final tasks
             My.Component.Init.FinalTasks(Me.Paths.WorkingFolder(Me.Resources))
 
-        Catch ewae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
         Catch ex As Exception
@@ -178,7 +178,7 @@ Friend Class AU4x8711
             objExcelWorkbook.Save()
 
 
-        Catch ewae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
             Throw
         Catch ex As Exception
@@ -295,7 +295,7 @@ Friend Class AU4x8711
             End If
 
 
-        Catch ewae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw
         Catch ex As Exception
@@ -439,7 +439,7 @@ Friend Class AU4x8711
             result.Score = 100
             result.Message = Me.Resources.HtmlWellDone
 
-        Catch ewae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
             Throw
         Catch ex As Exception
@@ -521,7 +521,7 @@ Friend Class AU4x8711
                 Return objAdmState
             End If
 
-        Catch ewae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
         Catch ex As Exception

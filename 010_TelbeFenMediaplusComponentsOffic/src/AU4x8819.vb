@@ -63,18 +63,18 @@ Friend Class AU4x8819
             userParameters = My.Component.PreInit.SaveUserParameters
 #End Region
 
-        Catch wexpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' Exceptions already of type WindowsApplicationException are rethrown unchanged,
             ' keeping their own ErrorNumber. Any other exception is wrapped with this phase's
             ' number from enuExceptionNumber.
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
         Catch ex As Exception
-            Dim wexpt As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
-            wexpt.ErrorNumber = enuExceptionNumber.AU4x8819_PreInit_Error
-            Trace.TraceError("Error : " & wexpt.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8819_PreInit_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
-            Throw wexpt
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -114,15 +114,15 @@ Friend Class AU4x8819
             '~~> Perform any common Init task
             My.Component.Init.FinalTasks(Paths(Resources))
 
-        Catch wexpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch ex As Exception
-            Dim wexpt As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
-            wexpt.ErrorNumber = enuExceptionNumber.AU4x8819_Init_Error
-            Trace.TraceError("Error : " & wexpt.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8819_Init_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
-            Throw wexpt
+            Throw wae
         Finally
             fic = Nothing
         End Try
@@ -189,15 +189,15 @@ Friend Class AU4x8819
             ' are already there when the learner starts.
             wb.Save()
 
-        Catch wexpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
         Catch ex As Exception
-            Dim wexpt As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
-            wexpt.ErrorNumber = enuExceptionNumber.AU4x8819_InitComplete_Error
-            Trace.TraceError("Error : " & wexpt.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8819_InitComplete_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
-            Throw wexpt
+            Throw wae
         Finally
             ' This only drops the managed references. The COM objects themselves are released
             ' when the runtime collects their wrappers.
@@ -290,15 +290,15 @@ Friend Class AU4x8819
                 Return myReadyState
             End If
 
-        Catch wexpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch ex As Exception
-            Dim wexpt As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString(), ex)
-            wexpt.ErrorNumber = enuExceptionNumber.AU4x8819_PreTest_Error
-            Trace.TraceError("Error : " & wexpt.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8819_PreTest_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
-            Throw wexpt
+            Throw wae
         Finally
             oWb = Nothing
         End Try
@@ -363,15 +363,15 @@ Friend Class AU4x8819
             result.Score = 100
             result.Message = Resources.HtmlWellDone
 
-        Catch wexpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch ex As Exception
-            Dim wexpt As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString(), ex)
-            wexpt.ErrorNumber = enuExceptionNumber.AU4x8819_Test_Error
-            Trace.TraceError("Error : " & wexpt.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8819_Test_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-            Throw wexpt
+            Throw wae
         Finally
 
         End Try
@@ -428,15 +428,15 @@ Friend Class AU4x8819
             End If
 
 
-        Catch wexpt As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
         Catch ex As Exception
-            Dim wexpt As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString(), ex)
-            wexpt.ErrorNumber = enuExceptionNumber.AU4x8819_TestComplete_Error
-            Trace.TraceError("Error : " & wexpt.ToString())
+            Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString(), ex)
+            wae.ErrorNumber = enuExceptionNumber.AU4x8819_TestComplete_Error
+            Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-            Throw wexpt
+            Throw wae
         End Try
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -63,7 +63,7 @@ Friend Class AU4x8820
             'Mise en sauvegarde des paramètres de l'utilisateur
             userParameters = My.Component.PreInit.SaveUserParameters()
 
-        Catch heEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'L'Unité Affectée n'a pas été complètement pré-initialisée
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             ' A WindowsApplicationException is rethrown unchanged. Any other exception is
@@ -105,7 +105,7 @@ Friend Class AU4x8820
             'Tâches restantes communes à toutes les Unités Affectées
             My.Component.Init.FinalTasks(Paths(Me.Resources))
 
-        Catch heEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'L'Unité Affectée n'a pas été complètement initialisée
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
@@ -142,7 +142,7 @@ Friend Class AU4x8820
             autoRecover.Enabled = False
 
 
-        Catch heEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'L'Unité Affectée n'a pas été complètement initialisée
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
@@ -190,7 +190,7 @@ Friend Class AU4x8820
                 Return enuReadyState
             End If
 
-        Catch heEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'L'Unité Affectée n'a pas été complètement pré-testée
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
@@ -235,7 +235,7 @@ Friend Class AU4x8820
             result.Score = 100
             result.Message = Me.Resources.HtmlWellDone
 
-        Catch heEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'L'Unité Affectée n'a pas été complètement testée
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
@@ -310,7 +310,7 @@ Friend Class AU4x8820
                 Return enuReadyState
             End If
 
-        Catch heEx As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             'L'Unité Affectée n'a pas été complètement testcomplete
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw

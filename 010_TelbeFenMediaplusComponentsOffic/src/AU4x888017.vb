@@ -115,22 +115,22 @@ Friend Class AU4x888017
             End If
 
 
-        Catch woneEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             ' An exception already of this type keeps its own error number and stack. Only the
             ' trace is closed before it goes up, so every start trace has an end.
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
         Catch ex As Exception
             ' Messages d'exception
-            Dim woneNewEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
-            woneNewEx.ErrorNumber = enuExceptionNumber.AU4x888017_preinit_error
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x888017_preinit_error
             ' Any other exception is wrapped under this phase's number, and the wrapped form
             ' is logged before it is thrown.
-            Diagnostics.Trace.TraceError("Error : " & woneNewEx.ToString)
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' Fin de Trace 
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
-            Throw woneNewEx
+            Throw newEx
 
         Finally
             ' Libération memoire (ie pas de garbage collector persistant)
@@ -164,21 +164,21 @@ Friend Class AU4x888017
                                     Resources.GetStringValue("Var_AnimComp_Reference"), _
                                     Resources.GetStringValue("HtmlContainer_FileName")))
 
-        Catch woneEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch ex As Exception
             ' Messages d'exception
-            Dim woneNewEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
             ' A failure to load the page is reported under the init number, not the preinit
             ' one.
-            woneNewEx.ErrorNumber = enuExceptionNumber.AU4x888017_init_error
-            Diagnostics.Trace.TraceError("Error : " & woneNewEx.ToString)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x888017_init_error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' Fin de Trace 
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
 
-            Throw woneNewEx
+            Throw newEx
 
         Finally
             ' Libération memoire (ie pas de garbage collector persistant)
@@ -204,19 +204,19 @@ Friend Class AU4x888017
         ' other phases so traces stay balanced.
         Try
 
-        Catch woneEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
         Catch ex As Exception
             ' Messages d'exception
-            Dim woneNewEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
-            woneNewEx.ErrorNumber = enuExceptionNumber.AU4x888017_initcomplete_error
-            Diagnostics.Trace.TraceError("Error : " & woneNewEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x888017_initcomplete_error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' Fin de Trace 
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
 
-            Throw woneNewEx
+            Throw newEx
         End Try
 
         ' Fin de Trace 
@@ -234,19 +234,19 @@ Friend Class AU4x888017
         ' Only the base class work runs in this phase.
         Try
 
-        Catch woneEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch ex As Exception
             ' Messages d'exception
-            Dim woneNewEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
-            woneNewEx.ErrorNumber = enuExceptionNumber.AU4x888017_pretest_error
-            Diagnostics.Trace.TraceError("Error : " & woneNewEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x888017_pretest_error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' Fin de Trace 
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 
-            Throw woneNewEx
+            Throw newEx
         End Try
 
         ' Fin de Trace 
@@ -281,19 +281,19 @@ Friend Class AU4x888017
 
             End If
 
-        Catch woneEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch ex As Exception
             ' Messages d'exception
-            Dim woneNewEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
-            woneNewEx.ErrorNumber = enuExceptionNumber.AU4x888017_test_error
-            Diagnostics.Trace.TraceError("Error : " & woneNewEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x888017_test_error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' Fin de Trace 
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
 
-            Throw woneNewEx
+            Throw newEx
         End Try
 
         ' Fin de Trace 
@@ -314,18 +314,18 @@ Friend Class AU4x888017
         Try
             ' nécessaire car le content est déclaré en static à l'HTML
             My.Component.ApplicationManager.CloseHtmlContainer()
-        Catch woneEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
         Catch ex As Exception
             ' Messages d'exception
-            Dim woneNewEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
-            woneNewEx.ErrorNumber = enuExceptionNumber.AU4x888017_testcomplete_error
-            Diagnostics.Trace.TraceError("Error : " & woneNewEx.ToString)
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x888017_testcomplete_error
+            Diagnostics.Trace.TraceError("Error : " & newEx.ToString)
 
             ' Fin de Trace 
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-            Throw woneNewEx
+            Throw newEx
         End Try
 
         ' Fin de Trace 

@@ -113,7 +113,7 @@ Friend Class AU4x888018
             End If
 
 
-        Catch woneEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             ' An exception of this type is rethrown untouched, keeping its error number and
             ' stack. Only the end trace is written first.
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -161,7 +161,7 @@ Friend Class AU4x888018
                                     Resources.GetStringValue("Var_AnimComp_Reference"), _
                                     Resources.GetStringValue("HtmlContainer_FileName")))
 
-        Catch woneEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch ex As Exception
@@ -200,7 +200,7 @@ Friend Class AU4x888018
         ' stays paired.
         Try
 
-        Catch woneEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
         Catch ex As Exception
@@ -229,7 +229,7 @@ Friend Class AU4x888018
         ' This phase adds nothing beyond the base class.
         Try
 
-        Catch woneEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch ex As Exception
@@ -276,7 +276,7 @@ Friend Class AU4x888018
 
             End If
 
-        Catch woneEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch ex As Exception
@@ -309,7 +309,7 @@ Friend Class AU4x888018
         Try
             ' nécessaire car le content est déclaré en static à l'HTML
             My.Component.ApplicationManager.CloseHtmlContainer()
-        Catch woneEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
         Catch ex As Exception

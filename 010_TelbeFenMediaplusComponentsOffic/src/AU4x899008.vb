@@ -91,16 +91,16 @@ Friend Class AU4x899008
 
             My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)
 
-        Catch pocEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
             Throw
         Catch err As Exception
-            Dim pocError As Common.Exceptions.WindowsApplicationException
-            pocError = New Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType().ToString()), err)
-            pocError.ErrorNumber = enuExceptionNumber.AU4x899008_PreInit_Error
-            System.Diagnostics.Trace.TraceError(String.Concat("Error : ", pocError.ToString()))
+            Dim newEx As Common.Exceptions.WindowsApplicationException
+            newEx = New Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré - initialisation de la classe : ", Me.GetType().ToString()), err)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x899008_PreInit_Error
+            System.Diagnostics.Trace.TraceError(String.Concat("Error : ", newEx.ToString()))
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
-            Throw pocError
+            Throw newEx
         Finally
             pocCommon = Nothing
         End Try
@@ -136,16 +136,16 @@ Friend Class AU4x899008
 
             My.Component.ApplicationManager.HtmlContainer.SetContentPath(pocCommon.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")))
 
-        Catch pocEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
             Throw
         Catch err As Exception
-            Dim pocError As Common.Exceptions.WindowsApplicationException
-            pocError = New Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType().ToString()), err)
-            pocError.ErrorNumber = enuExceptionNumber.AU4x899008_Init_Error
-            System.Diagnostics.Trace.TraceError(String.Concat("Error : ", pocError.ToString()))
+            Dim newEx As Common.Exceptions.WindowsApplicationException
+            newEx = New Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType().ToString()), err)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x899008_Init_Error
+            System.Diagnostics.Trace.TraceError(String.Concat("Error : ", newEx.ToString()))
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
-            Throw pocError
+            Throw newEx
         Finally
             pocFolderInfos = Nothing
             pocFileInfos = Nothing
@@ -163,16 +163,16 @@ Friend Class AU4x899008
         TraceHelp.DebutTrace(Me.GetType().ToString, "InitComplete")
         Try
 
-        Catch pocEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
             Throw
         Catch err As Exception
-            Dim pocError As Common.Exceptions.WindowsApplicationException
-            pocError = New Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType().ToString()), err)
-            pocError.ErrorNumber = enuExceptionNumber.AU4x899008_InitComplete_Error
-            System.Diagnostics.Trace.TraceError(String.Concat("Error : ", pocError.ToString()))
+            Dim newEx As Common.Exceptions.WindowsApplicationException
+            newEx = New Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase d'initialisation de la classe : ", Me.GetType().ToString()), err)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x899008_InitComplete_Error
+            System.Diagnostics.Trace.TraceError(String.Concat("Error : ", newEx.ToString()))
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
-            Throw pocError
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
         Return MyBase.InitComplete()
@@ -182,16 +182,16 @@ Friend Class AU4x899008
         TraceHelp.DebutTrace(Me.GetType().ToString, "PreTest")
         Try
 
-        Catch pocEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
             Throw
         Catch err As Exception
-            Dim pocError As Common.Exceptions.WindowsApplicationException
-            pocError = New Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType().ToString()), err)
-            pocError.ErrorNumber = enuExceptionNumber.AU4x899008_PreTest_Error
-            System.Diagnostics.Trace.TraceError(String.Concat("Error : ", pocError.ToString()))
+            Dim newEx As Common.Exceptions.WindowsApplicationException
+            newEx = New Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase de pré-test de la classe : ", Me.GetType().ToString()), err)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x899008_PreTest_Error
+            System.Diagnostics.Trace.TraceError(String.Concat("Error : ", newEx.ToString()))
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
-            Throw pocError
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
         Return MyBase.PreTest()
@@ -235,16 +235,16 @@ Friend Class AU4x899008
                 End If
             End If
 
-        Catch pocEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
             Throw
         Catch err As Exception
-            Dim pocError As Common.Exceptions.WindowsApplicationException
-            pocError = New Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du test de la classe : ", Me.GetType().ToString()), err)
-            pocError.ErrorNumber = enuExceptionNumber.AU4x899008_Test_Error
-            System.Diagnostics.Trace.TraceError(String.Concat("Error : ", pocError.ToString()))
+            Dim newEx As Common.Exceptions.WindowsApplicationException
+            newEx = New Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du test de la classe : ", Me.GetType().ToString()), err)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x899008_Test_Error
+            System.Diagnostics.Trace.TraceError(String.Concat("Error : ", newEx.ToString()))
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
-            Throw pocError
+            Throw newEx
         End Try
         ' Ok is returned whatever the score. The outcome is carried only by result, and
         ' MyBase.Test is not called.
@@ -284,16 +284,16 @@ Friend Class AU4x899008
             ' This is reached only when both cleanup steps above succeeded.
             My.Component.ApplicationManager.CloseHtmlContainer()
 
-        Catch pocEx As Common.Exceptions.WindowsApplicationException
+        Catch wae As Common.Exceptions.WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw
         Catch err As Exception
-            Dim pocError As Common.Exceptions.WindowsApplicationException
-            pocError = New Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType().ToString()), err)
-            pocError.ErrorNumber = enuExceptionNumber.AU4x899008_TestComplete_Error
-            System.Diagnostics.Trace.TraceError(String.Concat("Error : ", pocError.ToString()))
+            Dim newEx As Common.Exceptions.WindowsApplicationException
+            newEx = New Common.Exceptions.WindowsApplicationException(String.Concat("Une erreur est survenue durant la phase du testcomplete de la classe : ", Me.GetType().ToString()), err)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x899008_TestComplete_Error
+            System.Diagnostics.Trace.TraceError(String.Concat("Error : ", newEx.ToString()))
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-            Throw pocError
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return MyBase.TestComplete()

@@ -71,7 +71,7 @@ Class AU4x899020
             End If
             My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)
 
-        Catch wsae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             ' A WindowsApplicationException is rethrown unchanged so its error number survives.
             ' Any other exception is wrapped with this class's number for the phase.
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -127,7 +127,7 @@ Class AU4x899020
             'Affecte le chemin au container html
             My.Component.ApplicationManager.HtmlContainer.SetContentPath(Common.CombineUrl(Me.Paths.BaseAnimatedAusUri, Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")))
 
-        Catch wsae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
 
@@ -163,7 +163,7 @@ Class AU4x899020
 
         Try
 
-        Catch wsae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
 
@@ -195,7 +195,7 @@ Class AU4x899020
 
         Try
 
-        Catch wsae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
 
@@ -256,7 +256,7 @@ Class AU4x899020
                 End If
             End If
 
-        Catch wsae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
 
@@ -309,7 +309,7 @@ Class AU4x899020
             ' The html container is closed only after both cleanup steps have succeeded.
             My.Component.ApplicationManager.CloseHtmlContainer()
 
-        Catch wsae As WindowsApplicationException
+        Catch wae As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
 

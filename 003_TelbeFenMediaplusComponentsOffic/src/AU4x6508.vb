@@ -182,7 +182,7 @@ Class AU4x6508
         Return MyBase.InitComplete()
     End Function
     Public Overrides Function PreTest() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim dlgPosez As New Tools.AccessibleDialog(pioResources)
+        Dim dialogue As New Tools.AccessibleDialog(pioResources)
         Dim newMessageBoxContent As Client.Plugin.Base.V1.Forms.MessageBoxContent
         Dim lExcelSheet As Worksheet
         Dim lWorkbook As Workbook = Nothing
@@ -191,9 +191,9 @@ Class AU4x6508
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString, "PreTest")
         Try
             ' Evaluation Formules
-            evaluationVisible = dlgPosez.GetEvaluateFormulaInfo(cellule, formule)
+            evaluationVisible = dialogue.GetEvaluateFormulaInfo(cellule, formule)
             If evaluationVisible Then
-                dlgPosez.CloseEvaluateBdd()
+                dialogue.CloseEvaluateBdd()
             End If
             Dim result As Client.Plugin.Base.AssignedUnit.ReadyState
             result = My.Component.PreTest.CommonTasks(Resources)
@@ -279,7 +279,7 @@ Class AU4x6508
             Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
             Throw lEx2
         Finally
-            dlgPosez = Nothing
+            dialogue = Nothing
             lWorkbook = Nothing
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
@@ -338,11 +338,11 @@ Class AU4x6508
     End Function
 
     Public Overrides Function TestComplete() As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim dlgPosez As New Tools.AccessibleDialog(pioResources)
+        Dim dialogue As New Tools.AccessibleDialog(pioResources)
         Tools.TraceHelp.DebutTrace(Me.GetType().ToString, "TestComplete")
         Try
             ' fermeture de la BBD 
-            dlgPosez.CloseEvaluateBdd()
+            dialogue.CloseEvaluateBdd()
             Dim lReadyState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources)
             ' After a CommonTasks Error, files in the working and template folders are closed. If
             ' that cleanup fails, its state is returned; otherwise the original state is. Any
@@ -391,7 +391,7 @@ Class AU4x6508
             Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw lEx2
         Finally
-            dlgPosez = Nothing
+            dialogue = Nothing
             ' After this, workbookManager is Nothing, so TestComplete must be the last phase run
             ' on this instance.
             workbookManager = Nothing

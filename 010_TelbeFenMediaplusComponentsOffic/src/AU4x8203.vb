@@ -220,12 +220,12 @@ Friend Class AU4x8203
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim unitrunninex As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            unitrunninex.ErrorNumber = enuExceptionNumber.AU4x8203_InitComplete_Error
-            Trace.TraceError("Error : " & unitrunninex.ToString)
+            Dim UnitRunningEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            UnitRunningEx.ErrorNumber = enuExceptionNumber.AU4x8203_InitComplete_Error
+            Trace.TraceError("Error : " & UnitRunningEx.ToString)
             'Fin de Trace
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw unitrunninex
+            Throw UnitRunningEx
         Finally
             objWorkBook = Nothing
         End Try

@@ -454,10 +454,10 @@ Friend Class AU4x8305
                 ' returned. Other non-Ready states return without closing anything.
                 If returnValue.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
                     ' on ferme tous les fichiers qui sont ouverts dans l'environnement Excel
-                    Dim rirtrn As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If rirtrn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return rirtrn
+                        Return closeReadyState
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -97,21 +97,21 @@ Friend Class AU4x888017
         ' Change both together or the check no longer covers the page actually opened.
         Try
             ' on test si le ficher existe, on le fait dans l'AU meme car il peut y avoir des variables
-            Dim ctrlIniComp01 As ReadyState = My.Component.PreInit.IsHtmlFileExist(loCommon.CombineUrl(Paths.BaseAnimatedAusUri, _
+            Dim oReadyState As ReadyState = My.Component.PreInit.IsHtmlFileExist(loCommon.CombineUrl(Paths.BaseAnimatedAusUri, _
                                                                                                      Resources.GetStringValue("Var_AnimComp_Reference"), _
                                                                                                      Resources.GetStringValue("HtmlContainer_FileName")), _
                                                                                                      Resources)
 
             ' The container is created only once the file is known to exist, and Init relies
             ' on this container.
-            If ctrlIniComp01.ReadyState = enuReadyState.Ok Then
+            If oReadyState.ReadyState = enuReadyState.Ok Then
                 ' on l'initialise ici pour avoir une reference vers le DOM du fichier
                 My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)
             Else
                 ' An early return hands the check's own state back to the caller and skips the
                 ' base PreInit.
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
-                Return ctrlIniComp01
+                Return oReadyState
             End If
 
 

@@ -96,20 +96,20 @@ Friend Class AU4x888018
         ' existence check covers a different file.
         Try
             ' on test si le ficher existe, on le fait dans l'AU meme car il peut y avoir des variables
-            Dim ctrlIniComp01 As ReadyState = My.Component.PreInit.IsHtmlFileExist(loCommon.CombineUrl(Paths.BaseAnimatedAusUri, _
+            Dim oReadyState As ReadyState = My.Component.PreInit.IsHtmlFileExist(loCommon.CombineUrl(Paths.BaseAnimatedAusUri, _
                                                                                                      Resources.GetStringValue("Var_AnimComp_Reference"), _
                                                                                                      Resources.GetStringValue("HtmlContainer_FileName")), _
                                                                                                      Resources)
 
             ' The container is built only after the file is found. Init uses this container.
-            If ctrlIniComp01.ReadyState = enuReadyState.Ok Then
+            If oReadyState.ReadyState = enuReadyState.Ok Then
                 ' on l'initialise ici pour avoir une reference vers le DOM du fichier
                 My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)
             Else
                 ' Returning early passes the failed check's state to the caller and skips the
                 ' base PreInit.
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
-                Return ctrlIniComp01
+                Return oReadyState
             End If
 
 

@@ -80,13 +80,13 @@ Friend Class AU4x899019
 
         Try
             'Contrôle HtmlFile
-            Dim ortsState As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(otmpTools.CombineUrl(Me.Paths.BaseAnimatedAusUri, New String() {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
+            Dim oReadyState As Base.AssignedUnit.ReadyState = My.Component.PreInit.IsHtmlFileExist(otmpTools.CombineUrl(Me.Paths.BaseAnimatedAusUri, New String() {Me.Resources.GetStringValue("Var_MES_Reference"), Me.Resources.GetBaseStringValue("HtmlContainer_FileName_MES")}), Me.Resources)
 
             ' A failed page check is returned as is. Container setup and the base PreInit are
             ' then skipped.
-            If ortsState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+            If oReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
-                Return ortsState
+                Return oReadyState
             End If
 
             Call My.Component.ApplicationManager.InitHtmlContainer(Me.Resources.Title)

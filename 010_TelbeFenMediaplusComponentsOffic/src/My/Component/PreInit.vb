@@ -201,16 +201,16 @@ Namespace My.Component
 
             ' The key is opened read-only. If the key or the ScreenTipScheme value is missing,
             ' DisplayToolTips is left untouched.
-            Dim monitKey As RegistryKey = Nothing
+            Dim regkey As RegistryKey = Nothing
 
             ' Ouvrir la clé en lecture seulement
-            monitKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Common\Toolbars")
+            regkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Common\Toolbars")
 
-            If Not (monitKey Is Nothing) Then
-                If Not (monitKey.GetValue("ScreenTipScheme") Is Nothing) Then
-                    ApplicationManager.currentUserRegkey.DisplayToolTips = monitKey.GetValue("ScreenTipScheme", "0").ToString()
+            If Not (regkey Is Nothing) Then
+                If Not (regkey.GetValue("ScreenTipScheme") Is Nothing) Then
+                    ApplicationManager.currentUserRegkey.DisplayToolTips = regkey.GetValue("ScreenTipScheme", "0").ToString()
                 End If
-                monitKey.Close()
+                regkey.Close()
             End If
         End Sub
 
@@ -222,16 +222,16 @@ Namespace My.Component
 
             ' Only an existing ScreenTipScheme value is overwritten, with DWord 0. The value is
             ' never created, so a user without it keeps the default.
-            Dim monitKey As RegistryKey = Nothing
+            Dim regkey As RegistryKey = Nothing
 
             ' Ouvrir la clé en écriture
-            monitKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Common\Toolbars", True)
+            regkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Common\Toolbars", True)
 
-            If Not (monitKey Is Nothing) Then
-                If Not (monitKey.GetValue("ScreenTipScheme") Is Nothing) Then
-                    monitKey.SetValue("ScreenTipScheme", 0, RegistryValueKind.DWord)
+            If Not (regkey Is Nothing) Then
+                If Not (regkey.GetValue("ScreenTipScheme") Is Nothing) Then
+                    regkey.SetValue("ScreenTipScheme", 0, RegistryValueKind.DWord)
                 End If
-                monitKey.Close()
+                regkey.Close()
             End If
         End Sub
 

@@ -691,10 +691,10 @@ Friend Class AU4x8304
         Try
             For Each cell As ExcelInterop.Range In range
                 Dim fcondition As ExcelInterop.FormatCondition = CType(cell.FormatConditions.Item(1), ExcelInterop.FormatCondition)
-                ' Each cell's single rule must have operator code 5 and the formula text
+                ' Each cell's single rule must have operator xlGreater and the formula text
                 ' "=130". The text comparison is literal, so a rule whose formula is written
                 ' differently does not pass, even if it gives the same value.
-                If fcondition.Operator <> 5 Or fcondition.Formula1 <> "=130" Then
+                If fcondition.Operator <> ExcelInterop.XlFormatConditionOperator.xlGreater Or fcondition.Formula1 <> "=130" Then
                     FinTrace(Me.GetType.ToString, "HasCorrectFormatCondition", "False")
                     Return False
                 End If

@@ -628,9 +628,9 @@ Friend Class AU4x8305
             For Each oCell In range
                 ' The cast holds because the type check has just confirmed a cell-value rule.
                 Dim formatcondition As Ex.FormatCondition = CType(oCell, Ex.Range).FormatConditions.Item(1)
-                ' Operator 5 is xlGreater. Formula1 is compared as exact text, so only a condition
+                ' Formula1 is compared as exact text, so only a condition
                 ' that reads "=130" passes. A cell reference or any other form of the value fails.
-                If (formatcondition.Operator <> 5) Or (formatcondition.Formula1 <> "=130") Then
+                If (formatcondition.Operator <> Ex.XlFormatConditionOperator.xlGreater) Or (formatcondition.Formula1 <> "=130") Then
                     TraceHelp.FinTrace(Me.GetType.ToString, "HasCorrectFormatCondition", "False")
                     Return False
                 Else

@@ -466,11 +466,9 @@ Friend Class AU4x8409
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, message)
             End Try
 
-            Const xlTickLabelPositionNone As Integer = -4142
-
             ' Hidden axis labels are treated like a missing axis: the learner gets the warning
             ' and is asked to start again, and no score is given.
-            If axisY.TickLabelPosition = xlTickLabelPositionNone Then
+            If axisY.TickLabelPosition = Microsoft.Office.Interop.Excel.XlTickLabelPosition.xlTickLabelPositionNone Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING, "ShowDialogAndStartAgain")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.ShowDialogAndStartAgain, message)
             End If

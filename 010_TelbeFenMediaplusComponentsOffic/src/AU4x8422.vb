@@ -523,9 +523,9 @@ Friend Class AU4x8422
         ' A name that is not on the sheet makes Shapes.Item raise. That lands in the generic
         ' catch below with the ShapeTextBoxOK error number.
         Try
-            ' A shape type other than 50 shows a warning and asks the learner to start again.
+            ' A shape other than a notched right arrow warns the learner and asks to start again.
             ' This is treated as a pretest problem, not as a wrong answer.
-            If sheet.Shapes.Item(nameTextBox).AutoShapeType <> 50 Then
+            If sheet.Shapes.Item(nameTextBox).AutoShapeType <> Microsoft.Office.Core.MsoAutoShapeType.msoShapeNotchedRightArrow Then
                 message.Message = resources.GetStringValue("General_Message_D")
                 message.Title = resources.GetStringValue("MessageBox_Title_Warning")
                 message.Buttons = MessageBoxButtons.OK

@@ -59,7 +59,7 @@ Friend Class AU4x6610
         End Get
     End Property
 
-    ' Ajout MPT-605 : nouvelle propriété Paths
+    ' Nouvelle propriété Paths
     Protected Property Paths() As Component.Paths
         Get
             Return CType(MyBase.pioPaths, Component.Paths)
@@ -95,12 +95,10 @@ Friend Class AU4x6610
 
         Catch ex As Exception
 
-            'Ajout MPT-556
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType().ToString(), ex)
 
             exc.ErrorNumber = CInt(enuExceptionNumber.AU4x6610_PreInit_Error)
 
-            'Ajout MPT-556
             Trace.TraceError("Error : " & exc.ToString())
 
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
@@ -137,7 +135,6 @@ Friend Class AU4x6610
             workbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
             DirectCast(workbook, ExcelInterop._Workbook).Activate()
 
-            'Ajout MPT-600
             If Not workbook Is Nothing Then
                 My.Component.ApplicationManager.Application.ActiveWindow.WindowState = ExcelInterop.XlWindowState.xlMaximized
             End If
@@ -149,13 +146,11 @@ Friend Class AU4x6610
 
         Catch ex As Exception
 
-            'Ajout MPT-556
 
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
 
             exc.ErrorNumber = CInt(enuExceptionNumber.AU4x6610_Init_Error)
 
-            'Ajout MPT-556
             Trace.TraceError("Error : " & exc.ToString())
 
             TraceHelp.FinTrace(Me.GetType().ToString(), "Init")
@@ -216,13 +211,11 @@ Friend Class AU4x6610
 
         Catch ex As Exception
 
-            'Ajout MPT-556
 
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType().ToString(), ex)
 
             exc.ErrorNumber = CInt(enuExceptionNumber.AU4x6610_InitComplete_Error)
 
-            'Ajout MPT-556
             Trace.TraceError("Error : " & exc.ToString())
 
             TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
@@ -304,13 +297,11 @@ Friend Class AU4x6610
 
         Catch ex As Exception
 
-            'Ajout MPT-556
 
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType().ToString(), ex)
 
             exc.ErrorNumber = CInt(enuExceptionNumber.AU4x6610_PreTest_Error)
 
-            'Ajout MPT-556
             Trace.TraceError("Error : " & exc.ToString())
 
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -347,7 +338,6 @@ Friend Class AU4x6610
         objWorkbook = My.Component.ApplicationManager.Application.ActiveWorkbook
         objWorksheet = DirectCast(objWorkbook.Sheets(1), ExcelInterop.Worksheet)
 
-        'Ajout MPT-614
         TraceHelp.DebutTrace(Me.GetType().ToString(), "Test")
 
         Try
@@ -363,7 +353,6 @@ Friend Class AU4x6610
             If strCurrentFormula = String.Empty Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_A")
-                'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_A")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
 
@@ -373,7 +362,6 @@ Friend Class AU4x6610
             If objCommon.IsXLCVErr(objCellRange) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_B")
-                'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_B")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -383,7 +371,6 @@ Friend Class AU4x6610
             If Index = -1 Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_C")
-                'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_C")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -392,7 +379,6 @@ Friend Class AU4x6610
             If Index <> strCurrentFormula.LastIndexOf(Dcount) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
-                'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -418,7 +404,6 @@ Friend Class AU4x6610
             If strRange <> "A4:F20" And strRange <> "A4:F19" Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_D")
-                'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -430,7 +415,6 @@ Friend Class AU4x6610
             If ArrayFormula(1) <> String.Empty And ArrayFormula(1) <> "F4" And ArrayFormula(1) <> "I1" And ArrayFormula(1) <> "I5" And ArrayFormula(1) <> "6" And ArrayFormula(1).ToLower() <> Convert.ToChar(34) & objWorkbookManager.CellsReferenceText(0).Value.ToLower() & Convert.ToChar(34) Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
-                'Ajout MPT-614
 
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
@@ -444,7 +428,6 @@ Friend Class AU4x6610
             If ArrayFormula(2) <> Criteria & ")" And ArrayFormula(2) <> "H1:I3)" Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
-                'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
@@ -453,12 +436,10 @@ Friend Class AU4x6610
             If strCurrentFormula.ToLower() <> "=" & strFormula.ToLower() Then
                 result.Score = 0
                 result.Message = Resources.GetStringValue("Html_Response_E")
-                'Ajout MPT-614
                 TraceHelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_E")
                 Return New AssignedUnit.ReadyState(AssignedUnit.ReadyState.EnuReadyState.Ok)
             End If
 
-            'Ajout MPT-614
             result.Score = 100
             result.Message = Resources.HtmlWellDone
         Catch exc As WindowsApplicationException
@@ -467,12 +448,10 @@ Friend Class AU4x6610
 
         Catch ex As Exception
 
-            'Ajout MPT-556
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType().ToString(), ex)
 
             exc.ErrorNumber = CInt(enuExceptionNumber.AU4x6610_Test_Error)
 
-            'Ajout MPT-556
             Trace.TraceError("Error : " & exc.ToString())
 
             TraceHelp.FinTrace(Me.GetType().ToString(), "Test")
@@ -542,12 +521,10 @@ Friend Class AU4x6610
 
         Catch ex As Exception
 
-            'Ajout MPT-556
             Dim exc As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType().ToString(), ex)
 
             exc.ErrorNumber = CInt(enuExceptionNumber.AU4x6610_TestComplete_Error)
 
-            'Ajout MPT-556
             Trace.TraceError("Error : " & exc.ToString())
 
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -277,7 +277,6 @@ Friend Class AU4x6713
                 ' 100 ms pauses, about 3 seconds at most, and stops as soon as no visible
                 ' window is found.
                 wndHwnd = dbWin.findHwndWindow("Excel", "XLMAIN")
-                'CR 264
                 If wndHwnd.ToInt32 <> 0 AndAlso dbWin.isWndVisible(wndHwnd) Then
                     dbWin.showHwndWindow(wndHwnd, Tools.DialogBox.enuWindowShowStyle.HIDE)
                     System.Threading.Thread.Sleep(100)
@@ -597,7 +596,6 @@ Friend Class AU4x6713
                 ' This is the same bounded hide loop as in InitComplete. It runs after the
                 ' user parameters are restored and before the application is closed.
                 wndHwnd = dbWin.findHwndWindow("Excel", "XLMAIN")
-                'CR 264
                 If wndHwnd.ToInt32 <> 0 AndAlso dbWin.isWndVisible(wndHwnd) Then
                     dbWin.showHwndWindow(wndHwnd, Tools.DialogBox.enuWindowShowStyle.HIDE)
                     System.Threading.Thread.Sleep(100)

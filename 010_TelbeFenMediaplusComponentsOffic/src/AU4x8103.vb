@@ -495,7 +495,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
                 ' On Warning, files in the platform folders are closed before the warning is
                 ' returned. If that close is not Ready, its own state replaces the warning.
                 If loReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    ' Arret des échanges si erreur lors de la création du script en mode Archive (arret de la lesson) (TFS 6471/6475)
+                    ' Arret des échanges si erreur lors de la création du script en mode Archive (arret de la lesson)
                     Dim poReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
                     If poReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
@@ -527,9 +527,9 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
                 Return loReadyState
             End If
 
-            ' Restitution des paramètres utilisateur fréquemment utilisés par le logiciel (Solution de contournement : TFS 9793)
+            ' Restitution des paramètres utilisateur fréquemment utilisés par le logiciel (Solution de contournement)
             My.Component.TestComplete.RestoreUserParameters(userParameters)
-            ' En cas d'ouverture du fichier/MODEL_WORD initial (Solution de contournement : TFS 11200)
+            ' En cas d'ouverture du fichier/MODEL_WORD initial (Solution de contournement)
             ' Fermeture de tout les fichiers dans les répertoires de Jalralor (Plate-forme et Eniexercices)
             loReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
             ' This runs after the user settings have been restored, so a failure here still leaves

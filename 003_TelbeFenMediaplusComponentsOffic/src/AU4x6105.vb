@@ -197,11 +197,11 @@ Friend Class AU4x6105
             RangeJALRALOR = CType(objWorkbook.Sheets.Item(1), WordApp.Worksheet).Range("A2:E2")
             ' The third argument False makes the name hidden, so it does not show in the name
             ' lists the learner sees.
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, WordApp.Workbook).Names.Add("JALRALOR", RangeJALRALOR, False)
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Names.Add("JALRALOR", RangeJALRALOR, False)
 
             ' Saving writes the comments, active cells and name into the working file before
             ' the learner starts.
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, WordApp.Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")

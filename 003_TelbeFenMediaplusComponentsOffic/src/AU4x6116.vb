@@ -224,7 +224,7 @@ Friend Class AU4x6116
             Next
 
             ' Saving keeps the comments and active cells set above in the copy on disk.
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel._Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")

@@ -250,7 +250,7 @@ Friend Class AU4x6120 : Inherits AssignedUnitModel
                     Me.workbookManager.SheetsNames.Add(DirectCast(objWorkbook.Sheets(intIndex), ExcelInterop.Worksheet).Name)
                 Next
                 ' Sauvegarde du classeur
-                DirectCast(My.Component.ApplicationManager.Application.ActiveWorkbook, ExcelInterop._Workbook).Save()
+                My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
             Catch ex As WindowsApplicationException
 

@@ -227,7 +227,7 @@ Friend Class AU4x6403
             workbookManager.CellsReferenceText.Add(New KeyValuePair(Of String, String)("G5", oWS.Range("G5").Text.ToString))
 
             'Sauvegarder le classeur
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, ExcelInterop.Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch w As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")

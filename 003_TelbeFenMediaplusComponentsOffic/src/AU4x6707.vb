@@ -213,7 +213,7 @@ Friend Class AU4x6707
             Me.workbookManager.CellsReferenceValue.Add(New KeyValuePair(Of String, Double)("B13", CType(ws.Range("B13").Value, Double)))
 
             ' Sauvegarde du classeur actif
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel._Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")

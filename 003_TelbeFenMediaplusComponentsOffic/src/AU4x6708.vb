@@ -189,7 +189,7 @@ Friend Class AU4x6708
 
             ' Saves the comments and selections just set into the working file before the learner
             ' starts.
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Xl._Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")

@@ -253,7 +253,7 @@ Friend Class AU4x8202
             ' Save
             ' <<<<<<<<<<<<<<<<<<<<<<<<<<<<<<<<<<<<<<<<
 
-            DirectCast(My.Component.ApplicationManager.Application.ActiveWorkbook, Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch ex As WindowsApplicationException
             ' Trace de Fin

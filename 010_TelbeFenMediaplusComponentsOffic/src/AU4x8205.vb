@@ -207,7 +207,7 @@ Friend Class AU4x8205
             myRange = mySheet.Range("H1:I1")
 
             'Set the name
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Workbook).Names.Add("JALRALOR", myRange, False)
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Names.Add("JALRALOR", myRange, False)
 
             'Step-2 : save the value of this cell in collection
             oWorkbookManager.CellsReferenceText.Add(New KeyValuePair(Of String, String)("H1", mySheet.Range("H1").Text.ToString()))

@@ -300,7 +300,7 @@ Friend Class AU4x8415
         Try
             ' Reads the active workbook, which PreTest has already confirmed through
             ' IsWorkBookActive.
-            tmpRange = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Workbook).Sheets(1), Worksheet).Range("L4:L7")
+            tmpRange = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Worksheet).Range("L4:L7")
             ' Only group 1 is read. IsSparklineOk in PreTest already required exactly one
             ' group on L4:L7.
             If Not tmpRange.SparklineGroups(1).Points.Markers.Visible Then

@@ -228,7 +228,7 @@ Friend Class AU4x8419
             Next
 
             ' Sauvegarder le classeur
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, MO.Excel.Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
             '                                               -------------------------
             ' <-- Fin - Fin-de-bloc à compléter lorsque cette méthode est surchargée par la partie variable -->
 
@@ -374,7 +374,7 @@ Friend Class AU4x8419
         ' throws and ends as Test_Error.
         Try
             'Déclarer la shape
-            iterS = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, MO.Excel.Workbook).Sheets(1), MO.Excel.Worksheet).Shapes.Item(workbookManager.Shape.Item(0).Key)
+            iterS = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), MO.Excel.Worksheet).Shapes.Item(workbookManager.Shape.Item(0).Key)
 
             'We verify dimensions of the text box according to the application's measurement unit
             Dim dblHeightUI As Double

@@ -228,7 +228,7 @@ Friend Class AU4x8422
 
             ' The save runs after the comment and the active cell are set, so the file on disk
             ' already holds them.
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel._Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch ex As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "InitComplete")
@@ -385,7 +385,7 @@ Friend Class AU4x8422
             ' active workbook rather than a workbook opened by path. PreTest has already
             ' checked that the working file is the active one. If the learner renames the box,
             ' Item raises and the error is reported with the Test error number.
-            shape = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel._Workbook).Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Shapes.Item(workbookManager.Shape(0).Key)
+            shape = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Shapes.Item(workbookManager.Shape(0).Key)
 
             ' Excel packs a colour as red + green*256 + blue*65536, so 16777215 is 255 +
             ' 255*256 + 255*65536, which is pure white. A box still filled in white scores 0

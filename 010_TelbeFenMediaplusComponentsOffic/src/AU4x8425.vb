@@ -179,7 +179,7 @@ Friend Class AU4x8425
         Dim oShape As ExcelInterop.Shape = Nothing
 
         Try
-            oWB = CType(My.Component.ApplicationManager.Application.ActiveWorkbook, ExcelInterop.Workbook)
+            oWB = My.Component.ApplicationManager.Application.ActiveWorkbook
 
             ' Get comments
             workbookManager.CommentCells.Add(New KeyValuePair(Of Integer, String)(1, "K9"))
@@ -343,7 +343,7 @@ Friend Class AU4x8425
             ' Only the picture recorded in InitComplete (the first picture on sheet 1) is checked,
             ' found by its name. Its rotation must be exactly 270 degrees; any other angle,
             ' including 0 or 90, scores 0, and there is no partial credit.
-            If (CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, ExcelInterop.Workbook).Sheets.Item(1), ExcelInterop._Worksheet).Shapes.Item(workbookManager.Shape.Item(0).Key)).Rotation = 270 Then
+            If (CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets.Item(1), ExcelInterop._Worksheet).Shapes.Item(workbookManager.Shape.Item(0).Key)).Rotation = 270 Then
                 GoTo Ok
             End If
 

@@ -217,7 +217,7 @@ Friend Class AU4x8506
         result = New TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit.Result()
         ' Sheets(1) is the first sheet by tab position, not by name. H4 is read from whichever
         ' sheet is first when the test runs.
-        rngPoint = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel._Workbook).Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Range("H4")
+        rngPoint = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).Range("H4")
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
         Try
             ' Range.Comment is Nothing only when the cell has no comment. Any comment counts,

@@ -196,7 +196,7 @@ Class AU4x8604
             Next IndexSheet
 
             ' Saving keeps the baseline with the comment and the active cell on disk.
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel._Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
 
         Catch ex As Common.Exceptions.WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -372,7 +372,7 @@ Class AU4x8604
 
         ' These lookups run before the Try. A failure here, such as no table on the first
         ' sheet, leaves the method without the Test error number and without trace calls.
-        worksheet = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel._Workbook).Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
+        worksheet = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
         listObject = worksheet.ListObjects(1)
         range = worksheet.Range("D91")
 

@@ -172,7 +172,7 @@ Friend Class AU4x8608
             Me.criteria1 = CType(sheet.Range("A4").Value(Missing.Value), Object).ToString.ToLower + CType(sheet.Range("F4").Value(Missing.Value), Object).ToString.ToLower
             Me.criteria2 = CType(sheet.Range("F4").Value(Missing.Value), Object).ToString.ToLower + CType(sheet.Range("A4").Value(Missing.Value), Object).ToString.ToLower
             ' Saving here writes the comment added above into the working file.
-            CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Workbook).Save()
+            My.Component.ApplicationManager.Application.ActiveWorkbook.Save()
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(MyBase.GetType.ToString(), "InitComplete")
             Throw
@@ -291,7 +291,7 @@ Friend Class AU4x8608
         result = New AssignedUnit.Result
         ' The sheet is fetched before the Try, so a failure here is not wrapped with the Test
         ' error number.
-        sheet = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Workbook).Sheets(1), Worksheet)
+        sheet = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Worksheet)
         TraceHelp.DebutTrace(MyBase.GetType.ToString(), "Test")
         Try
             cell = sheet.Range("H1")

@@ -413,7 +413,7 @@ Friend Class AU4x8701
 
             ' The active workbook is graded, not a workbook looked up by path. This relies on
             ' PreTest's IsWorkBookActive having passed for the working file.
-            wksEditWorkSheet = CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Workbook).Sheets(2)
+            wksEditWorkSheet = My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(2)
             rangeEditWorkSheet = wksEditWorkSheet.Range("A33")
 
             ' Pas de formule

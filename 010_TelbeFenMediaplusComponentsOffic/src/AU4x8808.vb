@@ -418,7 +418,7 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
         Try
 
 
-            oRange = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Workbook).Sheets(2), Worksheet).Range("A3:G12")
+            oRange = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(2), Worksheet).Range("A3:G12")
 
             For Each oCell In oRange
 

@@ -321,7 +321,7 @@ Friend Class AU4x8819
 
         Try
 
-            w_sh_Cell = CType(CType(My.Component.ApplicationManager.Application.ActiveWorkbook, Microsoft.Office.Interop.Excel._Workbook).Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
+            w_sh_Cell = CType(My.Component.ApplicationManager.Application.ActiveWorkbook.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
             ' Index 0 of workbookManager.Shape holds the spinner and index 1 the check box, in
             ' the order InitComplete added them. Item throws if the learner renamed or deleted
             ' a control, and that surfaces as AU4x8819_Test_Error instead of a score.

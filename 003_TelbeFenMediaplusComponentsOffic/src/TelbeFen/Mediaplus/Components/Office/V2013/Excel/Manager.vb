@@ -261,7 +261,7 @@ Public Class Manager
     Protected Overrides Sub ResumeApplicationLayout()
         Try
             If ApplicationManager.Application IsNot Nothing Then
-                CType(ApplicationManager.Application, Excel_._Application).ScreenUpdating = True
+                ApplicationManager.Application.ScreenUpdating = True
             End If
         Catch ex As Exception
 
@@ -275,7 +275,7 @@ Public Class Manager
     Protected Overrides Sub SuspendApplicationLayout()
         Try
             If ApplicationManager.Application IsNot Nothing Then
-                CType(ApplicationManager.Application, Excel_._Application).ScreenUpdating = False
+                ApplicationManager.Application.ScreenUpdating = False
             End If
         Catch ex As Exception
 

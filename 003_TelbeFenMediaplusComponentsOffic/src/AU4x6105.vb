@@ -1,5 +1,5 @@
 Imports Microsoft.Office.Interop
-Imports WordApp = Microsoft.Office.Interop.Excel
+Imports ExcelInterop = Microsoft.Office.Interop.Excel
 
 Imports TelbeFen.Common.Exceptions
 
@@ -109,7 +109,7 @@ Friend Class AU4x6105
     Public Overrides Function Init() As AssignedUnit.ReadyState
         Dim objFileInfos As Client.Plugin.Base.Component.FileInfos
         Dim objFolderInfos As Client.Plugin.Base.Component.FolderInfos
-        Dim objActiveWorkbook As WordApp.Workbook = Nothing
+        Dim objActiveWorkbook As ExcelInterop.Workbook = Nothing
 
         'BEGIN TRACE
         TraceHelp.DebutTrace(Me.GetType.ToString(), "Init")
@@ -127,12 +127,12 @@ Friend Class AU4x6105
             Client.Plugin.Base.Component.FileSystem.FileCopy(objFolderInfos)
 
             objActiveWorkbook = My.Component.ApplicationManager.Application.Workbooks.Open(Paths.WorkingFile(Resources, Resources.GetStringValue("File_DestinationName_1")))
-            CType(objActiveWorkbook, WordApp._Workbook).Activate()
+            CType(objActiveWorkbook, ExcelInterop._Workbook).Activate()
 
             If objActiveWorkbook IsNot Nothing Then
                 ' ActiveWindow belongs to the workbook activated just above, so it is the
                 ' exercise that gets maximised.
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = WordApp.XlWindowState.xlMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = ExcelInterop.XlWindowState.xlMaximized
             End If
 
             My.Component.Init.FinalTasks(Paths(Resources))
@@ -163,8 +163,8 @@ Friend Class AU4x6105
 #End Region
 #Region " InitComplete "
     Public Overrides Function InitComplete() As AssignedUnit.ReadyState
-        Dim objWorkbook As WordApp.Workbook = Nothing
-        Dim RangeJALRALOR As WordApp.Range = Nothing
+        Dim objWorkbook As ExcelInterop.Workbook = Nothing
+        Dim RangeJALRALOR As ExcelInterop.Range = Nothing
 
         'BEGIN TRACE
         TraceHelp.DebutTrace(Me.GetType.ToString(), "InitComplete")
@@ -191,10 +191,10 @@ Friend Class AU4x6105
 
             Dim i As Integer
             For i = 1 To objWorkbook.Sheets.Count
-                workbookManager.SheetsNames.Add(CType(objWorkbook.Sheets.Item(i), WordApp.Worksheet).Name)
+                workbookManager.SheetsNames.Add(CType(objWorkbook.Sheets.Item(i), ExcelInterop.Worksheet).Name)
             Next i
 
-            RangeJALRALOR = CType(objWorkbook.Sheets.Item(1), WordApp.Worksheet).Range("A2:E2")
+            RangeJALRALOR = CType(objWorkbook.Sheets.Item(1), ExcelInterop.Worksheet).Range("A2:E2")
             ' The third argument False makes the name hidden, so it does not show in the name
             ' lists the learner sees.
             My.Component.ApplicationManager.Application.ActiveWorkbook.Names.Add("JALRALOR", RangeJALRALOR, False)
@@ -229,7 +229,7 @@ Friend Class AU4x6105
 #Region " PreTest "
     Public Overrides Function PreTest() As AssignedUnit.ReadyState
         Dim objReturn As AssignedUnit.ReadyState
-        Dim objWorkbook As WordApp.Workbook = Nothing
+        Dim objWorkbook As ExcelInterop.Workbook = Nothing
 
         'BEGIN TRACE
         TraceHelp.DebutTrace(Me.GetType.ToString(), "PreTest")
@@ -297,7 +297,7 @@ Friend Class AU4x6105
 
 
             ' Test reads A2 on sheet 1, so sheet 1 must be the active sheet.
-            objReturn = My.Component.PreTest.IsSheetActive(Resources, CType(objWorkbook.Sheets.Item(1), WordApp.Worksheet))
+            objReturn = My.Component.PreTest.IsSheetActive(Resources, CType(objWorkbook.Sheets.Item(1), ExcelInterop.Worksheet))
             If (objReturn.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 'END TRACE
                 TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -336,9 +336,9 @@ Friend Class AU4x6105
 #End Region
 #Region " Test "
     Public Overrides Function Test(ByRef result As AssignedUnit.Result) As AssignedUnit.ReadyState
-        Dim objWorkbook As WordApp.Workbook = Nothing
-        Dim RangeJALRALOR As WordApp.Range = Nothing
-        Dim objSheet As WordApp.Worksheet = Nothing
+        Dim objWorkbook As ExcelInterop.Workbook = Nothing
+        Dim RangeJALRALOR As ExcelInterop.Range = Nothing
+        Dim objSheet As ExcelInterop.Worksheet = Nothing
         result = New AssignedUnit.Result
 
         'BEGIN TRACE
@@ -481,10 +481,10 @@ Friend Class AU4x6105
     ''' Returns True only if A2 still has every default property checked below and the JALRALOR
     ''' name is unchanged. Returns False at the first difference it finds.
     ''' </summary>
-    Private Function CheckA2Format(ByVal workbook As WordApp.Workbook, ByVal cellA2 As WordApp.Range) As Boolean
-        Dim RangeZ10000 As WordApp.Range = Nothing
-        Dim Borders As WordApp.Borders = Nothing
-        Dim RangeJALRALOR As WordApp.Name = Nothing
+    Private Function CheckA2Format(ByVal workbook As ExcelInterop.Workbook, ByVal cellA2 As ExcelInterop.Range) As Boolean
+        Dim RangeZ10000 As ExcelInterop.Range = Nothing
+        Dim Borders As ExcelInterop.Borders = Nothing
+        Dim RangeJALRALOR As ExcelInterop.Name = Nothing
 
         'BEGIN TRACE
         TraceHelp.DebutTrace(Me.GetType.ToString(), "CheckA2Format")
@@ -492,7 +492,7 @@ Friend Class AU4x6105
         Try
             ' Z10000 is the reference for the default number format and font style. If that
             ' cell is formatted in the exercise file, the expected values change with it.
-            RangeZ10000 = CType(workbook.Sheets.Item(1), WordApp.Worksheet).Range("Z10000")
+            RangeZ10000 = CType(workbook.Sheets.Item(1), ExcelInterop.Worksheet).Range("Z10000")
 
             ' Excel returns Nothing for NumberFormat when a range mixes formats, and that
             ' counts as not default. After this, A2 must match Z10000's number format, use
@@ -503,8 +503,8 @@ Friend Class AU4x6105
                 TraceHelp.FinTrace(Me.GetType.ToString(), "CheckA2Format", "False")
                 Return False
             ElseIf Not cellA2.NumberFormat.ToString = RangeZ10000.NumberFormat.ToString _
-            Or Not CInt(cellA2.HorizontalAlignment) = WordApp.XlHAlign.xlHAlignGeneral _
-            Or Not CInt(cellA2.VerticalAlignment) = WordApp.XlVAlign.xlVAlignBottom _
+            Or Not CInt(cellA2.HorizontalAlignment) = ExcelInterop.XlHAlign.xlHAlignGeneral _
+            Or Not CInt(cellA2.VerticalAlignment) = ExcelInterop.XlVAlign.xlVAlignBottom _
             Or cellA2.WrapText.Equals(True) _
             Or Not CInt(cellA2.Orientation) = Microsoft.Office.Interop.Excel.XlOrientation.xlHorizontal Then
                 'END TRACE
@@ -525,16 +525,16 @@ Friend Class AU4x6105
             ' Only the four outer edges must have no line style; diagonal borders are not
             ' read. The next block also requires no fill colour, no pattern, an automatic or no pattern
             ' colour, Locked still True and FormulaHidden still False.
-            If Not Convert.ToInt32(Borders(WordApp.XlBordersIndex.xlEdgeLeft).LineStyle) = WordApp.XlLineStyle.xlLineStyleNone _
-            Or Not Convert.ToInt32(Borders(WordApp.XlBordersIndex.xlEdgeRight).LineStyle) = WordApp.XlLineStyle.xlLineStyleNone _
-            Or Not Convert.ToInt32(Borders(WordApp.XlBordersIndex.xlEdgeTop).LineStyle) = WordApp.XlLineStyle.xlLineStyleNone _
-            Or Not Convert.ToInt32(Borders(WordApp.XlBordersIndex.xlEdgeBottom).LineStyle) = WordApp.XlLineStyle.xlLineStyleNone Then
+            If Not Convert.ToInt32(Borders(ExcelInterop.XlBordersIndex.xlEdgeLeft).LineStyle) = ExcelInterop.XlLineStyle.xlLineStyleNone _
+            Or Not Convert.ToInt32(Borders(ExcelInterop.XlBordersIndex.xlEdgeRight).LineStyle) = ExcelInterop.XlLineStyle.xlLineStyleNone _
+            Or Not Convert.ToInt32(Borders(ExcelInterop.XlBordersIndex.xlEdgeTop).LineStyle) = ExcelInterop.XlLineStyle.xlLineStyleNone _
+            Or Not Convert.ToInt32(Borders(ExcelInterop.XlBordersIndex.xlEdgeBottom).LineStyle) = ExcelInterop.XlLineStyle.xlLineStyleNone Then
                 'END TRACE
                 TraceHelp.FinTrace(Me.GetType.ToString(), "CheckA2Format", "False")
                 Return False
-            ElseIf Not Convert.ToInt32(cellA2.Interior.ColorIndex) = WordApp.XlColorIndex.xlColorIndexNone _
-            Or Not Convert.ToInt32(cellA2.Interior.Pattern) = WordApp.XlPattern.xlPatternNone _
-            Or Not (Convert.ToInt32(cellA2.Interior.PatternColorIndex) = WordApp.XlColorIndex.xlColorIndexAutomatic Or Convert.ToInt32(cellA2.Interior.PatternColorIndex) = WordApp.XlColorIndex.xlColorIndexNone) _
+            ElseIf Not Convert.ToInt32(cellA2.Interior.ColorIndex) = ExcelInterop.XlColorIndex.xlColorIndexNone _
+            Or Not Convert.ToInt32(cellA2.Interior.Pattern) = ExcelInterop.XlPattern.xlPatternNone _
+            Or Not (Convert.ToInt32(cellA2.Interior.PatternColorIndex) = ExcelInterop.XlColorIndex.xlColorIndexAutomatic Or Convert.ToInt32(cellA2.Interior.PatternColorIndex) = ExcelInterop.XlColorIndex.xlColorIndexNone) _
             Or cellA2.Locked.Equals(False) _
             Or cellA2.FormulaHidden.Equals(True) Then
                 'END TRACE

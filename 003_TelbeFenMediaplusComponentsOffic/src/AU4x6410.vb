@@ -3,7 +3,7 @@ Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Excel
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Excel.AssignedUnits.Tools
-Imports EmEx = Microsoft.Office.Interop.Excel
+Imports ExcelInterop = Microsoft.Office.Interop.Excel
 
 ''' <summary>
 ''' Nom :  Insérer une catégorie de série dans un graphique croisé
@@ -20,7 +20,7 @@ Friend Class AU4x6410
     ''' entries.
     ''' </summary>
     Dim workbookManager As Tools.WorkbookManager = New Tools.WorkbookManager()
-    Dim chart As EmEx.Chart = Nothing
+    Dim chart As ExcelInterop.Chart = Nothing
 
     ''' <summary>
     ''' There is one distinct error number per step, plus one for the formula check. Each is set
@@ -98,7 +98,7 @@ Friend Class AU4x6410
         Dim fileInfos As Client.Plugin.Base.Component.FileInfos
         Dim folderInfos As Client.Plugin.Base.Component.FolderInfos
 
-        Dim workBook As EmEx.Workbook = Nothing
+        Dim workBook As ExcelInterop.Workbook = Nothing
 
         TraceHelp.DebutTrace(Me.GetType().ToString(), "Init")
         Try
@@ -117,7 +117,7 @@ Friend Class AU4x6410
             workBook.Activate()
 
             If Not workBook Is Nothing Then
-                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = EmEx.XlWindowState.xlMaximized
+                My.Component.ApplicationManager.Application.ActiveWindow.WindowState = ExcelInterop.XlWindowState.xlMaximized
             End If
 
             My.Component.Init.FinalTasks(Paths(Resources))
@@ -144,11 +144,11 @@ Friend Class AU4x6410
     End Function
 
     Public Overrides Function InitComplete() As Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim workBook As EmEx.Workbook = Nothing
-        Dim workSheet As EmEx.Worksheet = Nothing
-        Dim range1 As EmEx.Range = Nothing
-        Dim range2 As EmEx.Range = Nothing
-        Dim cell As EmEx.Range = Nothing
+        Dim workBook As ExcelInterop.Workbook = Nothing
+        Dim workSheet As ExcelInterop.Worksheet = Nothing
+        Dim range1 As ExcelInterop.Range = Nothing
+        Dim range2 As ExcelInterop.Range = Nothing
+        Dim cell As ExcelInterop.Range = Nothing
 
         TraceHelp.DebutTrace(Me.GetType().ToString(), "InitComplete")
         Try
@@ -175,7 +175,7 @@ Friend Class AU4x6410
                 ' Each sheet is cast to Worksheet, so the workbook is expected to hold only
                 ' worksheets. Any other sheet type makes the cast fail, and the step ends with
                 ' the InitComplete error number.
-                workbookManager.SheetsNames.Add(CType(workBook.Sheets(i), EmEx.Worksheet).Name)
+                workbookManager.SheetsNames.Add(CType(workBook.Sheets(i), ExcelInterop.Worksheet).Name)
             Next
 
             'Récupération des cellules à verifiées la sauvegarde de leur contenu
@@ -188,7 +188,7 @@ Friend Class AU4x6410
                 ' The key is the absolute A1 address, for example $G$4, and the value is the
                 ' displayed text rather than the raw value. A change to a number format alone
                 ' therefore counts as a modification. G4:G8 gives five entries.
-                workbookManager.CellsReferenceText.Add(New KeyValuePair(Of String, String)(cell.Address(ReferenceStyle:=EmEx.XlReferenceStyle.xlA1), cell.Text.ToString))
+                workbookManager.CellsReferenceText.Add(New KeyValuePair(Of String, String)(cell.Address(ReferenceStyle:=ExcelInterop.XlReferenceStyle.xlA1), cell.Text.ToString))
             Next
 
             'Ajout des cellules sur lesquels ont va verifier qu'elles n'ont pas ete modifiees
@@ -198,7 +198,7 @@ Friend Class AU4x6410
                 ' The formulas of H8:K8 are stored under keys $H$8 to $K$8, four entries.
                 ' PreTest compares them with ValueType.FORMULA and runs its other checks on
                 ' the same range.
-                workbookManager.CellsReferenceFormula.Add(New KeyValuePair(Of String, String)(cell.Address(ReferenceStyle:=EmEx.XlReferenceStyle.xlA1), cell.Formula.ToString))
+                workbookManager.CellsReferenceFormula.Add(New KeyValuePair(Of String, String)(cell.Address(ReferenceStyle:=ExcelInterop.XlReferenceStyle.xlA1), cell.Formula.ToString))
             Next
 
             'On sauvegarde le fichier pour supprimer en cache les valeurs des cellules
@@ -230,7 +230,7 @@ Friend Class AU4x6410
     Public Overrides Function PreTest() As Client.Plugin.Base.AssignedUnit.ReadyState
         Dim result As Client.Plugin.Base.AssignedUnit.ReadyState
 
-        Dim workBook As EmEx.Workbook = Nothing
+        Dim workBook As ExcelInterop.Workbook = Nothing
 
         TraceHelp.DebutTrace(Me.GetType().ToString(), "PreTest")
         Try
@@ -308,27 +308,27 @@ Friend Class AU4x6410
             End If
 
             ' On vérifie que la valeur des cellules n'a pas été modifiée
-            result = My.Component.PreTest.HasModifiedCells(Resources, CType(workBook.Sheets(1), EmEx.Worksheet), workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
+            result = My.Component.PreTest.HasModifiedCells(Resources, CType(workBook.Sheets(1), ExcelInterop.Worksheet), workbookManager.CellsReferenceText, My.Component.PreTest.ValueType.TEXT)
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' On vérifie que la formule des cellules n'a pas été modifiée
-            result = My.Component.PreTest.HasModifiedCells(Resources, CType(workBook.Sheets(1), EmEx.Worksheet), workbookManager.CellsReferenceFormula, My.Component.PreTest.ValueType.FORMULA)
+            result = My.Component.PreTest.HasModifiedCells(Resources, CType(workBook.Sheets(1), ExcelInterop.Worksheet), workbookManager.CellsReferenceFormula, My.Component.PreTest.ValueType.FORMULA)
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
             ' Runs on the same range whose formulas were snapshotted in InitComplete.
-            result = My.Component.PreTest.IsValidCell(Resources, CType(workBook.Sheets(1), EmEx.Worksheet), "H8:K8")
+            result = My.Component.PreTest.IsValidCell(Resources, CType(workBook.Sheets(1), ExcelInterop.Worksheet), "H8:K8")
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
             End If
 
-            result = My.Component.PreTest.valueZeroInCells(Resources, CType(workBook.Sheets(1), EmEx.Worksheet), "H8:K8")
+            result = My.Component.PreTest.valueZeroInCells(Resources, CType(workBook.Sheets(1), ExcelInterop.Worksheet), "H8:K8")
             If result.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return result
@@ -358,9 +358,9 @@ Friend Class AU4x6410
     ''' is wrong, and the caller's result is replaced with a new object.
     ''' </summary>
     Public Overrides Function Test(ByRef result As Client.Plugin.Interfaces.AssignedUnit.Result) As Client.Plugin.Base.AssignedUnit.ReadyState
-        Dim workBook As EmEx.Workbook = Nothing
-        Dim sheet As EmEx.Worksheet = Nothing
-        Dim serie5 As EmEx.Series = Nothing
+        Dim workBook As ExcelInterop.Workbook = Nothing
+        Dim sheet As ExcelInterop.Worksheet = Nothing
+        Dim serie5 As ExcelInterop.Series = Nothing
 
         result = New Client.Plugin.Interfaces.AssignedUnit.Result()
 
@@ -494,7 +494,7 @@ Friend Class AU4x6410
     ''' <param name="sheet">Feuille utilisée</param>
     ''' <param name="serie">Série à vérifier</param>
     ''' <returns>True si la formule est valide, False autrement</returns>
-    Private Function CellsSerie5OK(ByVal sheet As EmEx._Worksheet, ByVal serie As EmEx.Series) As Boolean
+    Private Function CellsSerie5OK(ByVal sheet As ExcelInterop._Worksheet, ByVal serie As ExcelInterop.Series) As Boolean
         TraceHelp.DebutTrace(Me.GetType().ToString(), "CellsSerie5OK")
         Try
             ' The learner's series formula must equal one of two exact strings, built with the

@@ -2,7 +2,7 @@ Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.Component
 Imports core = TelbeFen.Mediaplus.Client.Plugin.Base.V1
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports pub = TelbeFen.Mediaplus.Client.Plugin.Interfaces.V1
-Imports wd = Microsoft.Office.Interop.Excel
+Imports ExcelInterop = Microsoft.Office.Interop.Excel
 Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools
 

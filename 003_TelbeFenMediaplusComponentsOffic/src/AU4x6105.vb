@@ -80,8 +80,7 @@ Friend Class AU4x6105
             End If
 
             ' Common tasks
-            Dim AU_MACROS_PROCESS_NAME As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(AU_MACROS_PROCESS_NAME, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
             ' Save user parameters
             userParameters = My.Component.PreInit.SaveUserParameters()
 

@@ -72,9 +72,7 @@ Friend Class AU4x6107
 
             End If
 
-            Dim strTaskBarProcesseName As String = Resources.ApplicationProcessName
-
-            My.Component.PreInit.CommonTasks(strTaskBarProcesseName, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
 
             'Sauvegarde des paramètres utilisateurs
             objUserParameters = My.Component.PreInit.SaveUserParameters()

@@ -53,9 +53,8 @@ Class AU4x6111
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return readyStateCtrl
             End If
-            Dim processName As String = Me.Resources.ApplicationProcessName
 
-            My.Component.PreInit.CommonTasks(processName, Nothing)
+            My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Nothing)
 
             ' Kept in a field so TestComplete can restore it. If PreInit throws before this
             ' line, the field stays Nothing.

@@ -88,8 +88,7 @@ Friend Class AU4x6118
                 Return state
             End If
 
-            Dim processName As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(processName, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
 
             ' userParameters stays Nothing if PreInit returns early above, and TestComplete
             ' passes it to RestoreUserParameters without a check.

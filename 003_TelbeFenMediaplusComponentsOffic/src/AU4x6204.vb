@@ -130,9 +130,7 @@ Friend Class AU4x6204
 
       End If
 
-      Dim sApplicationProcessName As String = Resources.ApplicationProcessName
-
-      My.Component.PreInit.CommonTasks(sApplicationProcessName, Nothing)
+      My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
 
       ' Saved here and restored in TestComplete after the files are closed. If IsValidApplication
       ' fails, this line is not reached and userParameters stays Nothing.

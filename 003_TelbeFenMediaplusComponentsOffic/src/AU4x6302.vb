@@ -87,9 +87,7 @@ Friend Class AU4x6302
                 Return returnValue
             End If
 
-            Dim ProcessName As String = Resources.ApplicationProcessName
-
-            My.Component.PreInit.CommonTasks(ProcessName)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName)
             ' Sauvegarde de certains paramètres de l'utilisateurs dans une variable temporaire
             savedUserParameters = My.Component.PreInit.SaveUserParameters()
 

@@ -95,8 +95,7 @@ Friend Class AU4x6306
 
 
             'Actions communes à toutes les unités attribuées 
-            Dim strProcessName As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(strProcessName)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName)
 
             'Initialisation des variables de classe
             userParameters = My.Component.PreInit.SaveUserParameters

@@ -99,9 +99,7 @@ Friend Class AU4x6416
                 Return (result)
             End If
 
-            Dim appTask As String = Resources.ApplicationProcessName
-
-            My.Component.PreInit.CommonTasks(appTask, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
 
             ' Je sauvegarde des paramètres utilisateur
             userParameters = My.Component.PreInit.SaveUserParameters()

@@ -96,8 +96,7 @@ Class AU4x6422
             End If
 
             ' Démarre Excel s'il est fermé
-            Dim appliName As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(appliName)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName)
 
             ' Sauvegarde les paramètres utilisateurs.
             userParameters = My.Component.PreInit.SaveUserParameters

@@ -76,8 +76,7 @@ Friend Class AU4x6501
             End If
 
             'Taches communes avant exercice pour toutes les unités affectées
-            Dim strProcessApplication As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(strProcessApplication)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName)
 
             'tâches particulières avant exercice  AFFECTEES à la classe
             'Sauvegarde des paramètres utilisateurs

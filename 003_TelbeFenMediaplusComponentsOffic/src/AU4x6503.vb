@@ -64,8 +64,7 @@ Friend Class AU4x6503
                 Return ExcReady
             End If
 
-            Dim applicationProcessName As String = Me.Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(applicationProcessName, Nothing)
+            My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Nothing)
 
             Me.userParameters = My.Component.PreInit.SaveUserParameters()
         Catch exFunct As WindowsApplicationException

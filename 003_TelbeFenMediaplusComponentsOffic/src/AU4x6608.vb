@@ -70,8 +70,7 @@ Friend Class AU4x6608
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
         Return rslt
       End If
-      Dim pProcessName As String = Resources.ApplicationProcessName
-      My.Component.PreInit.CommonTasks(pProcessName, Nothing)
+      My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
       ' These user parameters are restored in TestComplete. If PreInit returns early on an invalid
       ' application, this line is not reached and the field stays Nothing.
       userParameters = My.Component.PreInit.SaveUserParameters()

@@ -80,8 +80,7 @@ Friend Class AU4x6609
                 Return objReadyStateToReturn
             End If
 
-            Dim processName As String = Me.Resources.ApplicationProcessName
-            PreInitLib.CommonTasks(processName, Nothing)
+            PreInitLib.CommonTasks(Me.Resources.ApplicationProcessName, Nothing)
 
             ' Saved here and restored in TestComplete only when every step before the restore
             ' returns Ok.

@@ -86,8 +86,7 @@ Friend Class AU4x6610
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")
                 Return objReadyState
             End If
-            Dim ApplicationProcessName As String = Me.Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(ApplicationProcessName, Nothing)
+            My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Nothing)
             objUserParameters = My.Component.PreInit.SaveUserParameters()
         Catch exc As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType().ToString(), "PreInit")

@@ -94,8 +94,7 @@ Friend Class AU4x6615
             End If
 
             ' Tasks which are common to all Application Assigned Unit
-            Dim processName As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(processName, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
 
             ' Sauvegarde des Params Utilisateurs
             userParameters = My.Component.PreInit.SaveUserParameters()

@@ -83,8 +83,7 @@ Friend Class AU4x6704
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return result
             End If
-            Dim processName As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(processName)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName)
             ' Saved before the exercise changes anything; TestComplete restores these.
             userParameters = My.Component.PreInit.SaveUserParameters()
         Catch wae As WindowsApplicationException

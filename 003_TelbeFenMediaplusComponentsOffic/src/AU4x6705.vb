@@ -68,8 +68,7 @@ Class AU4x6705
                 Return l_preInitAUReturn
             End If
 
-            Dim l_activeProcessName As String = Resources.ApplicationProcessName()
-            My.Component.PreInit.CommonTasks(l_activeProcessName, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName(), Nothing)
             _userParameters = My.Component.PreInit.SaveUserParameters
 
         Catch ex As WindowsApplicationException

@@ -98,8 +98,7 @@ Friend Class AU4x6819
             End If
 
             'Teste la présence de l'application
-            Dim strApp As String = Resources.ApplicationProcessName
-            Call My.Component.PreInit.CommonTasks(strApp, Nothing)
+            Call My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
 
             'On enregistre les paramètres de l'utilisateur
             Me.userParameters = My.Component.PreInit.SaveUserParameters()

@@ -70,8 +70,7 @@ Friend Class AU4x8102
             End If
 
             'Tâches qui sont les mêmes pour toutes les unités d'exécution
-            Dim ApplicationProcessName As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(ApplicationProcessName, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
 
             'Conserve les paramètres utilisateurs pour les restaurer à la sortie du module
             userParameters = My.Component.PreInit.SaveUserParameters()

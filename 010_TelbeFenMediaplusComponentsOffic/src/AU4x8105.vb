@@ -102,8 +102,7 @@ Friend Class AU4x8105
             End If
 
 
-            Dim pName As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(pName, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
 
             ' The settings saved here are restored in TestComplete. If PreInit returns early,
             ' userParameters stays Nothing.

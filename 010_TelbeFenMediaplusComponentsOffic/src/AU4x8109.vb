@@ -73,8 +73,7 @@ Friend Class AU4x8109
                 Return udtReadyState
             End If
 
-            Dim astrProcess As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(astrProcess, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
             ' Test and TestComplete change application state; these values are kept so
             ' TestComplete can restore them at the end.
             savedUserParameters = My.Component.PreInit.SaveUserParameters

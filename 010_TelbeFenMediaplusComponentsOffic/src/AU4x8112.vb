@@ -94,8 +94,7 @@ Friend Class AU4x8112
             '//////////////////////////////////////////////////////////////////////////////////////////////
             '// Application Excel & Sierra Pro
             '//////////////////////////////////////////////////////////////////////////////////////////////
-            Dim sApplicationProcessName As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(sApplicationProcessName, errorAU101)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, errorAU101)
 
             '//////////////////////////////////////////////////////////////////////////////////////////////
             '// Sauvegarde utilisateur (des paramètres d'Excel)

@@ -145,9 +145,7 @@ Friend Class AU4x8122
                 Return applicationValidInfos
             End If
 
-            Dim processName As String = Resources.ApplicationProcessName
-
-            My.Component.PreInit.CommonTasks(processName, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
 
             ' Checked before the user parameters are saved. If no printer is found,
             ' savedUserParameters stays Nothing, and that is what TestComplete later hands to

@@ -60,9 +60,7 @@ Friend Class AU4x8123
                 Return state
             End If
 
-            Dim applicationProcessName As String = Me.Resources.ApplicationProcessName
-
-            Call My.Component.PreInit.CommonTasks(applicationProcessName, Nothing)
+            Call My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Nothing)
 
             ' Kept in a field and read back in TestComplete. PreInit must therefore run before
             ' TestComplete, or Nothing is passed to RestoreUserParameters.

@@ -70,9 +70,8 @@ Class AU4x8210
             End If
 
             ' Appel a la procedure commune preinit
-            Dim ApplicationProcessName As String = Me.Resources.ApplicationProcessName
 
-            My.Component.PreInit.CommonTasks(ApplicationProcessName, Nothing)
+            My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Nothing)
 
             ' Sauvegarde des parametres utilisateurs
             userParameters = My.Component.PreInit.SaveUserParameters()

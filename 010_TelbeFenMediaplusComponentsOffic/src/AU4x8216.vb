@@ -88,8 +88,7 @@ Friend Class AU4x8216
                 Return eReadyState
             End If
 
-            Dim strOfficeApp As String = Me.Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(strOfficeApp, Nothing)
+            My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Nothing)
 
             savedUserParameters = My.Component.PreInit.SaveUserParameters()
 

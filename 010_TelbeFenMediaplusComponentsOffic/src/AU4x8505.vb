@@ -74,8 +74,7 @@ Friend Class AU4x8505
                 Return result
             End If
 
-            Dim AppProcess As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(AppProcess, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
 
             'Test si imprimante par defaut
             result = My.Component.ApplicationManager.IsPrinterExist(Resources)

@@ -50,9 +50,8 @@ Friend Class AU4x8509
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                 Return retour
             End If
-            Dim applicationProcessName As String = Resources.ApplicationProcessName
 
-            My.Component.PreInit.CommonTasks(applicationProcessName, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
 
             ' This is the snapshot that TestComplete restores after closing files. It stays
             ' Nothing if PreInit returns early or throws above this line.

@@ -73,8 +73,7 @@ Class AU4x8604
                 Return readyState
             End If
 
-            Dim appli As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(appli, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
             userParameters = My.Component.PreInit.SaveUserParameters()
 
 

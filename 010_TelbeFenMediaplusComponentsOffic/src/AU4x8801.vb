@@ -151,8 +151,7 @@ Partial Friend Class AU4x8801
             End If
 
             ' Save user parameters before any change
-            Dim appname As String = Me.Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(appname, Nothing)
+            My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Nothing)
             userParameters = My.Component.PreInit.SaveUserParameters()
 
         Catch ex As WindowsApplicationException

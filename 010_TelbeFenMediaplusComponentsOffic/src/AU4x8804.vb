@@ -80,8 +80,7 @@ Friend Class AU4x8804
                 Return readyToPreInit
             End If
 
-            Dim applicationProcessName As String = Me.Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(applicationProcessName, Nothing)
+            My.Component.PreInit.CommonTasks(Me.Resources.ApplicationProcessName, Nothing)
             ' Saved here and restored in TestComplete.
             Me.userParameters = My.Component.PreInit.SaveUserParameters
 

@@ -63,8 +63,7 @@ Friend Class AU4x8806
             End If
 
             'Common tasks to parameterize
-            Dim processName As String = Resources.ApplicationProcessName
-            My.Component.PreInit.CommonTasks(processName, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
 
             ' Enregistre les paramètres utilisateurs
             Me.userParameters = My.Component.PreInit.SaveUserParameters()

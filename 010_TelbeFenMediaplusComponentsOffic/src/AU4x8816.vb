@@ -52,9 +52,8 @@ Friend Class AU4x8816
             End If
 
             'Vérifie que le processus Excel existe sinon on le créé
-            Dim AppProcessName As String = Resources.ApplicationProcessName
 
-            My.Component.PreInit.CommonTasks(AppProcessName, Nothing)
+            My.Component.PreInit.CommonTasks(Resources.ApplicationProcessName, Nothing)
             userParameters = My.Component.PreInit.SaveUserParameters
 
         Catch ex As TelbeFen.Common.Exceptions.WindowsApplicationException

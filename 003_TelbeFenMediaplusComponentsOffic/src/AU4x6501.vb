@@ -6,7 +6,7 @@ Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Excel.AssignedUnits.Tools
 Imports pio = TelbeFen.Mediaplus.Client.Plugin.Base.Component
-Imports vb = TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
+Imports AssignedUnitInterfaces = TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
 Imports xl = Microsoft.Office.Interop.Excel
 
 ''' <summary>
@@ -297,7 +297,7 @@ Friend Class AU4x6501
         Dim common As New Tools.Common
 
         ' result is always replaced, so whatever the caller passed in is discarded.
-        result = New vb.Result
+        result = New AssignedUnitInterfaces.Result
         ' This line is outside the Try, so a failure here reaches the caller without being wrapped
         ' in an AU4x6501_Test_Error exception.
         d = My.Component.ApplicationManager.Application.ActiveWorkbook

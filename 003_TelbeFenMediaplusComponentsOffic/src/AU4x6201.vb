@@ -436,7 +436,7 @@ Friend Class AU4x6201
             End If
 
             'Check if all the comment were not removed
-            ReadyState = My.Component.PreTest.IsCommentOK(CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager), mWorkBook, workbookManager.CommentCells)
+            ReadyState = My.Component.PreTest.IsCommentOK(Resources, mWorkBook, workbookManager.CommentCells)
 
             If Not ReadyState.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")

@@ -149,7 +149,7 @@ Friend Class AU4x6306
             fileInfosList = New Client.Plugin.Base.Component.FolderInfos
             fileInfosList.SourceFolder = Paths.SourceFilePath
             ' The indexed Paths property gives the destination folder of the working files.
-            fileInfosList.DestinationFolder = CType(Paths(CType(Resources, V1.ResourceManager)), String)
+            fileInfosList.DestinationFolder = Paths(Resources)
             fileInfo = New TelbeFen.Mediaplus.Client.Plugin.Base.Component.FileInfos(Resources.GetStringValue("File_SourceName_1"), Resources.GetStringValue("File_DestinationName_1"))
             fileInfosList.FileInfosList.Add(fileInfo)
             ' The template must be copied before the working file is opened from the
@@ -166,7 +166,7 @@ Friend Class AU4x6306
             End If
 
             'Actions communes à toutes les unités attribuées 
-            My.Component.Init.FinalTasks(Paths(CType(Resources, V1.ResourceManager)))
+            My.Component.Init.FinalTasks(Paths(Resources))
 
         Catch ex As WindowsApplicationException
 
@@ -225,7 +225,7 @@ Friend Class AU4x6306
 
             'Cellules actives
             workbookManager.ActiveCells.Add(New KeyValuePair(Of Integer, String)(1, "A1"))
-            My.Component.InitComplete.ActiveCell(CType(Resources, V1.ResourceManager), objWorkbook, workbookManager.ActiveCells)
+            My.Component.InitComplete.ActiveCell(Resources, objWorkbook, workbookManager.ActiveCells)
 
             'Création du dictionaire
             Dim oCurrentWorksheet As Worksheet
@@ -384,7 +384,7 @@ Friend Class AU4x6306
             End If
 
             ' Vérifier si les commentaires des cellules sont ceux qui sont prévus
-            readyState = My.Component.PreTest.IsCommentOK(CType(Resources, V1.ResourceManager), objWorkbook, workbookManager.CommentCells)
+            readyState = My.Component.PreTest.IsCommentOK(Resources, objWorkbook, workbookManager.CommentCells)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
@@ -622,7 +622,7 @@ Friend Class AU4x6306
                 If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
                     'Fermer les fichiers ouverts dans les dossiers de travail
-                    Dim closeFilesState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(CType(Resources, V1.ResourceManager)), Paths.TemplateFolder(Resources), CType(Resources, V1.ResourceManager))
+                    Dim closeFilesState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
                     If closeFilesState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         'tracer la fin de la méthode
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
@@ -660,7 +660,7 @@ Friend Class AU4x6306
             My.Component.TestComplete.RestoreUserParameters(userParameters)
 
             'Fermer les fichiers ouverts dans les dossiers de travail
-            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(CType(Resources, V1.ResourceManager)), Paths.TemplateFolder(Resources), CType(Resources, V1.ResourceManager))
+            readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
             If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'tracer la fin de la méthode
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

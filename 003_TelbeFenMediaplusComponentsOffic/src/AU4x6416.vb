@@ -309,7 +309,7 @@ Friend Class AU4x6416
             End If
 
             ' Vérifie que le commentaire a été bien écrit
-            result = My.Component.PreTest.IsCommentOK(CType(Resources, V1.ResourceManager), objWorkbook, workbookManager.CommentCells)
+            result = My.Component.PreTest.IsCommentOK(Resources, objWorkbook, workbookManager.CommentCells)
             If (result.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 

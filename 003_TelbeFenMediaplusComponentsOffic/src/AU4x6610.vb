@@ -285,7 +285,7 @@ Friend Class AU4x6610
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState
             End If
-            objReadyState = My.Component.PreTest.IsCommentOK(CType(Me.Resources, V1.ResourceManager), workbook, objWorkbookManager.CommentCells)
+            objReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, workbook, objWorkbookManager.CommentCells)
             If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
                 Return objReadyState

@@ -268,7 +268,7 @@ Friend Class AU4x6711
 			End If
 
 			'verifier que le commentaire est correcte
-			val = My.Component.PreTest.IsCommentOK(CType(Resources, Client.Plugin.Base.V1.ResourceManager), workbook, workbookManager.CommentCells)
+			val = My.Component.PreTest.IsCommentOK(Resources, workbook, workbookManager.CommentCells)
 			If val.ReadyState <> ReadyState.EnuReadyState.Ok Then
 				TraceHelp.FinTrace(Me.GetType().ToString(), "PreTest")
 				Return val

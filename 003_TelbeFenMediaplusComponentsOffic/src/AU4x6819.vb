@@ -377,7 +377,7 @@ Friend Class AU4x6819
                     Return preCheckState
                 End If
 
-                preCheckState = My.Component.PreTest.IsCommentOK(CType(Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager), objWorkBook, Me.workbookManager.CommentCells)
+                preCheckState = My.Component.PreTest.IsCommentOK(Resources, objWorkBook, Me.workbookManager.CommentCells)
                 If (preCheckState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                     TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
                     Return preCheckState

@@ -366,7 +366,7 @@ Friend Class AU4x8103 : Inherits AssignedUnitModel
             End If
 
             ' Vérification que la Workbook active renferme les commentaires attendus
-            riReadyState = My.Component.PreTest.IsCommentOK(CType(Me.Resources, V1.ResourceManager), loWb, Me.workbookManager.CommentCells)
+            riReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, loWb, Me.workbookManager.CommentCells)
 
             If riReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 

@@ -332,7 +332,7 @@ Friend Class AU4x8105
                 Return retourEtat
             End If
 
-            retourEtat = My.Component.PreTest.IsCommentOK(CType(Me.Resources, Base.V1.ResourceManager), vWorkBook, Me.workbookManager.CommentCells)
+            retourEtat = My.Component.PreTest.IsCommentOK(Me.Resources, vWorkBook, Me.workbookManager.CommentCells)
             If retourEtat.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return retourEtat

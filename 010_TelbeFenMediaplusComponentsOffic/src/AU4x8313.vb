@@ -93,7 +93,7 @@ Friend Class AU4x8313
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
             Throw
         Catch exp As Exception
-            Dim err As New WindowsApplicationException(CStr("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString), exp)
+            Dim err As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " + Me.GetType.ToString, exp)
             err.ErrorNumber = CInt(enuExceptionNumber.AU4x8313_PreInit_Error)
             Trace.TraceError("Error : " + err.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreInit")
@@ -151,7 +151,7 @@ Friend Class AU4x8313
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
             Throw
         Catch exp As Exception
-            Dim err As New WindowsApplicationException(CStr("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString), exp)
+            Dim err As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, exp)
             err.ErrorNumber = CInt(enuExceptionNumber.AU4x8313_Init_Error)
             Trace.TraceError("Error : " + err.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "Init")
@@ -213,7 +213,7 @@ Friend Class AU4x8313
             TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
             Throw
         Catch exp As Exception
-            Dim err As New WindowsApplicationException(CStr("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString), exp)
+            Dim err As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " + Me.GetType.ToString, exp)
             err.ErrorNumber = CInt(enuExceptionNumber.AU4x8313_InitComplete_Error)
             Trace.TraceError("Error : " + err.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "InitComplete")
@@ -308,7 +308,7 @@ Friend Class AU4x8313
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
             Throw
         Catch exp As Exception
-            Dim err As New WindowsApplicationException(CStr("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString), exp)
+            Dim err As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " + Me.GetType.ToString, exp)
             err.ErrorNumber = CInt(enuExceptionNumber.AU4x8313_PreTest_Error)
             Trace.TraceError("Error : " + err.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "PreTest")
@@ -372,7 +372,7 @@ Friend Class AU4x8313
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
             Throw
         Catch exp As Exception
-            Dim err As New WindowsApplicationException(CStr("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString), exp)
+            Dim err As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " + Me.GetType.ToString, exp)
             err.ErrorNumber = CInt(enuExceptionNumber.AU4x8313_Test_Error)
             Trace.TraceError("Error : " + err.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "Test")
@@ -447,7 +447,7 @@ Friend Class AU4x8313
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw
         Catch exp As Exception
-            Dim err As New WindowsApplicationException(CStr("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString), exp)
+            Dim err As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " + Me.GetType.ToString, exp)
             err.ErrorNumber = CInt(enuExceptionNumber.AU4x8313_TestComplete_Error)
             Trace.TraceError("Error : " + err.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

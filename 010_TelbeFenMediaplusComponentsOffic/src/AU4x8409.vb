@@ -254,7 +254,7 @@ Friend Class AU4x8409
                 Return result
             End If
 
-            result = My.Component.PreTest.IsCommentOK(DirectCast(Me.Resources, TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager), book, Me.workbookManager.CommentCells)
+            result = My.Component.PreTest.IsCommentOK(Me.Resources, book, Me.workbookManager.CommentCells)
             If result.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString(), FUNCTION_NAME_AS_STRING)
                 Return result

@@ -339,7 +339,7 @@ Friend Class AU4x8411
             End If
 
             'présence des commentaires 
-            stateOk = My.Component.PreTest.IsCommentOK(CType(Me.Resources, V1.ResourceManager), workbook, Me.workbookManager.CommentCells)
+            stateOk = My.Component.PreTest.IsCommentOK(Me.Resources, workbook, Me.workbookManager.CommentCells)
 
             If stateOk.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")

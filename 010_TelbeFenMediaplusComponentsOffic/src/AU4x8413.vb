@@ -325,7 +325,7 @@ Friend Class AU4x8413
             End If
 
             'Vérifier que le commentaire sur chaque sheet doit avoir été supprimé 
-            lorReadyState = My.Component.PreTest.IsCommentOK(CType(Me.Resources, Client.Plugin.Base.V1.ResourceManager), WbTemp, Me.workbookManager.CommentCells)
+            lorReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, WbTemp, Me.workbookManager.CommentCells)
 
             If lorReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")

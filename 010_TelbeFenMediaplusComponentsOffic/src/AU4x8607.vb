@@ -366,7 +366,7 @@ Friend Class AU4x8607
         shWorksheet2 = DirectCast(My.Component.ApplicationManager.Application.ActiveSheet, Worksheet)
         ' The address is read before A1 is selected, so the failing branches can reselect the
         ' trainee's cell on sheet 1.
-        strCurrentCell = CStr(My.Component.ApplicationManager.Application.ActiveCell.Address())
+        strCurrentCell = My.Component.ApplicationManager.Application.ActiveCell.Address()
         Dim firstCell As Range = shWorksheet.Range("A1")
         firstCell.Select()
         extend = shWorksheet.ListObjects(1)
@@ -432,7 +432,7 @@ Friend Class AU4x8607
             ' or more gives SRF. Or evaluates both sides, so CInt always runs. A different
             ' prefix length or a non-numeric tail throws, and the error is wrapped as a Test
             ' error.
-            If CStr(CType(My.Component.ApplicationManager.Application.Selection, Range).Address) = "$A$2:$D$90" Or
+            If CType(My.Component.ApplicationManager.Application.Selection, Range).Address = "$A$2:$D$90" Or
                 CInt(CType(My.Component.ApplicationManager.Application.Selection, Range).Address.Substring(8)) > 90 Then
                 shWorksheet.Range(strCurrentCell).Select()
 
@@ -443,7 +443,7 @@ Friend Class AU4x8607
                 Return New AssignedUnit.ReadyState
             End If
             'Vérifie si la plage va vers la ligne précedente avant la ligne total
-            If Not (CStr(CType(My.Component.ApplicationManager.Application.Selection, Range).Address) = "$A$2:$D$87") Then
+            If Not (CType(My.Component.ApplicationManager.Application.Selection, Range).Address = "$A$2:$D$87") Then
                 shWorksheet.Range(strCurrentCell).Select()
 
                 result.Score = 0

@@ -283,7 +283,7 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
             End If
             '
             ' Message on active cell
-            oState = My.Component.PreTest.IsCommentOK(CType(Me.Resources, V1.ResourceManager), wbk, Me.workbookManager.CommentCells)
+            oState = My.Component.PreTest.IsCommentOK(Me.Resources, wbk, Me.workbookManager.CommentCells)
             If oState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return oState

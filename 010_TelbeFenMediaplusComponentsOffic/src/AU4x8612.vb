@@ -244,7 +244,7 @@ Friend Class AU4x8612
                 Return ready
             End If
 
-            ready = My.Component.PreTest.IsCommentOK(CType(Resources, Client.Plugin.Base.V1.ResourceManager), workbook, workbookManager.CommentCells)
+            ready = My.Component.PreTest.IsCommentOK(Resources, workbook, workbookManager.CommentCells)
             If Not ready.ReadyState = ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
                 Return ready

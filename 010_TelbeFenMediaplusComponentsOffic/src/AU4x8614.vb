@@ -238,7 +238,7 @@ Friend Class AU4x8614
                 Return lreadyState
             End If
 
-            lreadyState = PreTestComponent.IsCommentOK(CType(Resources, Plugin.Base.V1.ResourceManager), wb, workbookManager.CommentCells)
+            lreadyState = PreTestComponent.IsCommentOK(Resources, wb, workbookManager.CommentCells)
             If lreadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType.ToString, NameOf(PreTest))
                 Return lreadyState

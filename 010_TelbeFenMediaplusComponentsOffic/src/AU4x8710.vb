@@ -132,7 +132,7 @@ Friend Class AU4x8710
 
             'Open the working file
             Dim wb As ExcelInterop.Workbook
-            wb = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, (CType(Me.Resources, V1.ResourceManager)).GetStringValue("File_DestinationName_1")))
+            wb = My.Component.ApplicationManager.Application.Workbooks.Open(Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_DestinationName_1")))
             wb.Activate()
 
             If wb IsNot Nothing Then
@@ -277,7 +277,7 @@ Friend Class AU4x8710
             End If
 
             ' The comment created on L20 in InitComplete must still be present.
-            Dim isCommentsExist As ReadyState = My.Component.PreTest.IsCommentOK(CType(Me.Resources, V1.ResourceManager), wb, workbookManager.CommentCells)
+            Dim isCommentsExist As ReadyState = My.Component.PreTest.IsCommentOK(Me.Resources, wb, workbookManager.CommentCells)
             If isCommentsExist.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
                 Return isCommentsExist

@@ -99,11 +99,11 @@ Friend Class AU4x6302
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreInit")
             Throw
         Catch ex As Exception
-            Dim bex As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.[GetType]().ToString(), ex)
-            bex.ErrorNumber = enuExceptionNumber.AU4x6302_PreInit_Error
-            Trace.TraceError("Error : " & bex.ToString())
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.[GetType]().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6302_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreInit")
-            Throw bex
+            Throw newEx
         End Try
 
         TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreInit")
@@ -146,11 +146,11 @@ Friend Class AU4x6302
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "Init")
             Throw
         Catch ex As Exception
-            Dim bex As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.[GetType]().ToString(), ex)
-            bex.ErrorNumber = enuExceptionNumber.AU4x6302_Init_Error
-            Trace.TraceError("Error : " & bex.ToString())
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.[GetType]().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6302_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "Init")
-            Throw bex
+            Throw newEx
         Finally
             workbook = Nothing
             FileParamList = Nothing
@@ -193,11 +193,11 @@ Friend Class AU4x6302
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "InitComplete")
             Throw
         Catch ex As Exception
-            Dim bex As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.[GetType]().ToString(), ex)
-            bex.ErrorNumber = enuExceptionNumber.AU4x6302_InitComplete_Error
-            Trace.TraceError("Error : " & bex.ToString())
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.[GetType]().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6302_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "InitComplete")
-            Throw bex
+            Throw newEx
         Finally
             workbook = Nothing
         End Try
@@ -272,11 +272,11 @@ Friend Class AU4x6302
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
             Throw
         Catch ex As Exception
-            Dim bex As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.[GetType]().ToString(), ex)
-            bex.ErrorNumber = enuExceptionNumber.AU4x6302_PreTest_Error
-            Trace.TraceError("Error : " & bex.ToString())
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.[GetType]().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6302_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "PreTest")
-            Throw bex
+            Throw newEx
 
         Finally
             workbook = Nothing
@@ -376,11 +376,11 @@ Friend Class AU4x6302
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "Test")
             Throw
         Catch ex As Exception
-            Dim bex As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.[GetType]().ToString(), ex)
-            bex.ErrorNumber = enuExceptionNumber.AU4x6302_Test_Error
-            Trace.TraceError("Error : " & bex.ToString())
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.[GetType]().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6302_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "Test")
-            Throw bex
+            Throw newEx
         Finally
             workbook = Nothing
             sheet = Nothing
@@ -453,11 +453,11 @@ Friend Class AU4x6302
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
             Throw
         Catch ex As Exception
-            Dim bex As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.[GetType]().ToString(), ex)
-            bex.ErrorNumber = enuExceptionNumber.AU4x6302_TestComplete_Error
-            Trace.TraceError("Error : " & bex.ToString())
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.[GetType]().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6302_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
-            Throw bex
+            Throw newEx
         Finally
             unitWorkbookManager = Nothing
         End Try
@@ -501,11 +501,11 @@ Friend Class AU4x6302
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "StrictSup")
             Throw
         Catch ex As Exception
-            Dim bex As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction StrictSup du point : " & Me.[GetType]().ToString(), ex)
-            bex.ErrorNumber = enuExceptionNumber.AU4x6302_StrictSup_Error
-            Trace.TraceError("Error : " & bex.ToString())
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction StrictSup du point : " & Me.[GetType]().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6302_StrictSup_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "StrictSup")
-            Throw bex
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.[GetType]().ToString(), "StrictSup", "True")
         Return True
@@ -573,11 +573,11 @@ Friend Class AU4x6302
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "FormuleOK")
             Throw
         Catch ex As Exception
-            Dim bex As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction FormuleOK du point : " & Me.[GetType]().ToString(), ex)
-            bex.ErrorNumber = enuExceptionNumber.AU4x6302_FormuleOK_Error
-            Trace.TraceError("Error : " & bex.ToString())
+            Dim newEx As New Common.Exceptions.WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction FormuleOK du point : " & Me.[GetType]().ToString(), ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6302_FormuleOK_Error
+            Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "FormuleOK")
-            Throw bex
+            Throw newEx
         End Try
         TraceHelp.FinTrace(Me.[GetType]().ToString(), "FormuleOK", "True")
         Return True

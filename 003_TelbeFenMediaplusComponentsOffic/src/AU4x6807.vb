@@ -95,12 +95,12 @@ Friend Class AU4x6807
             Throw
 
         Catch ex As System.Exception
-            Dim oe As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            oe.ErrorNumber = enuExceptionNumber.AU4x6807_PreInit_Error
-            Trace.TraceError("Error : " & oe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6807_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw oe
+            Throw newEx
         End Try
 
         'Trace
@@ -168,12 +168,12 @@ Friend Class AU4x6807
             Throw
 
         Catch ex As System.Exception
-            Dim oe As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            oe.ErrorNumber = enuExceptionNumber.AU4x6807_Init_Error
-            Trace.TraceError("Error : " & oe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6807_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw oe
+            Throw newEx
 
         Finally
             ' These lines only drop the local references. The workbook stays open in Excel for
@@ -239,12 +239,12 @@ Friend Class AU4x6807
             Throw
 
         Catch ex As System.Exception
-            Dim oe As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            oe.ErrorNumber = enuExceptionNumber.AU4x6807_InitComplete_Error
-            Trace.TraceError("Error : " & oe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6807_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw oe
+            Throw newEx
 
         Finally
             classeur = Nothing
@@ -364,12 +364,12 @@ Friend Class AU4x6807
             Throw
 
         Catch ex As System.Exception
-            Dim oe As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            oe.ErrorNumber = enuExceptionNumber.AU4x6807_PreTest_Error
-            Trace.TraceError("Error : " & oe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6807_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw oe
+            Throw newEx
 
         Finally
             classeur = Nothing
@@ -515,12 +515,12 @@ Friend Class AU4x6807
             Throw
 
         Catch ex As System.Exception
-            Dim oe As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            oe.ErrorNumber = enuExceptionNumber.AU4x6807_Test_Error
-            Trace.TraceError("Error : " & oe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6807_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw oe
+            Throw newEx
 
         Finally
             classeur = Nothing
@@ -612,12 +612,12 @@ Friend Class AU4x6807
             Throw
 
         Catch ex As System.Exception
-            Dim oe As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            oe.ErrorNumber = enuExceptionNumber.AU4x6807_TestComplete_Error
-            Trace.TraceError("Error : " & oe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6807_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw oe
+            Throw newEx
 
         Finally
             ' This runs even when an exception is thrown, so the instance cannot be graded
@@ -729,12 +729,12 @@ Friend Class AU4x6807
             TraceHelp.FinTrace(Me.GetType.ToString, "IsCorrectImport")
             Throw
         Catch ex As System.Exception
-            Dim oe As New WindowsApplicationException("Une erreur est survenue la vérification de la fonction IsCorrectImport du point : " & Me.GetType.ToString, ex)
-            oe.ErrorNumber = enuExceptionNumber.AU4x6807_IsCorrectImport_Error
-            Trace.TraceError("Error : " & oe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue la vérification de la fonction IsCorrectImport du point : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6807_IsCorrectImport_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "IsCorrectImport")
-            Throw oe
+            Throw newEx
         End Try
 
     End Function
@@ -791,12 +791,12 @@ Friend Class AU4x6807
 
 
         Catch ex As System.Exception
-            Dim oe As New WindowsApplicationException("Une erreur est survenue la vérification de la fonction CountLink du point : " & Me.GetType.ToString, ex)
-            oe.ErrorNumber = enuExceptionNumber.AU4x6807_GetQueryCount_Error
-            Trace.TraceError("Error : " & oe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue la vérification de la fonction CountLink du point : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6807_GetQueryCount_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "GetQueryCount")
-            Throw oe
+            Throw newEx
 
         Finally
             requete = Nothing
@@ -847,12 +847,12 @@ Friend Class AU4x6807
             Throw
 
         Catch ex As System.Exception
-            Dim oe As New WindowsApplicationException("Une erreur est survenue la vérification de la fonction IsCorrectRefName du point : " & Me.GetType.ToString, ex)
-            oe.ErrorNumber = enuExceptionNumber.AU4x6807_IsCorrectRefName_Error
-            Trace.TraceError("Error : " & oe.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue la vérification de la fonction IsCorrectRefName du point : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x6807_IsCorrectRefName_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             'Trace
             TraceHelp.FinTrace(Me.GetType.ToString, "IsCorrectRefName")
-            Throw oe
+            Throw newEx
 
         Finally
             refName = Nothing

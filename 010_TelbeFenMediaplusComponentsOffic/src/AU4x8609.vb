@@ -89,11 +89,11 @@ Friend Class AU4x8609
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
             Throw
         Catch ex As Exception
-            Dim exPost As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            exPost.ErrorNumber = enuExceptionNumber.AU4x8609_PreInit_Error
-            Trace.TraceError("Error : " & exPost.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8609_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw exPost
+            Throw newEx
         End Try
         '
         TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
@@ -137,11 +137,11 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
             Throw
         Catch ex As Exception
-            Dim exPost As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            exPost.ErrorNumber = enuExceptionNumber.AU4x8609_Init_Error
-            Trace.TraceError("Error : " & exPost.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8609_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw exPost
+            Throw newEx
         Finally
             fi = Nothing
         End Try
@@ -195,11 +195,11 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
             Throw
         Catch ex As Exception
-            Dim exPost As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            exPost.ErrorNumber = enuExceptionNumber.AU4x8609_InitComplete_Error
-            Trace.TraceError("Error : " & exPost.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8609_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw exPost
+            Throw newEx
         End Try
         '
         TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -294,11 +294,11 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
             Throw
         Catch ex As Exception
-            Dim exPost As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            exPost.ErrorNumber = enuExceptionNumber.AU4x8609_PreTest_Error
-            Trace.TraceError("Error : " & exPost.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8609_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw exPost
+            Throw newEx
         Finally
             wbk = Nothing
         End Try
@@ -423,11 +423,11 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
             Throw
         Catch ex As Exception
-            Dim exPost As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            exPost.ErrorNumber = enuExceptionNumber.AU4x8609_Test_Error
-            Trace.TraceError("Error : " & exPost.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8609_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw exPost
+            Throw newEx
         Finally
             wksBudget = Nothing
             rngCellMoney = Nothing
@@ -497,11 +497,11 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw
         Catch ex As Exception
-            Dim exPost As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            exPost.ErrorNumber = enuExceptionNumber.AU4x8609_TestComplete_Error
-            Trace.TraceError("Error : " & exPost.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8609_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw exPost
+            Throw newEx
         Finally
             ' The recorded workbook state is released here even when an error occurs. This
             ' instance cannot run InitComplete or PreTest again without a new WorkbookManager.
@@ -540,11 +540,11 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
             TraceHelp.FinTrace(Me.GetType.ToString, "IsEmpty")
             Throw
         Catch ex As Exception
-            Dim exPost As New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction IsEmpty de la classe : " & Me.GetType.ToString, ex)
-            exPost.ErrorNumber = enuExceptionNumber.AU4x8609_IsEmpty_Error
-            Trace.TraceError("Error : " & exPost.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant l'appel de la fonction IsEmpty de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8609_IsEmpty_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "IsEmpty")
-            Throw exPost
+            Throw newEx
         End Try
         '
         TraceHelp.FinTrace(Me.GetType.ToString, "IsEmpty", "False")

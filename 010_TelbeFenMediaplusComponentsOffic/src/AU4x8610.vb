@@ -100,12 +100,12 @@ Friend Class AU4x8610
 
         Catch ex As Exception
 
-            Dim se As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            se.ErrorNumber = enuExceptionNumber.AU4x8610_PreInit_Error
-            Trace.TraceError("Error : " & se.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8610_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
 
             TraceHelp.FinTrace(Me.GetType().ToString, "PreInit")
-            Throw se
+            Throw newEx
 
         End Try
 
@@ -156,11 +156,11 @@ Friend Class AU4x8610
 
         Catch ex As Exception
 
-            Dim se As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            se.ErrorNumber = enuExceptionNumber.AU4x8610_Init_Error
-            Trace.TraceError("Error : " & se.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8610_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "Init")
-            Throw se
+            Throw newEx
 
         Finally
             fileInfos = Nothing
@@ -228,11 +228,11 @@ Friend Class AU4x8610
 
         Catch ex As Exception
 
-            Dim se As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            se.ErrorNumber = enuExceptionNumber.AU4x8610_InitComplete_Error
-            Trace.TraceError("Error : " & se.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8610_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "InitComplete")
-            Throw se
+            Throw newEx
 
         Finally
             'Libération des objets
@@ -343,11 +343,11 @@ Friend Class AU4x8610
 
         Catch ex As Exception
 
-            Dim se As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            se.ErrorNumber = enuExceptionNumber.AU4x8610_PreTest_Error
-            Trace.TraceError("Error : " & se.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8610_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "PreTest")
-            Throw se
+            Throw newEx
 
         Finally
             'Libération de l'objet
@@ -512,11 +512,11 @@ Friend Class AU4x8610
 
         Catch ex As Exception
 
-            Dim se As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            se.ErrorNumber = enuExceptionNumber.AU4x8610_Test_Error
-            Trace.TraceError("Error : " & se.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8610_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "Test")
-            Throw se
+            Throw newEx
 
         Finally
             xlSheet = Nothing
@@ -592,11 +592,11 @@ Friend Class AU4x8610
 
         Catch ex As Exception
 
-            Dim se As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            se.ErrorNumber = enuExceptionNumber.AU4x8610_TestComplete_Error
-            Trace.TraceError("Error : " & se.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x8610_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
-            Throw se
+            Throw newEx
 
         Finally
             bookManager = Nothing

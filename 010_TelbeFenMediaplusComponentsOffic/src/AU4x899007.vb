@@ -94,16 +94,16 @@ Friend Class AU4x899007
                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
                Throw
            Catch exp As Exception
-               Dim BaseError As BaseException
+               Dim newEx As BaseException
 
                ' Any other exception is wrapped with this phase's number and logged before it is
                ' thrown.
-               BaseError = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, exp)
-               BaseError.ErrorNumber = enuExceptionNumber.AU4x899007_PreInit_Error
-               Trace.TraceError("Error : " & BaseError.ToString)
+               newEx = New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, exp)
+               newEx.ErrorNumber = enuExceptionNumber.AU4x899007_PreInit_Error
+               Trace.TraceError("Error : " & newEx.ToString)
 
                TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-               Throw BaseError
+               Throw newEx
            Finally
                ' Finally also runs on the early Return above.
                ioComm = Nothing
@@ -154,14 +154,14 @@ Friend Class AU4x899007
 			TraceHelp.FinTrace(Me.GetType.ToString, "Init")
 			Throw
 		Catch exp As Exception
-			Dim BaseError As BaseException
+			Dim newEx As BaseException
 
-			BaseError = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exp)
-               BaseError.ErrorNumber = enuExceptionNumber.AU4x899007_Init_Error
-			Trace.TraceError("Error : " & BaseError.ToString)
+			newEx = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exp)
+               newEx.ErrorNumber = enuExceptionNumber.AU4x899007_Init_Error
+			Trace.TraceError("Error : " & newEx.ToString)
 
 			TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-			Throw BaseError
+			Throw newEx
 		Finally
 			ioInit = Nothing
                ioFileInfo = Nothing
@@ -192,14 +192,14 @@ Friend Class AU4x899007
 			TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
 			Throw
 		Catch exp As Exception
-			Dim BaseError As BaseException
+			Dim newEx As BaseException
 
-			BaseError = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exp)
-               BaseError.ErrorNumber = enuExceptionNumber.AU4x899007_InitComplete_Error
-			Trace.TraceError("Error : " & BaseError.ToString)
+			newEx = New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, exp)
+               newEx.ErrorNumber = enuExceptionNumber.AU4x899007_InitComplete_Error
+			Trace.TraceError("Error : " & newEx.ToString)
 
 			TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-			Throw BaseError
+			Throw newEx
 		End Try
 
 		' Fin de trace
@@ -224,14 +224,14 @@ Friend Class AU4x899007
 			TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
 			Throw
 		Catch exp As Exception
-			Dim BaseError As BaseException
+			Dim newEx As BaseException
 
-			BaseError = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, exp)
-               BaseError.ErrorNumber = enuExceptionNumber.AU4x899007_PreTest_Error
-			Trace.TraceError("Error : " & BaseError.ToString)
+			newEx = New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, exp)
+               newEx.ErrorNumber = enuExceptionNumber.AU4x899007_PreTest_Error
+			Trace.TraceError("Error : " & newEx.ToString)
 
 			TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-			Throw BaseError
+			Throw newEx
 		End Try
 
 		' Fin de trace
@@ -281,14 +281,14 @@ Friend Class AU4x899007
                TraceHelp.FinTrace(Me.GetType.ToString, "Test")
                Throw
            Catch exp As Exception
-               Dim BaseError As BaseException
+               Dim newEx As BaseException
 
-               BaseError = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, exp)
-               BaseError.ErrorNumber = enuExceptionNumber.AU4x899007_Test_Error
-               Trace.TraceError("Error : " & BaseError.ToString)
+               newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, exp)
+               newEx.ErrorNumber = enuExceptionNumber.AU4x899007_Test_Error
+               Trace.TraceError("Error : " & newEx.ToString)
 
                TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-               Throw BaseError
+               Throw newEx
 		End Try
 
 		' Fin de trace
@@ -333,14 +333,14 @@ Friend Class AU4x899007
 			TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 			Throw
 		Catch exp As Exception
-			Dim BaseError As BaseException
+			Dim newEx As BaseException
 
-			BaseError = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, exp)
-               BaseError.ErrorNumber = enuExceptionNumber.AU4x899007_TestComplete_Error
-			Trace.TraceError("Error : " & BaseError.ToString)
+			newEx = New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, exp)
+               newEx.ErrorNumber = enuExceptionNumber.AU4x899007_TestComplete_Error
+			Trace.TraceError("Error : " & newEx.ToString)
 
 			TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-			Throw BaseError
+			Throw newEx
 		End Try
 
 		' Fin de trace

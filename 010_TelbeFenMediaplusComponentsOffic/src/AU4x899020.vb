@@ -78,11 +78,11 @@ Class AU4x899020
             Throw
 
         Catch ex As Exception
-            Dim BaseExp As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-            BaseExp.ErrorNumber = enuExceptionNumber.AU4x899020_PreInit_Error
-            Trace.TraceError("Error : " & BaseExp.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x899020_PreInit_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
-            Throw BaseExp
+            Throw newEx
 
         Finally
             Common = Nothing
@@ -132,11 +132,11 @@ Class AU4x899020
             Throw
 
         Catch ex As Exception
-            Dim BaseExp As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            BaseExp.ErrorNumber = enuExceptionNumber.AU4x899020_Init_Error
-            Trace.TraceError("Error : " & BaseExp.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x899020_Init_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Init")
-            Throw BaseExp
+            Throw newEx
 
         Finally
             FoldersInfos = Nothing
@@ -168,11 +168,11 @@ Class AU4x899020
             Throw
 
         Catch ex As Exception
-            Dim BaseExp As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-            BaseExp.ErrorNumber = enuExceptionNumber.AU4x899020_InitComplete_Error
-            Trace.TraceError("Error : " & BaseExp.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x899020_InitComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
-            Throw BaseExp
+            Throw newEx
 
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
@@ -200,11 +200,11 @@ Class AU4x899020
             Throw
 
         Catch ex As Exception
-            Dim BaseExp As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-            BaseExp.ErrorNumber = enuExceptionNumber.AU4x899020_PreTest_Error
-            Trace.TraceError("Error : " & BaseExp.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x899020_PreTest_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
-            Throw BaseExp
+            Throw newEx
 
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
@@ -261,11 +261,11 @@ Class AU4x899020
             Throw
 
         Catch ex As Exception
-            Dim BaseExp As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-            BaseExp.ErrorNumber = enuExceptionNumber.AU4x899020_Test_Error
-            Trace.TraceError("Error : " & BaseExp.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x899020_Test_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test")
-            Throw BaseExp
+            Throw newEx
 
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "Test", "Ok")
@@ -314,11 +314,11 @@ Class AU4x899020
             Throw
 
         Catch ex As Exception
-            Dim BaseExp As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-            BaseExp.ErrorNumber = enuExceptionNumber.AU4x899020_TestComplete_Error
-            Trace.TraceError("Error : " & BaseExp.ToString)
+            Dim newEx As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
+            newEx.ErrorNumber = enuExceptionNumber.AU4x899020_TestComplete_Error
+            Trace.TraceError("Error : " & newEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-            Throw BaseExp
+            Throw newEx
 
         End Try
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -7,7 +7,7 @@ Imports MsExcel = Microsoft.Office.Interop.Excel
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1.AssignedUnit
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces
 Imports G = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
-Imports IG = TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
+Imports AssignedUnitInterfaces = TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
 
 ''' <summary>
 ''' Grading unit for the sorting exercise. It copies the workbook and records the original
@@ -353,11 +353,11 @@ Friend Class AU4x8306
 
 #Region "5 Test - Calcul du score"
 
-    Public Overrides Function Test(ByRef result As IG.Result) As G.ReadyState
+    Public Overrides Function Test(ByRef result As AssignedUnitInterfaces.Result) As G.ReadyState
         Dim rwkbWorkBook As MsExcel.Workbook = Nothing
         Dim rwshSheet As MsExcel.Worksheet = Nothing
 
-        result = New IG.Result
+        result = New AssignedUnitInterfaces.Result
         rwkbWorkBook = My.Component.ApplicationManager.Application.ActiveWorkbook
 
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")

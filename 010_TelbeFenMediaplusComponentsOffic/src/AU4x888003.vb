@@ -3,7 +3,7 @@ Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools
-Imports C = TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
+Imports AssignedUnitInterfaces = TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
 Imports AuC = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.V1
@@ -162,12 +162,12 @@ Friend Class AU4x888003
         Return MyBase.PreTest()
     End Function
 
-    Public Overrides Function Test(ByRef result As C.Result) As AuC.ReadyState
+    Public Overrides Function Test(ByRef result As AssignedUnitInterfaces.Result) As AuC.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
         Try
             ' The ByRef argument receives a new Result, so any object the caller passed in is
             ' replaced rather than edited.
-            result = New C.Result
+            result = New AssignedUnitInterfaces.Result
             ' The score can only be 100 or 0. CBool turns a Nothing reply into False, which
             ' gives 0. A reply that cannot convert to Boolean throws and is reported as the
             ' test error.

@@ -3,7 +3,7 @@ Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools
 Imports AuC = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
-Imports C = TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
+Imports AssignedUnitInterfaces = TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.V1
 
@@ -158,11 +158,11 @@ Friend Class AU4x888004
         Return MyBase.PreTest()
     End Function
 
-    Public Overrides Function Test(ByRef result As C.Result) As AuC.ReadyState
+    Public Overrides Function Test(ByRef result As AssignedUnitInterfaces.Result) As AuC.ReadyState
         TraceHelp.DebutTrace(Me.GetType.ToString, "Test")
         Try
             ' A fresh Result replaces the caller's object through ByRef.
-            result = New C.Result
+            result = New AssignedUnitInterfaces.Result
             ' A true reply scores 100; anything that converts to False, including Nothing,
             ' scores 0. A reply that does not convert throws and becomes the test error.
             result.Score = If(CBool(My.Component.ApplicationManager.HtmlContainer.InvokeMember("flash", "GetVariable", New Object() {"Bravo"})), 100, 0)

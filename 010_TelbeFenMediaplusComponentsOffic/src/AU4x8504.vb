@@ -72,7 +72,7 @@ Friend Class AU4x8504
               Throw
           Catch ex As Exception
               Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré - initialisation de la classe : " & Me.GetType.ToString, ex)
-              wae.ErrorNumber = 64510371
+              wae.ErrorNumber = enuExceptionNumber.AU4x8504_PreInit_Error
               Diagnostics.Trace.TraceError("Error : " & wae.ToString())
               TraceHelp.FinTrace(Me.GetType.ToString, "PreInit")
               Throw wae
@@ -105,7 +105,7 @@ Friend Class AU4x8504
               Throw
           Catch ex As Exception
               Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-              wae.ErrorNumber = 64510372
+              wae.ErrorNumber = enuExceptionNumber.AU4x8504_Init_Error
               Diagnostics.Trace.TraceError("Error : " & wae.ToString())
               TraceHelp.FinTrace(Me.GetType.ToString, "Init")
               Throw wae
@@ -131,7 +131,7 @@ Friend Class AU4x8504
               workbookManager.SheetsCount = objBook.Sheets.Count
               For i As Integer = 1 To objBook.Sheets.Count
                   ' DirectCast fails on a sheet that is not a worksheet, such as a chart sheet,
-                  ' and the error is then wrapped with number 64510373.
+                  ' and the error is then wrapped with AU4x8504_InitComplete_Error.
                   workbookManager.SheetsNames.Add(DirectCast(objBook.Sheets(i), ExcelInterop.Worksheet).Name)
               Next
 
@@ -142,7 +142,7 @@ Friend Class AU4x8504
               Throw
           Catch ex As Exception
               Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase d'initialisation de la classe : " & Me.GetType.ToString, ex)
-              wae.ErrorNumber = 64510373
+              wae.ErrorNumber = enuExceptionNumber.AU4x8504_InitComplete_Error
               Diagnostics.Trace.TraceError("Error : " & wae.ToString())
               TraceHelp.FinTrace(Me.GetType.ToString, "InitComplete")
               Throw wae
@@ -214,7 +214,7 @@ Friend Class AU4x8504
               Throw
           Catch ex As Exception
               Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase de pré-test de la classe : " & Me.GetType.ToString, ex)
-              wae.ErrorNumber = 64510374
+              wae.ErrorNumber = enuExceptionNumber.AU4x8504_PreTest_Error
               Diagnostics.Trace.TraceError("Error : " & wae.ToString())
               TraceHelp.FinTrace(Me.GetType.ToString, "PreTest")
               Throw wae
@@ -261,7 +261,7 @@ Friend Class AU4x8504
               Throw
           Catch ex As Exception
               Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du test de la classe : " & Me.GetType.ToString, ex)
-              wae.ErrorNumber = 64510375
+              wae.ErrorNumber = enuExceptionNumber.AU4x8504_Test_Error
               Diagnostics.Trace.TraceError("Error : " & wae.ToString())
               TraceHelp.FinTrace(Me.GetType.ToString, "Test")
               Throw wae
@@ -320,7 +320,7 @@ Friend Class AU4x8504
               Throw
           Catch ex As Exception
               Dim wae As New WindowsApplicationException("Une erreur est survenue durant la phase du testcomplete de la classe : " & Me.GetType.ToString, ex)
-              wae.ErrorNumber = 64510376
+              wae.ErrorNumber = enuExceptionNumber.AU4x8504_TestComplete_Error
               Diagnostics.Trace.TraceError("Error : " & wae.ToString())
               TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
               Throw wae
@@ -368,7 +368,7 @@ Friend Class AU4x8504
               Throw
           Catch ex As Exception
               Dim wae As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction HasOutline du point : " & Me.GetType.ToString, ex)
-              wae.ErrorNumber = 64510377
+              wae.ErrorNumber = enuExceptionNumber.AU4x8504_HasOutline_Error
               Diagnostics.Trace.TraceError("Error : " & wae.ToString())
               TraceHelp.FinTrace(Me.GetType.ToString, "HasOutline")
               Throw wae
@@ -421,7 +421,7 @@ Friend Class AU4x8504
               Throw
           Catch ex As Exception
               Dim wae As New WindowsApplicationException("Une erreur est survenue durant la vérification de la fonction IsCorrectOutline du point : " & Me.GetType.ToString, ex)
-              wae.ErrorNumber = 64510378
+              wae.ErrorNumber = enuExceptionNumber.AU4x8504_IsCorrectOutline_Error
               Diagnostics.Trace.TraceError("Error : " & wae.ToString())
               TraceHelp.FinTrace(Me.GetType.ToString, "IsCorrectOutline")
               Throw wae

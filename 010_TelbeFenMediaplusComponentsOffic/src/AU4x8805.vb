@@ -347,10 +347,10 @@ Friend Class AU4x8805
                 ' On NOK, the files in the working folders are closed before returning. If that
                 ' close fails, its state is returned instead of the common-task state.
                 If objReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    Dim AU109 As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If AU109.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeReadyState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If closeReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return AU109
+                        Return closeReadyState
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -733,7 +733,7 @@ WellDone:
     Sub cleanRegistryMRU(ByVal pathRegistry As String, ByVal isLocalAccount As Boolean)
         ' Renumbering runs only for a list where at least one value was deleted, so untouched
         ' lists keep their names.
-        Dim isClean101 As Boolean = False
+        Dim isCleanFiles As Boolean = False
         Dim isCleanPlaces As Boolean = False
 
         'Déclaration d'un Trace
@@ -753,7 +753,7 @@ WellDone:
                     If regFileMRUKey.GetValue(_file).ToString.ToLower.Contains(Resources.GetStringValue("File_DestinationName_1").ToLower) Or _
                     regFileMRUKey.GetValue(_file).ToString.ToLower.Contains(Paths(Resources).ToLower) Then
                         regFileMRUKey.DeleteValue(_file)
-                        isClean101 = True
+                        isCleanFiles = True
                     End If
                 Next
                 ' Each opened key is closed here so that renameMRUList can reopen it.
@@ -778,7 +778,7 @@ WellDone:
 
         ' Renumbering reopens the key from the registry root after the handles above have been
         ' closed.
-        If isClean101 Then renameMRUList(pathRegistry, "File MRU", isLocalAccount)
+        If isCleanFiles Then renameMRUList(pathRegistry, "File MRU", isLocalAccount)
         If isCleanPlaces Then renameMRUList(pathRegistry, "Place MRU", isLocalAccount)
         'Ecriture de la trace de sortie
         TraceHelp.FinTrace(Me.GetType.ToString, "cleanRegistryMRU")

@@ -4,7 +4,6 @@ Imports TelbeFen.Mediaplus.Components.Office.V2016.Access.Component
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Client.Plugin.Interfaces.AssignedUnit
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
-Imports ResourceManager = TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager
 Imports Microsoft.Office.Interop.Access
 Imports Microsoft.Office.Interop.Access.Dao
 

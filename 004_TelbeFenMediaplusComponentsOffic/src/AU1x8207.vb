@@ -2,7 +2,6 @@ Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Client.Plugin
 Imports TelbeFen.Mediaplus.Client.Plugin.Base
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Access.AssignedUnits.Tools
-Imports ResourceManager = TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager
 Imports accessApp = Microsoft.Office.Interop.Access
 
 Friend Class AU1x8207

@@ -6,7 +6,6 @@ Imports TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Access.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Access.AssignedUnits.Tools
 Imports AccessInterop = Microsoft.Office.Interop.Access
-Imports ResourceManager = TelbeFen.Mediaplus.Client.Plugin.Base.V1.ResourceManager
 Imports TelbeFen.Common.Exceptions
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.Component
 Imports TelbeFen.Mediaplus.Components.Office.V2013.Access.My

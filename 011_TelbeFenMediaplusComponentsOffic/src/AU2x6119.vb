@@ -6,7 +6,6 @@ Imports pptCmp = TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint
 Imports power = Microsoft.Office.Interop.PowerPoint
 Imports pptCore = Microsoft.Office.Core
 Imports TelbeFen.Mediaplus.Client.Plugin.Base.V1
-Imports V1 = TelbeFen.Mediaplus.Client.Plugin.Base.V1
 
 
 ''' <summary>

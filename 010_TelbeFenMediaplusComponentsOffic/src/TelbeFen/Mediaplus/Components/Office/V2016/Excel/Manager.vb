@@ -10,7 +10,6 @@ Imports Component = TelbeFen.Mediaplus.Components.Office.V2016.Excel.Component
 Imports ApplicationManager = TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.My.Component.ApplicationManager
 Imports BaseManager = TelbeFen.Mediaplus.Client.Plugin.Base.V1.Component.Manager
 
-Imports Excel_ = Microsoft.Office.Interop.Excel
 Imports AU = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit
 Imports TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools
 Imports System.Threading

@@ -47,7 +47,7 @@ Friend Class AU7x6303
     ' contact name of the item appointment
     Private contactName1 As String = String.Empty
     Private contactName2 As String = String.Empty
-    Private contactName3 As String = String.Empty
+    Private contactName3 As String = "contact-3"
     Private contactNameOrganizer As String = String.Empty
 
 

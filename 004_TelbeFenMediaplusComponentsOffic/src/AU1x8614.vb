@@ -333,10 +333,6 @@ Friend Class AU1x8614
                     ' sequence "count*>1".
                     If myQuery.getHavings(query, False).ToLower().Contains("count*>1") Then
                         listeQuery2.Add(query)
-                        ' Stops at the first query that qualifies, so listeQuery2 never holds more
-                        ' than one query. The following steps therefore examine a single
-                        ' candidate.
-                        Exit For
                     End If
                 End If
             Next

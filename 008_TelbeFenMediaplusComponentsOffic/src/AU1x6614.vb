@@ -286,11 +286,9 @@ Friend Class AU1x6614
 
             For Each qu As Microsoft.Office.Interop.Access.Dao.QueryDef In listHaving
                 ' AndAlso binds looser than And, so getHavings runs only when the query has
-                ' both a GROUP BY and a HAVING. Exit For keeps just the first match, so every
-                ' later check sees at most one query and no other candidate is tried.
+                ' both a GROUP BY and a HAVING.
                 If (myQuery.hasGroup(qu) And myQuery.hasHaving(qu) AndAlso myQuery.getHavings(qu, False).ToLower.Contains("count*>1")) Then
                     listGroup.Add(qu)
-                    Exit For
                 End If
             Next
 

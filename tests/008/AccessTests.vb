@@ -286,6 +286,28 @@ Public Class AccessTests
         Assert.Equal("La clé est NumCom seul", run.LastResult.Message)
     End Sub
 
+    <Fact>
+    Public Sub DuplicatesQueryAU_ExaminesEveryGroupedQuery()
+        run.SetStrings("AU1x6614", "File_SourceName_1", "Clients.accdb", "File_DestinationName_1", "Clients.accdb",
+                       "JalralorExercise_Folder", ExerciseFolder, "HtmlWellDone", "Bien joué", "MessageBox_Title_Warning", "Attention",
+                       "Html_Response_A", "Comptez les doublons", "Html_Response_B", "Regroupez", "Html_Response_C", "Ne filtrez pas ces champs",
+                       "var_QuerySelect", "R_Compte", "var_tableClients_Name", "Clients", "var_fieldName_Name", "Nom", "var_fieldAddress_Name", "Adresse",
+                       "var_fieldCodeCli_Name", "CodeClient", "var_fieldTitre_Name", "Titre", "var_fieldCp_Name", "CodePostal", "var_fieldTown_Name", "Ville",
+                       "var_fieldDepartement_Name", "Departement", "var_fieldDate_Name", "DateCreation", "var_fieldObservations_Name", "Observations")
+        ' The learner's two grouped queries: the first filters on the town, the second finds the duplicates.
+        Using connection As New SqliteConnection("Data Source=" & Path.Combine(run.SourceFolder, "Clients.accdb") & ";Version=3")
+            connection.Open()
+            Execute(connection, "CREATE TABLE Clients (CodeClient TEXT(10) PRIMARY KEY, Nom TEXT(50), Adresse TEXT(50), Ville TEXT(50))")
+            Execute(connection, "CREATE TABLE MSysObjects (Type INTEGER, Name TEXT, DateCreate TEXT, DateUpdate TEXT, Definition TEXT, Flags INTEGER)")
+            Execute(connection, "INSERT INTO MSysObjects (Type, Name, Definition, Flags) VALUES (1, 'R_Compte', 'SELECT Ville, Count(*) AS Nombre FROM Clients WHERE Ville Is Not Null GROUP BY Ville HAVING Count(*)>1;', 0)")
+            Execute(connection, "INSERT INTO MSysObjects (Type, Name, Definition, Flags) VALUES (1, 'R_Doublons', 'SELECT Clients.Nom, Clients.Adresse FROM Clients WHERE (((Clients.Nom) In (SELECT [Nom] FROM [Clients] As Tmp GROUP BY [Nom],[Adresse] HAVING Count(*)>1  And [Adresse] = [Clients].[Adresse]))) ORDER BY Clients.Nom, Clients.Adresse;', 0)")
+        End Using
+        Dim manager = Start("1x6614")
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal(100, run.LastResult.Score)
+        Assert.Equal("Bien joué", run.LastResult.Message)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         run.Dispose()
         For Each left As ApplicationClass In ApplicationClass.Running

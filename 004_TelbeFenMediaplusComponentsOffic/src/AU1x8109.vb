@@ -500,8 +500,9 @@ Class AU1x8109
                     End If
                 End If
             End If
-            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "FindText", "False")
-            Return False
+            ' No space sits next to the word: right only when no space was asked for.
+            Tools.TraceHelp.FinTrace(Me.GetType.ToString, "FindText", (Not (spaceBefore Or spaceAfter)).ToString)
+            Return Not (spaceBefore Or spaceAfter)
         Catch ex As WindowsApplicationException
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "FindText")
             Throw

@@ -522,9 +522,9 @@ Friend Class AU1x6109
                     End If
                 End If
             End If
-            ' Reached when none of the pattern tests above returned.
-            TraceHelp.FinTrace(Me.GetType.ToString, "FindText", "False")
-            Return False
+            ' Reached when no space sits next to the word: right only when no space was asked for.
+            TraceHelp.FinTrace(Me.GetType.ToString, "FindText", (Not (spaceBefore Or spaceAfter)).ToString)
+            Return Not (spaceBefore Or spaceAfter)
         Catch ex As WindowsApplicationException
             TraceHelp.FinTrace(Me.GetType.ToString, "FindText")
             Throw

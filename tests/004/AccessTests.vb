@@ -243,6 +243,27 @@ Public Class AccessTests
         Assert.Equal("Bien joué", run.LastResult.Message)
     End Sub
 
+    <Fact>
+    Public Sub EndWordAU_TakesTheWordWithNoSpaceWhenNoneIsAskedFor()
+        run.SetStrings("AU1x8109", "File_SourceName_1", "Clients.accdb", "File_DestinationName_1", "Clients.accdb",
+                       "JalralorExercise_Folder", ExerciseFolder, "HtmlWellDone", "Bien joué", "MessageBox_Title_Warning", "Attention",
+                       "Html_Response_A", "Affichez l'adresse", "Html_Response_SRF", "Remplacez xxx", "Html_Response_C", "Écrivez bis", "Html_Response_D", "Vérifiez les espaces",
+                       "Var_Table", "Clients", "Var_FieldAdress", "Adresse", "Var_TextInit", "xxx", "Var_TextEnd", "bis", "Var_SpaceBefore", "False", "Var_SpaceAfter", "False")
+        Using connection As New SqliteConnection("Data Source=" & Path.Combine(run.SourceFolder, "Clients.accdb") & ";Version=3")
+            connection.Open()
+            Execute(connection, "CREATE TABLE Clients (CodeClient TEXT(10) PRIMARY KEY, Adresse TEXT(50))")
+            Execute(connection, "INSERT INTO Clients VALUES ('C1', '12xxx')")
+        End Using
+        Dim manager = Start("1x8109")
+        ' The learner writes the word in place of xxx, with no space on either side, and shows the table again.
+        Access.CurrentDb.Execute("UPDATE Clients SET Adresse = '12bis' WHERE CodeClient = 'C1'")
+        Access.DoCmd.Close(AcObjectType.acTable, "Clients")
+        Access.DoCmd.OpenTable("Clients")
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal(100, run.LastResult.Score)
+        Assert.Equal("Bien joué", run.LastResult.Message)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         run.Dispose()
         For Each left As ApplicationClass In ApplicationClass.Running

@@ -570,7 +570,7 @@ Inherits AssignedUnitModel
                   Return New ReadyState(ReadyState.EnuReadyState.Ok)
                End If
 
-               If sValue0 <> My.Component.Resources.AuResources.GetStringValue("var_countDept").ToLower Then
+               If CType(datasheet.Controls(0), AccessInterop.TextBox).Value.ToString.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_countDept").ToLower Then
                   testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                   TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
                   Return New ReadyState(ReadyState.EnuReadyState.Ok)
@@ -584,7 +584,7 @@ Inherits AssignedUnitModel
                   Return New ReadyState(ReadyState.EnuReadyState.Ok)
                End If
 
-               If sValue1 <> My.Component.Resources.AuResources.GetStringValue("var_countDept").ToLower Then
+               If CType(datasheet.Controls(1), AccessInterop.TextBox).Value.ToString.ToLower <> My.Component.Resources.AuResources.GetStringValue("var_countDept").ToLower Then
                   testResult.Message = My.Component.Resources.AuResources.GetStringValue("Html_Response_C")
                   TraceHelp.FinTrace(Me.GetType().ToString, "Test", "Html_Response_C")
                   Return New ReadyState(ReadyState.EnuReadyState.Ok)

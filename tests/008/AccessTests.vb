@@ -329,6 +329,36 @@ Public Class AccessTests
         Assert.Equal("Bien joué", run.LastResult.Message)
     End Sub
 
+    <Fact>
+    Public Sub CountQueryAU_ReadsTheCountBesideASubdatasheet()
+        run.SetStrings("AU1x6612", "File_SourceName_1", "Clients.accdb", "File_DestinationName_1", "Clients.accdb",
+                       "JalralorExercise_Folder", ExerciseFolder, "HtmlWellDone", "Bien joué", "MessageBox_Title_Warning", "Attention",
+                       "Html_Response_A", "Revoyez la requête", "Html_Response_B", "Affichez la feuille de données", "Html_Response_C", "Revoyez le paramètre",
+                       "var_queryCompteDept_Name", "R_CompteDept", "var_tableClients_Name", "Clients", "var_fieldCodeCli_Name", "CodeCli",
+                       "var_fieldDate_Name", "DateCreation", "var_fieldDepartement_Name", "Departement", "var_fieldCount_Name", "NbClients",
+                       "var_DateYear", "2014", "var_DateMonth", "2", "var_deptName", "Paris", "var_countDept", "2")
+        ' The learner's query counts the clients of the department it asks for, created since 5 February 2014, and
+        ' shows their orders as a subdatasheet.
+        Using connection As New SqliteConnection("Data Source=" & Path.Combine(run.SourceFolder, "Clients.accdb") & ";Version=3")
+            connection.Open()
+            Execute(connection, "CREATE TABLE Clients (CodeCli TEXT(10) PRIMARY KEY, Departement TEXT(50), DateCreation DATETIME)")
+            Execute(connection, "INSERT INTO Clients VALUES ('C1', 'Paris', '2014-03-01'), ('C2', 'Paris', '2014-04-01'), ('C3', 'Lyon', '2014-03-01')")
+            Execute(connection, "CREATE TABLE Commandes (NumCommande COUNTER PRIMARY KEY, CodeCli TEXT(10))")
+            Execute(connection, "CREATE TABLE MSysObjects (Type INTEGER, Name TEXT, DateCreate TEXT, DateUpdate TEXT, Definition TEXT, Flags INTEGER)")
+            Execute(connection, "INSERT INTO MSysObjects (Type, Name, Definition, Flags) VALUES (1, 'R_CompteDept', 'PARAMETERS [Quel département ?] Text ( 255 ); SELECT Count(Clients.CodeCli) AS NbClients FROM Clients WHERE (((Clients.DateCreation)>=#2/5/2014#)) GROUP BY Clients.Departement HAVING (((Clients.Departement)=[Quel département ?]));', 0)")
+            Execute(connection, "CREATE TABLE MSysProperties (Object TEXT, Field TEXT, Name TEXT, Value)")
+            Execute(connection, "INSERT INTO MSysProperties VALUES ('R_CompteDept', '', 'SubdatasheetName', 'Table.Commandes')")
+        End Using
+        Dim manager = Start("1x6612")
+        ' The learner leaves the design view for the datasheet and answers the prompt.
+        Access.DoCmd.Close(AcObjectType.acQuery, "R_CompteDept")
+        Access.DoCmd.SetParameter("Quel département ?", "'Paris'")
+        Access.DoCmd.OpenQuery("R_CompteDept")
+        Assert.True(manager.TestCurrentAU(), run.Output.ToString())
+        Assert.Equal(100, run.LastResult.Score)
+        Assert.Equal("Bien joué", run.LastResult.Message)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         run.Dispose()
         For Each left As ApplicationClass In ApplicationClass.Running

@@ -466,6 +466,11 @@ Namespace Global.Microsoft.Office.Interop.Access
             owner.CloseCurrentDatabase()
         End Sub
 
+        ''' <summary>Answers a parameter's prompt (an expression: 'text', a number) for the objects opened next.</summary>
+        Public Sub SetParameter(ByVal Name As String, ByVal Expression As Object)
+            owner.RequireDatabase().ParameterValues(Name) = CStr(Expression)
+        End Sub
+
         ''' <summary>Finds a value in the active datasheet's rows and makes its row the current record.</summary>
         Public Sub FindRecord(ByVal FindWhat As Object, Optional ByVal Match As AcFindMatch = AcFindMatch.acEntire, Optional ByVal MatchCase As Boolean = False, Optional ByVal Search As AcSearchDirection = AcSearchDirection.acSearchAll, Optional ByVal SearchAsFormatted As Object = False, Optional ByVal OnlyCurrentField As AcFindField = AcFindField.acCurrent, Optional ByVal FindFirst As Object = True)
             Dim sheet As Form = owner.Screen.ActiveDatasheet

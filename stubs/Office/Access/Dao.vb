@@ -230,7 +230,7 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
                 sql = "SELECT * FROM [" & name & "]"
             Else
                 Dim query As QueryDef = QueryDefs.Items.FirstOrDefault(Function(q) String.Equals(q.Name, name, StringComparison.OrdinalIgnoreCase))
-                sql = If(query IsNot Nothing, query.SQL, name)
+                sql = If(query IsNot Nothing, WithParameters(query.SQL), name)
             End If
             Return New Recordset(Me, table, sql)
         End Function
@@ -290,6 +290,21 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
         End Sub
 
         ' ---- SQLite access, for the DAO objects and the application's forms and reports ----
+
+        ''' <summary>The values given to parameters (DoCmd.SetParameter) for the objects opened next.</summary>
+        Friend ReadOnly ParameterValues As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+
+        ''' <summary>A saved query's SQL without its PARAMETERS declaration: each declared parameter takes the value given, else Null.</summary>
+        Friend Function WithParameters(ByVal sql As String) As String
+            Dim declared As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sql, "^\s*PARAMETERS\s+([^;]*);", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            If Not declared.Success Then Return sql
+            sql = sql.Substring(declared.Length)
+            For Each parameter As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(declared.Groups(1).Value, "\[([^\]]+)\]")
+                Dim value As String = Nothing
+                sql = sql.Replace(parameter.Value, If(ParameterValues.TryGetValue(parameter.Groups(1).Value, value), value, "NULL"))
+            Next
+            Return sql
+        End Function
 
         ''' <summary>Access SQL to SQLite: brackets are the same; a trailing ';' and # dates are not.</summary>
         Friend Shared Function AccessSql(ByVal sql As String) As String
@@ -652,7 +667,7 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
         Public ReadOnly Property Fields As Fields
             Get
                 Dim columns As New List(Of String)
-                database.Query("SELECT * FROM (" & Database.AccessSql(pioSql) & ") WHERE 0", columns)
+                database.Query("SELECT * FROM (" & Database.AccessSql(database.WithParameters(pioSql)) & ") WHERE 0", columns)
                 Dim all As New Fields()
                 For Each column As String In columns
                     all.Add(New Field With {.Name = column})

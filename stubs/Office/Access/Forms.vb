@@ -844,6 +844,9 @@ Namespace Global.Microsoft.Office.Interop.Access
                 sheet.rows.Add((From f As Field In records.Fields Select f.Value).ToArray())
                 records.MoveNext()
             Loop
+            ' Its subdatasheet (SubdatasheetName "Table.x" or "Query.x") is a subform control after the columns.
+            Dim subdatasheet As String = CStr(application.RequireDatabase().FieldProperty(name, "", "SubdatasheetName"))
+            If subdatasheet IsNot Nothing AndAlso Not subdatasheet.StartsWith("[") Then sheet.AddControl(AcControlType.acSubform, AcSection.acDetail, subdatasheet).SourceObject = subdatasheet
             If type = AcObjectType.acTable Then
                 Dim totals As Object = application.RequireDatabase().FieldProperty(name, "", "TotalsRow")
                 If totals IsNot Nothing Then sheet.TotalsRow = CBool(totals)

@@ -339,11 +339,11 @@ Class AU1x6115
                 ' Only an Err state triggers the extra attempt to close every file in the working
                 ' folder. Any other non-Ok state is returned as is.
                 If ReadyState.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
-                    ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
+                    Dim closeResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder)
 
-                    If ReadyState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    If closeResult.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return ReadyState
+                        Return closeResult
                     End If
                 End If
 

@@ -272,13 +272,13 @@ Partial Friend Class AU3x8310
         Try
             Dim ret As ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
             If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
-                ' Only NotReady closes the files in the working folders before returning. Any
-                ' other state is returned without cleanup.
+                ' Only None closes the files in the working folders before returning; a failed
+                ' close is returned in its place. Any other state is returned without cleanup.
                 If ret.ReadyState = ReadyState.EnuReadyState.None Then
-                    ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
-                    If ret.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim closeRet As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths(Resources, False), Resources)
+                    If closeRet.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return ret
+                        Return closeRet
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

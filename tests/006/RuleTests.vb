@@ -77,6 +77,21 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub TestComplete_AnswersNoneWhenTheLearnerClosedWord()
+        Using run As New WordRun()
+            run.WritePracticeFile("Spelling.docx")
+            run.SetAUStrings("AU3x8310", "File_SourceName_1", "Spelling.docx", "File_DestinationName_1", "Spelling.docx", "Var_CustomDictionary", "JALRALOR.DIC")
+            Dim manager = run.Start(WordRun.Component, {"3x8310"}, "UseWait", "False")
+            Assert.Contains("AU 3x8310 InitComplete: Ok", run.Output.ToString())
+            ' The learner closes Word; its process ends a moment later.
+            run.Word.Quit()
+            Threading.Thread.Sleep(500)
+            Assert.True(manager.Quit())
+            Assert.Contains("AU 3x8310 TestComplete: None", run.Output.ToString())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PreInit_RenumbersTheDictionariesAfterTheRemovedOneBeyondNine()
         Using run As New WordRun()
             CustomDictionaries.WriteElevenWithTheExercisesSecond()

@@ -266,13 +266,13 @@ Friend Class AU3x8505
 
             Dim state As AssignedUnit.ReadyState = My.Component.TestComplete.CommonTasks(Resources, False)
             If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
-                ' On a path error, the files in the working folders are still closed. Even when
-                ' that succeeds, the original non-ready state is returned.
+                ' On None, the files in the working folders are still closed. Even when that
+                ' succeeds, the original non-ready state is returned.
                 If state.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources, False), Resources)
-                    If state.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths(Resources, False), Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return state
+                        Return closeState
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

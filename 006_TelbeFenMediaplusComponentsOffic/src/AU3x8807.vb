@@ -281,10 +281,10 @@ Friend Class AU3x8807
                 ' it is, and none of the restore steps below run in this branch.
                 If objReadyState.ReadyState = ReadyState.enuReadyState.None Then
                     'S'il existe des instances non desiré , Closse Tout les fichiers dans tout les repetoires de l'UA
-                    objReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
-                    If objReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources), Resources)
+                    If closeReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return objReadyState
+                        Return closeReadyState
                     End If
                 End If
 

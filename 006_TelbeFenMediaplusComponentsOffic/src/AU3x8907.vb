@@ -301,10 +301,10 @@ Friend Class AU3x8907
                 ' before returning. Any other non-valid state returns at once with nothing
                 ' closed.
                 If (readyStateValue.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None) Then
-                    readyStateValue = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(resources), Me.Paths(resources, False), resources)
-                    If readyStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeStateValue As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(resources), Me.Paths(resources, False), resources)
+                    If closeStateValue.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
-                        Return readyStateValue
+                        Return closeStateValue
                     End If
                 End If
                 Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

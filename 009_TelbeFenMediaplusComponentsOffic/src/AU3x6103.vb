@@ -157,15 +157,15 @@ Friend Class AU3x6103
 
             'tâches communes
             ret = My.Component.TestComplete.CommonTasks(Resources, False)
-            ' A Warning is replaced by the result of closing the files in the working and source
-            ' folders. Either way the method returns here, so no settings are restored and
-            ' MyBase.TestComplete is not called.
+            ' A None also closes the files in the working and source folders; a failed close is
+            ' returned in its place. Either way the method returns here, so no settings are
+            ' restored and MyBase.TestComplete is not called.
             If (ret.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                 If ret.ReadyState = TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
-                    ret = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
-                    If ret.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeRet As TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths.WorkingFolder(Resources), Paths.SourceFolder(Resources, False), Resources)
+                    If closeRet.ReadyState <> TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return ret
+                        Return closeRet
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

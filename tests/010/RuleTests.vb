@@ -95,6 +95,19 @@ Public Class RuleTests
         End Using
     End Sub
 
+    ''' <summary>AU4x8505's Test reads the grouping through OutlineLevel (its PreInit needs a printer, which this machine lacks).</summary>
+    <Fact>
+    Public Sub OutlineLevel_TakesARightGroupingAsUnchanged()
+        Using run As New ExcelRun()
+            Dim sheet As Xl.Worksheet = CType(New Xl.ApplicationClass16().Workbooks.Add().Sheets(1), Xl.Worksheet)
+            ' Rows 3, 9, 15, 21 and 22 stay visible at ShowLevels(1); the others are grouped under them.
+            For r As Integer = 3 To 22
+                CType(sheet.Rows(r), Xl.Range).OutlineLevel = If(r Mod 6 = 3 OrElse r = 22, 1, 2)
+            Next
+            Assert.False(New TelbeFen.Mediaplus.Components.Office.V2016.Excel.AssignedUnits.Tools.OutlineLevel(sheet).isModifiedOutline())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Paths_PlaceTheWorkInTheDocumentsAndTheTemplatesInExcelsPersonalTemplates()
         Using run As New ExcelRun()

@@ -281,11 +281,10 @@ Namespace Tools
             TraceHelp.DebutTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
             Try
 
-                ' The grouping counts as unchanged only when exactly two rows add to
-                ' listA_Correct. With every row at level 1, row 3, rows 9, 15 and 21, and row 22
-                ' each add one, giving 5, so the outline is reported modified. Every row at level
-                ' 3 gives 0, also modified.
-                If listA_Correct <> 2 Then
+                ' The grouping counts as unchanged only when all 20 rows add to listA_Correct,
+                ' that is rows 3, 9, 15, 21 and 22 at level 1 and the other rows at level 2. Any
+                ' row at another level leaves the count short, so the outline is reported modified.
+                If listA_Correct <> 20 Then
                     isModifiedOutline = True
                     TraceHelp.FinTrace(Me.GetType.ToString, System.Reflection.MethodInfo.GetCurrentMethod.Name)
                     Return isModifiedOutline

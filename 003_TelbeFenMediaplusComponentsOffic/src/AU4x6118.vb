@@ -462,10 +462,10 @@ Friend Class AU4x6118
                 ' returning. Any other non-Ok state returns with files left open, and in every
                 ' early return the user parameters are not restored.
                 If state.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
-                    state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
-                    If state.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Resources), Me.Paths.TemplateFolder(Resources), Me.Resources)
+                    If closeState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return state
+                        Return closeState
                     End If
                 End If
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -419,10 +419,10 @@ Friend Class AU4x6207
                 ' Undefined still closes every file under the exercise folders, and then the
                 ' original state is returned unless that closing itself fails.
                 If readyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    readyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If readyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return readyState
+                        Return closeState
                     End If
                 End If
 

@@ -402,10 +402,10 @@ Friend Class AU4x6304
                 ' Only a Reset state closes the files in both folders first; any other non-Ok
                 ' state is returned unchanged.
                 If lclsReadyState.ReadyState = ReadyState.EnuReadyState.None Then
-                    lclsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If lclsReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim lclsCloseState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If lclsCloseState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return lclsReadyState
+                        Return lclsCloseState
                     End If
                 End If
                 FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -560,10 +560,10 @@ Friend Class AU4x6401
                 'Vérification si le comportement est non bloquant
                 If readyReturn.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
                     'Nettoyage des fichiers du répertoire destinations
-                    readyReturn = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If readyReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeReturn As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeReturn.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return readyReturn
+                        Return closeReturn
                     End If
                 End If
 

@@ -556,10 +556,10 @@ Friend Class AU4x6411 : Inherits AssignedUnitModel
         If state.ReadyState = ReadyState.EnuReadyState.None Then
           ' When the common tasks report Failed, the working files are closed before returning,
           ' so nothing stays open from the failed attempt.
-          state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-          If Not state.ReadyState = ReadyState.EnuReadyState.Ok Then
+          Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+          If Not closeState.ReadyState = ReadyState.EnuReadyState.Ok Then
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
-            Return state
+            Return closeState
           End If
         End If
         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")

@@ -369,10 +369,10 @@ Friend Class AU4x6423
                     ' In the CommonTraitment case, the files in the work and template folders are
                     ' closed, and then that state is returned without the picture cleanup or the
                     ' restoring of user parameters.
-                    oReady = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
-                    If Not oReady.ReadyState = ReadyState.EnuReadyState.Ok Then
+                    Dim oCloseReady As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Resources), Me.Paths.TemplateFolder(Resources), Resources)
+                    If Not oCloseReady.ReadyState = ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return oReady
+                        Return oCloseReady
                     End If
                 End If
                 TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

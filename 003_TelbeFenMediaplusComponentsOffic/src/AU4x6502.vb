@@ -524,13 +524,13 @@ Friend Class AU4x6502
                 ' folders before the state is returned.
                 If objRsReadyState.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
 
-                    objRsReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources),
+                    Dim objRsCloseState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources),
                                                                                           Me.Paths.TemplateFolder(Me.Resources),
                                                                                           Me.Resources)
-                    If objRsReadyState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    If objRsCloseState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
 
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return objRsReadyState
+                        Return objRsCloseState
                     End If
                 End If
 

@@ -462,10 +462,10 @@ Friend Class AU4x6704
                 ' Only Failed triggers the close; other non-success states are returned as
                 ' they are.
                 If result.ReadyState = ReadyState.EnuReadyState.None Then
-                    result = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If result.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim closeResult As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeResult.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return result
+                        Return closeResult
                     End If
                 End If
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

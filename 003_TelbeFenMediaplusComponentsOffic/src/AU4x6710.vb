@@ -467,10 +467,10 @@ Friend Class AU4x6710
                 ' On an Error state the files in the working folders are still closed before
                 ' the state is returned. Other non-Ok states return without closing anything.
                 If ReadyState.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
-                    ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If ReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim CloseReadyState As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If CloseReadyState.ReadyState <> Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return ReadyState
+                        Return CloseReadyState
                     End If
                 End If
                 AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -366,10 +366,10 @@ Friend Class AU4x8106
                    ' Only this error closes the files before returning. Any other failed state
                    ' returns with the files left open.
                    If rState.ReadyState = ReadyState.EnuReadyState.None Then
-                       rState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                       If rState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                       Dim closeState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                       If closeState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                            TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                           Return rState
+                           Return closeState
                        End If
                    End If
                    TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

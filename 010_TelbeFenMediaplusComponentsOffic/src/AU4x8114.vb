@@ -401,10 +401,10 @@ Friend Class AU4x8114
             If valid.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 'On Ferme tout les fichiers des dossiers d'JALRALOR
                 If valid.ReadyState = AssignedUnit.ReadyState.EnuReadyState.None Then
-                    valid = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If valid.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState As AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeState.ReadyState <> AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return valid
+                        Return closeState
                     End If
                 End If
                 Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

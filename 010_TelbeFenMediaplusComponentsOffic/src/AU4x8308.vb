@@ -378,10 +378,10 @@ Friend Class AU4x8308
 
                 'ferme tous les fichiers des dossiers de travail
                 If rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.None Then
-                    rsResult = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
-                    If Not (rsResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
+                    Dim rsCloseResult As Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Me.Paths.WorkingFolder(Me.Resources), Me.Paths.TemplateFolder(Me.Resources), Me.Resources)
+                    If Not (rsCloseResult.ReadyState = Base.AssignedUnit.ReadyState.EnuReadyState.Ok) Then
                         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
-                        Return rsResult
+                        Return rsCloseResult
                     End If
                 End If
 

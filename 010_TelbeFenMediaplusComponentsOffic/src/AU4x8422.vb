@@ -456,10 +456,10 @@ Friend Class AU4x8422
                 If oReadyState.ReadyState = ReadyState.EnuReadyState.None Then
 
                     ' AvoidingNonClosedDocument if the test is in RestartableBackgroundtest
-                    oReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If oReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
+                    Dim oCloseReadyState As ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If oCloseReadyState.ReadyState <> ReadyState.EnuReadyState.Ok Then
                         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
-                        Return oReadyState
+                        Return oCloseReadyState
                     End If
 
                 End If

@@ -270,14 +270,13 @@ Friend Class _AUModel
             state = My.Component.TestComplete.CommonTasks(Resources)
             If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                 ' When CommonTasks fails with ReadyState None, leftover working files are closed
-                ' first. If that close succeeds, state now holds its result, and that result is
-                ' returned below instead of the CommonTasks state. The base TestComplete is not
-                ' called on this path.
+                ' first. A failed close returns its own state; otherwise the CommonTasks state is
+                ' returned below. The base TestComplete is not called on this path.
                 If state.ReadyState = Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.None Then
-                    state = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
-                    If state.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
+                    Dim closeState As Client.Plugin.Base.AssignedUnit.ReadyState = My.Component.TestComplete.CloseAllFilesInJalralorFolders(Paths(Resources), Paths.TemplateFolder(Resources), Resources)
+                    If closeState.ReadyState <> Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok Then
                         TraceHelp.FinTrace(MyBase.GetType.ToString(), "TestComplete")
-                        Return state
+                        Return closeState
                     End If
                 End If
                 TraceHelp.FinTrace(MyBase.GetType.ToString(), "TestComplete")

@@ -57,6 +57,19 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub TestComplete_AnswersNoneOnceTheLearnerHasClosedExcel()
+        Using run As New ExcelRun()
+            run.WritePracticeFile("Formats.xlsx", "Sales", "Costs")
+            run.SetUnitStrings("AU4x8114", "File_SourceName_1", "Formats.xlsx", "File_DestinationName_1", "Formats.xlsx")
+            run.StartUnits("4x8114")
+            ' The learner closes Excel's window: an Excel started through automation hides.
+            ExcelRun.Excel.Visible = False
+            run.Manager.GoToNextAU()
+            Assert.Contains("AU 4x8114 TestComplete: None", run.Output.ToString())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PreTest_WaitsWhileExcelIsBusy_AndAsksForTheClosedWorkbook()
         Using run As New ExcelRun()
             run.WritePracticeFile("Navigate.xlsx", "Sales", "Stock")

@@ -637,12 +637,9 @@ Friend Class AU4x6201
             Trace.TraceError("Error : " & w.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw w
-        Finally
-            ' This runs on every exit, including early returns. After TestComplete, this
-            ' instance has no workbookManager, so the phases that use it cannot run again on
-            ' it.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

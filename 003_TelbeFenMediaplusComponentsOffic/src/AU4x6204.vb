@@ -66,7 +66,7 @@ Friend Class AU4x6204
 
   ''' <summary>
   ''' Carries the commented cells, active cells, sheet count and sheet names from InitComplete to
-  ''' PreTest. TestComplete sets it to Nothing on every exit, so the earlier phases cannot run again
+  ''' PreTest. TestComplete sets it to Nothing once it has got through, so the earlier phases cannot run again
   ''' on this instance.
   ''' </summary>
   Private workbookManager As Tools.WorkbookManager = New Tools.WorkbookManager()
@@ -761,12 +761,9 @@ Friend Class AU4x6204
 
       Throw wWindowsApplicationException
 
-    Finally
-
-      ' Runs on every exit path, including early returns and exceptions.
-      workbookManager = Nothing
-
     End Try
+    ' Released once TestComplete has got through: after an early return the next test still needs them.
+    workbookManager = Nothing
 
     Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 

@@ -583,11 +583,9 @@ Friend Class AU4x6205
             Trace.TraceError("Error : " & poNewEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw poNewEx
-        Finally
-            ' Runs on every exit, including early returns and exceptions. After this the
-            ' instance cannot run InitComplete, PreTest or Test again.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return MyBase.TestComplete()
     End Function

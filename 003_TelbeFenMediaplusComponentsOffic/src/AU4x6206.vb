@@ -496,12 +496,9 @@ Friend Class AU4x6206
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw dotNetEx
 
-        Finally
-            ' This Finally runs on every exit, including the early returns above. After
-            ' TestComplete has been called once, workbookManager is Nothing, and any later
-            ' InitComplete or PreTest call would fail on it.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

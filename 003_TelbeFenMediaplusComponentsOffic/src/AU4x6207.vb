@@ -464,11 +464,9 @@ Friend Class AU4x6207
             Trace.TraceError("Error : " & e.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw e
-        Finally
-            ' bookManager is cleared whatever the outcome, so this instance cannot run
-            ' InitComplete, PreTest or Test again. Another attempt needs a new instance.
-            bookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        bookManager = Nothing
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return MyBase.TestComplete()
     End Function

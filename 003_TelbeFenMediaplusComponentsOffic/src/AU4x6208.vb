@@ -579,12 +579,9 @@ Friend Class AU4x6208
             'Trace End
             Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw exWinAppHelp
-        Finally
-            ' This runs on every exit, including the early returns above. After TestComplete,
-            ' this instance can no longer run InitComplete or PreTest, because both
-            ' dereference workbookManager.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         'Trace End
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -638,11 +638,9 @@ Friend Class AU4x6209 : Inherits AssignedUnitModel
 
             Throw odcEx
 
-        Finally
-            ' This runs on every exit, early returns included; after TestComplete,
-            ' InitComplete and PreTest on this instance would fail on a null manager.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 

@@ -558,12 +558,9 @@ Friend Class AU4x6210
             ' End trace
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw myEx
-        Finally
-            ' This runs on every exit, including early returns and exceptions. After
-            ' TestComplete, InitComplete or PreTest on this instance would read a Nothing
-            ' workbookManager, so TestComplete must be the last phase run.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         ' End trace
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

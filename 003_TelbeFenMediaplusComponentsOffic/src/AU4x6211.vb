@@ -63,8 +63,8 @@ Friend Class AU4x6211
     ''' </summary>
     Private userParameters As Tools.UserParameters
     ''' <summary>
-    ''' Filled in InitComplete and read by PreTest. TestComplete sets it to Nothing in its
-    ''' Finally block, so this instance cannot run those steps again afterwards.
+    ''' Filled in InitComplete and read by PreTest. TestComplete sets it to Nothing once it
+    ''' has got through, so this instance cannot run those steps again afterwards.
     ''' </summary>
     Private workbookManager As New Tools.WorkbookManager
 
@@ -542,10 +542,9 @@ Friend Class AU4x6211
             Trace.TraceError("Error : " & exApp.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exApp
-        Finally
-            ' This runs whether TestComplete succeeds or fails.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 

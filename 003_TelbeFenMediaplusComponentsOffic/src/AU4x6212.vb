@@ -536,11 +536,9 @@ Friend Class AU4x6212
 
             FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exWindowsApplication
-        Finally
-            ' This runs even on failure. After TestComplete, InitComplete and PreTest can no
-            ' longer use the cell lists and sheet data on this instance.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -492,12 +492,9 @@ Friend Class AU4x6213
             Trace.TraceError("Error : " + ApplicationEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw ApplicationEx
-        Finally
-            ' bookManager is dropped here even when an exception is thrown. Any later call to
-            ' InitComplete or HasCorrectCopy on this instance would fail with a null
-            ' reference, so the instance cannot grade a second run.
-            bookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        bookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -396,8 +396,8 @@ Friend Class AU4x6302
 
     ''' <summary>
     ''' Closes the working file and the other files, restores the user's settings, then closes
-    ''' files under the unit and template folders. The Finally clears unitWorkbookManager
-    ''' whatever the outcome. Later calls to InitComplete or PreTest on this instance would then
+    ''' files under the unit and template folders. Once they have got through,
+    ''' unitWorkbookManager is cleared. Later calls to InitComplete or PreTest on this instance would then
     ''' fail on the cleared manager.
     ''' </summary>
     Public Overrides Function TestComplete() As AssignedUnit.ReadyState
@@ -458,9 +458,9 @@ Friend Class AU4x6302
             Trace.TraceError("Error : " & newEx.ToString())
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
             Throw newEx
-        Finally
-            unitWorkbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        unitWorkbookManager = Nothing
 
         TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
         Return MyBase.TestComplete()

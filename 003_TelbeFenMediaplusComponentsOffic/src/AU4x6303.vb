@@ -388,11 +388,9 @@ Friend Class AU4x6303
             Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw wae
-        Finally
-            ' After this the instance cannot run InitComplete or PreTest again, because
-            ' workbookManager is Nothing.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

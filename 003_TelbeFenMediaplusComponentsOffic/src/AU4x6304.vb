@@ -445,11 +445,9 @@ Friend Class AU4x6304
             Trace.TraceError("Error : " & lclsExcep.ToString)
             FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw lclsExcep
-        Finally
-            ' Cleared even when closing fails. After this, any later call that touches
-            ' workbookManager throws, so one instance serves a single run of the phases.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         FinTrace(Me.GetType().ToString(), "TestComplete")
         Return MyBase.TestComplete()

@@ -1116,13 +1116,12 @@ Friend Class AU4x6305
             Trace.TraceError("Error : " & exWindows.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exWindows
-        Finally
-            'libération des objets COM
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        'libération des objets COM
+        workbookManager = Nothing
 
-        ' workbookManager has already been set to Nothing in the Finally block, whatever the
-        ' outcome, so nothing after TestComplete may read it.
+        ' workbookManager is now Nothing, so nothing after TestComplete may read it.
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
 

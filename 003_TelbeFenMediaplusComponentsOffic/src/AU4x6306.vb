@@ -684,12 +684,10 @@ Friend Class AU4x6306
 
             Throw generalException
 
-        Finally
-
-            ' libération explicite des objets
-            workbookManager = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        ' libération explicite des objets
+        workbookManager = Nothing
 
         'tracer la fin de la méthode
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -460,11 +460,9 @@ Friend Class AU4x6307
             Trace.TraceError("Error : " & exWinApp.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exWinApp
-        Finally
-            ' workbookManager is dropped here, so the sheet layout and comment cells recorded
-            ' by this instance are gone once this phase ends.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

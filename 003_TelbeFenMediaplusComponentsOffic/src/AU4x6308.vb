@@ -22,7 +22,7 @@ Friend Class AU4x6308
     Private userParameters As UserParameters
     ''' <summary>
     ''' Filled by InitComplete and read by PreTest, Test and IsCorrectList. TestComplete sets it
-    ''' to Nothing in its Finally block, so no phase may use it afterwards.
+    ''' to Nothing once it has got through, so no phase may use it afterwards.
     ''' </summary>
     Private workbookManager As New WorkbookManager()
 
@@ -723,12 +723,10 @@ Friend Class AU4x6308
             'On lance l'exception
             Throw jalralorException
 
-        Finally
-
-            'On libère la mémoire
-            Me.workbookManager = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        'On libère la mémoire
+        Me.workbookManager = Nothing
 
         'Ajout trace
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -489,12 +489,9 @@ Friend Class AU4x6309
             Trace.TraceError(String.Concat("Error : ", applicationException.ToString()))
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw applicationException
-        Finally
-            ' The manager is released on every outcome, including early returns and
-            ' exceptions. The recorded sheets and comment cells are not available to this
-            ' instance afterwards.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return MyBase.TestComplete

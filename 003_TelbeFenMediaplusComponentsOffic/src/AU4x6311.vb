@@ -507,12 +507,9 @@ Friend Class AU4x6311
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw appEx
 
-        Finally
-            ' Runs on every exit, including early returns and exceptions. After TestComplete
-            ' the field is Nothing, so InitComplete and PreTest cannot run again on this
-            ' instance.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete

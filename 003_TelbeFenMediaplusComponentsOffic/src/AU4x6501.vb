@@ -24,8 +24,8 @@ Friend Class AU4x6501
     ''' </summary>
     Private userParameters As Tools.UserParameters
     ''' <summary>
-    ''' Created once in the constructor and filled in InitComplete. PreTest reads it, and the
-    ''' Finally of TestComplete sets it to Nothing. After TestComplete this instance cannot run
+    ''' Created once in the constructor and filled in InitComplete. PreTest reads it, and
+    ''' TestComplete sets it to Nothing once it has got through. After TestComplete this instance cannot run
     ''' InitComplete or PreTest again.
     ''' </summary>
     Private workbookManager As Tools.WorkbookManager
@@ -434,10 +434,9 @@ Friend Class AU4x6501
             Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw newEx
-        Finally
-            ' Runs on every exit, including the early returns.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
 

@@ -585,11 +585,9 @@ Friend Class AU4x6502
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exWindowsApplication
 
-        Finally
-            ' Runs on every exit path, releasing the comments, cells and sheet snapshot recorded
-            ' in InitComplete.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -599,11 +599,9 @@ Friend Class AU4x6503
             Trace.TraceError("Error : " & exFunctEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exFunctEx
-        Finally
-            ' workbookManager becomes Nothing whatever the outcome. After TestComplete, this
-            ' instance cannot run InitComplete or PreTest again without a null reference.
-            Me.workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Me.workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
 

@@ -390,12 +390,10 @@ Class AU4x6508
             System.Diagnostics.Trace.TraceError("Error : " + lEx2.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw lEx2
-        Finally
-            dialogue = Nothing
-            ' After this, workbookManager is Nothing, so TestComplete must be the last phase run
-            ' on this instance.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        dialogue = Nothing
+        workbookManager = Nothing
         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

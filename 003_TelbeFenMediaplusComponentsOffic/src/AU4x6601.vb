@@ -495,11 +495,9 @@ Class AU4x6601
 
             Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw exApplication
-        Finally
-            ' workbookManager is created only in the constructor. After TestComplete, InitComplete
-            ' and PreTest cannot run again on this instance.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
 

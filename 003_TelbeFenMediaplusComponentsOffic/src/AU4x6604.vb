@@ -651,12 +651,9 @@ Friend Class AU4x6604
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw appEx
 
-        Finally
-            ' From here on the instance has no workbookManager, so calling InitComplete or PreTest
-            ' again on it would hit a null reference.
-            workbookManager = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
 

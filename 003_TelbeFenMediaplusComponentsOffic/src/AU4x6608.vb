@@ -399,11 +399,9 @@ Friend Class AU4x6608
       Trace.TraceError("Error : " & exWindowsApplication.ToString)
       Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
       Throw exWindowsApplication
-    Finally
-      ' Always runs, so workbookManager is Nothing after TestComplete. No stage that reads it can
-      ' be run again on this instance.
-      workbookManager = Nothing
     End Try
+    ' Released once TestComplete has got through: after an early return the next test still needs them.
+    workbookManager = Nothing
     Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
     Return MyBase.TestComplete
   End Function

@@ -509,10 +509,9 @@ Friend Class AU4x6609
             Trace.TraceError("Error : " & objException.ToString)
             TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
             Throw objException
-        Finally
-            ' Runs on every path, including early returns and exceptions.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

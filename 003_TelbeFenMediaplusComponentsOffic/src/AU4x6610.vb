@@ -528,11 +528,9 @@ Friend Class AU4x6610
 
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw exc
-        Finally
-            ' This runs on every outcome. After TestComplete the instance can't run
-            ' InitComplete, PreTest or Test again, because they use objWorkbookManager.
-            Me.objWorkbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Me.objWorkbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -584,11 +584,9 @@ Friend Class AU4x6611
             Trace.TraceError("Error : " & ioWAEx2.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw ioWAEx2
-        Finally
-            ' workbookManager is created only with the instance. After this it is Nothing, so
-            ' running InitComplete again on the same instance would throw.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete
     End Function

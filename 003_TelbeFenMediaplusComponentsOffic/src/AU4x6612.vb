@@ -540,12 +540,9 @@ Friend Class AU4x6612
             Trace.TraceError("Error : " & wapp.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw wapp
-        Finally
-            ' This runs on every exit, including early returns and exceptions. Afterwards
-            ' workbookManager is Nothing, so InitComplete, PreTest or Test on this instance
-            ' would throw.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -696,11 +696,9 @@ Friend Class AU4x6615
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw wae
 
-        Finally
-
-            ' Runs on success and on error, so workbookManager is released in both cases.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete

@@ -628,12 +628,9 @@ Friend Class AU4x6617
             Trace.TraceError("Error : " & myEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw myEx
-        Finally
-            ' This runs on every exit, including the early returns and exceptions above.
-            ' workbookManager is Nothing afterwards, while InitComplete and PreTest
-            ' dereference it.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         '-- Nouvelle TRACE
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

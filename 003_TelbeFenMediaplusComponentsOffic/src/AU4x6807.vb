@@ -619,11 +619,9 @@ Friend Class AU4x6807
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw newEx
 
-        Finally
-            ' This runs even when an exception is thrown, so the instance cannot be graded
-            ' again after TestComplete.
-            Me.workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Me.workbookManager = Nothing
 
         'Trace
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

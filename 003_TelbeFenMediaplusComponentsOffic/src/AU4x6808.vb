@@ -607,11 +607,9 @@ Friend Class AU4x6808
 
             Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw wae
-        Finally
-            ' workbookManager is released here, so the recorded sheets, comment cells and
-            ' sheet names cannot be used by PreTest or IsConnectionTxtOK after TestComplete.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         Tools.TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

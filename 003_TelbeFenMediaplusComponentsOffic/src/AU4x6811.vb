@@ -572,11 +572,10 @@ Friend Class AU4x6811
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw applicationexceptionObj
 
-        Finally
-            ' Libère les objets COM
-            workbookManagerObj = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        ' Libère les objets COM
+        workbookManagerObj = Nothing
 
         'Traces
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -407,11 +407,9 @@ Friend Class AU4x6817
             Trace.TraceError("Error : " & loc_ex.ToString())
             Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw loc_ex
-        Finally
-            ' After this the instance cannot run InitComplete or PreTest again without a null
-            ' reference, so TestComplete must be its last phase.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return MyBase.TestComplete()

@@ -530,14 +530,12 @@ Friend Class AU1x8306
             Trace.TraceError("Error : " + bex.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw bex
-        Finally
-            ' The baselines are released here. They are valid only between InitComplete and
-            ' TestComplete of one instance.
-            initFieldTable1 = Nothing
-            initFieldTable2 = Nothing
-            initControlForm = Nothing
-            initControlSubForm = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        initFieldTable1 = Nothing
+        initFieldTable2 = Nothing
+        initControlForm = Nothing
+        initControlSubForm = Nothing
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete") '_KO_
         Return MyBase.TestComplete()

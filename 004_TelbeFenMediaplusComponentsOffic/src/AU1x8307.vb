@@ -588,14 +588,11 @@ Friend Class AU1x8307
             Trace.TraceError("Error : " + wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw wae
-        Finally
-            ' Only the three control lists are cleared; the field lists and SqlInitString keep
-            ' their values. A PreTest run without a new InitComplete would get Nothing for
-            ' these three.
-            initControlForm = Nothing
-            initControlSubForm1 = Nothing
-            initControlSubForm2 = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        initControlForm = Nothing
+        initControlSubForm1 = Nothing
+        initControlSubForm2 = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 

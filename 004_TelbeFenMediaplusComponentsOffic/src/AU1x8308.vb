@@ -453,12 +453,10 @@ Class AU1x8308
             Trace.TraceError("Error : " + exc.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw exc
-        Finally
-            ' This runs on every exit path, including the early returns, so the baselines
-            ' never carry over to the next session.
-            initFieldTable1 = Nothing
-            initFieldTable2 = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        initFieldTable1 = Nothing
+        initFieldTable2 = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return MyBase.TestComplete()

@@ -445,13 +445,11 @@ Friend Class AU2x8305
             Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw (newEx)
-        Finally
-            ' This runs on every exit, including early returns and exceptions. After it, tag
-            ' is Nothing, so this instance cannot run PreTest or Test again.
-            presentation = Nothing
-            tag = Nothing
-            returnShape = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        tag = Nothing
+        returnShape = Nothing
 
         Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 

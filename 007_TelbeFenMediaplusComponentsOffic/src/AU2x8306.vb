@@ -434,19 +434,16 @@ Friend Class AU2x8306
             Trace.TraceError("Error : " & exp.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw exp
-        Finally
-            ' The Finally block also runs on every early Return. After TestComplete, shapeTag
-            ' is Nothing, so a second PreTest on this instance would fail. Each run needs a
-            ' new instance.
-            currentPresentation = Nothing
-            shapeTag = Nothing
-            returnShape = Nothing
-            ' The interop references are cleared before the collection so that the wrappers
-            ' held by these fields are eligible. The pause gives the process a moment before
-            ' the next step.
-            GC.Collect()
-            Thread.Sleep(500)
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        currentPresentation = Nothing
+        shapeTag = Nothing
+        returnShape = Nothing
+        ' The interop references are cleared before the collection so that the wrappers
+        ' held by these fields are eligible. The pause gives the process a moment before
+        ' the next step.
+        GC.Collect()
+        Thread.Sleep(500)
 
         Tools.Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -480,13 +480,11 @@ Friend Class AU2x8307
             Trace.TraceError("Error : " & wrappedException.ToString)
             Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw wrappedException
-        Finally
-            ' This runs whether TestComplete completes, returns early or throws, so the
-            ' presentation and shape references are cleared on every path.
-            presentation = Nothing
-            returnShape = Nothing
-            shapeTag = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        returnShape = Nothing
+        shapeTag = Nothing
 
         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
 

@@ -407,13 +407,11 @@ Class AU2x8308
             Trace.TraceError("Error : " & taskEx.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw taskEx
-        Finally
-            ' These fields are cleared on every exit, including the early returns. After
-            ' TestComplete, this instance cannot run PreTest again because shapeTag is Nothing.
-            Me.presentation = Nothing
-            Me.returnShape = Nothing
-            Me.shapeTag = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Me.presentation = Nothing
+        Me.returnShape = Nothing
+        Me.shapeTag = Nothing
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete

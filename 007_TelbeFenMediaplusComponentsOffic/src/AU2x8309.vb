@@ -444,12 +444,12 @@ Friend Class AU2x8309
             Trace.TraceError("Error : " & oExcept.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw oExcept
-        Finally
-            'Si TestComplete n'a pas déjà libéré certains composants, libérer ici
-            presentation = Nothing
-            returnShape = Nothing
-            tag = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        'Si TestComplete n'a pas déjà libéré certains composants, libérer ici
+        presentation = Nothing
+        returnShape = Nothing
+        tag = Nothing
         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
         Return MyBase.TestComplete()

@@ -673,17 +673,13 @@ Friend Class AU2x8316
 
             Throw wax
 
-        Finally
-
-            ' The presentation, tag helper and shape states are released whether cleanup
-            ' succeeded or threw.
-            presentation = Nothing
-            shapeTag = Nothing
-            returnSquare1 = Nothing
-            returnSquare2 = Nothing
-            returnSquare3 = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        shapeTag = Nothing
+        returnSquare1 = Nothing
+        returnSquare2 = Nothing
+        returnSquare3 = Nothing
 
         Tracehelp.FinTrace(Me.GetType().ToString, "TestComplete")
 

@@ -481,14 +481,12 @@ Friend Class AU2x8317
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
             Throw local_Exception
-        Finally
-            ' Runs on every exit path. With shapeTag cleared, this instance cannot run
-            ' InitComplete or PreTest again.
-            workingPresentation = Nothing
-            shapeTag = Nothing             'Nettoyage successif des objets.
-            Me.returnTriangle = Nothing
-            Me.returnAreaTitle = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workingPresentation = Nothing
+        shapeTag = Nothing             'Nettoyage successif des objets.
+        Me.returnTriangle = Nothing
+        Me.returnAreaTitle = Nothing
 
         'On sort de la méthode
         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -533,13 +533,11 @@ Friend Class AU2x8318
             Trace.TraceError("Error : " & newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw newEx
-        Finally
-            ' Libérer la mémoire allouée aux instances
-            presentation = Nothing
-            ' Runs even when an exception escapes, so presentation and tag are always Nothing
-            ' after TestComplete.
-            tag = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        ' Libérer la mémoire allouée aux instances
+        presentation = Nothing
+        tag = Nothing
         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
 

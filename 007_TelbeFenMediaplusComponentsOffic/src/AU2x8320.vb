@@ -429,11 +429,11 @@ Friend Class AU2x8320
             Trace.TraceError("Error : " & toRaise.ToString())
             Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw toRaise
-        Finally
-            presentation = Nothing
-            tag = Nothing
-            returnPicture = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        tag = Nothing
+        returnPicture = Nothing
 
         ' Trace info end of function
         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -414,13 +414,11 @@ Friend Class AU2x8321
             Trace.TraceError("Error : {0}", oException.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw oException
-        Finally
-            ' This runs on every exit, including the early returns and exceptions, so no COM
-            ' reference to the presentation stays held after this phase.
-            presentation = Nothing
-            tag = Nothing
-            returnPicture = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        tag = Nothing
+        returnPicture = Nothing
         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -525,14 +525,13 @@ Friend Class AU1x6306
             Trace.TraceError("Error : " & wae.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw wae
-        Finally
-            'Release Object variables
-            initFieldTable1 = Nothing
-            initFieldTable2 = Nothing
-            initControlForm = Nothing
-            initControlSubForm = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        'Release Object variables
+        initFieldTable1 = Nothing
+        initFieldTable2 = Nothing
+        initControlForm = Nothing
+        initControlSubForm = Nothing
         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -549,13 +549,11 @@ Friend Class AU1x6307
 			Trace.TraceError("Error : " & jalralorEx.ToString)
 			TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 			Throw jalralorEx
-		Finally
-			' Only the control lists are cleared. The field lists and SqlInitString keep their
-			' values until InitComplete replaces them.
-			initControlForm = Nothing
-			initControlSubForm1 = Nothing
-			initControlSubForm2 = Nothing
 		End Try
+		' Released once TestComplete has got through: after an early return the next test still needs them.
+		initControlForm = Nothing
+		initControlSubForm1 = Nothing
+		initControlSubForm2 = Nothing
 
 		TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 		Return MyBase.TestComplete()

@@ -437,12 +437,10 @@ Friend Class AU1x6308
             Trace.TraceError("Error : " & newException.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw newException
-        Finally
-            ' The Finally block clears the snapshots on every exit, including early returns
-            ' and exceptions.
-            initFieldTable1 = Nothing
-            initFieldTable2 = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        initFieldTable1 = Nothing
+        initFieldTable2 = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

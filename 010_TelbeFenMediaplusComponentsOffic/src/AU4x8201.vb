@@ -634,11 +634,9 @@ Friend Class AU4x8201
             'relance l'exception
             Throw oVbEx
 
-        Finally
-            ' This runs on every exit, including early returns and exceptions, so the data
-            ' captured in InitComplete is not available afterwards.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(MyBase.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete()

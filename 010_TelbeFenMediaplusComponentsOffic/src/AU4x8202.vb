@@ -630,12 +630,9 @@ Friend Class AU4x8202
             Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw WExcept
 
-        Finally
-            ' This runs on success, on every early Return and on exceptions. After
-            ' TestComplete, this instance has no workbookManager, so InitComplete or PreTest
-            ' would throw if called on it again.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         ' Trace de Fin
         Tools.TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")

@@ -473,10 +473,9 @@ Friend Class AU4x8203
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw UnitRunningEx
 
-        Finally
-            ' This runs on every exit, including the early Returns and the exceptions.
-            Me.workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Me.workbookManager = Nothing
 
         'Fin de Trace
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -599,11 +599,9 @@ Friend Class AU4x8204
             ' Trace Error
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw myEx
-        Finally
-            ' Cleared even after an early return or an exception, so TestComplete ends this
-            ' instance's use. A later InitComplete or PreTest would fail on the Nothing reference.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         ' Trace Info
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return MyBase.TestComplete()

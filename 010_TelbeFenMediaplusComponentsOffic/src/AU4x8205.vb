@@ -510,12 +510,9 @@ Friend Class AU4x8205
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw e
 
-        Finally
-            ' This runs on every exit, including early returns. After TestComplete the
-            ' instance no longer holds the setup snapshot, so running PreTest or Test on it
-            ' again would fail with a null reference.
-            oWorkbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        oWorkbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -513,12 +513,9 @@ Friend Class AU4x8206
             Trace.TraceError("Error : " & interfaceEx.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw interfaceEx
-        Finally
-            ' This sits in Finally, so the manager is dropped even on an early return or an
-            ' error. After TestComplete this instance can no longer run InitComplete or
-            ' PreTest.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         ' Ne pas supprimer cette ligne
         Return MyBase.TestComplete()

@@ -483,12 +483,9 @@ Friend Class AU4x8207
 
             TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
             Throw gEx
-        Finally
-            ' The manager holding the snapshot, comment cells and sheet list is dropped whatever
-            ' the outcome. No phase that reads it can run again on this instance after
-            ' TestComplete.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.[GetType]().ToString(), "TestComplete")
 

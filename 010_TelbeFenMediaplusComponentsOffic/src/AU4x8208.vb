@@ -474,13 +474,9 @@ Friend Class AU4x8208
             Trace.TraceError("Error : " & myEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw myEx
-        Finally
-
-            ' A Finally also runs on every early Return and on exceptions, so the recorded
-            ' layout is dropped whatever TestComplete returns.
-            workbookManager = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

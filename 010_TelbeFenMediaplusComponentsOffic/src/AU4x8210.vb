@@ -525,14 +525,9 @@ Class AU4x8210
             FinTrace(MyBase.GetType().ToString, "TestComplete")
             Throw exceptionItem
 
-        Finally
-
-            ' This runs on every exit, including the early returns and exceptions. Afterwards the
-            ' instance has no WorkbookManager, so the phases that use it cannot run again on this
-            ' instance.
-            workbookManager = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         ' Appel de la methode TestComplete de la classe AssignedUnit
         FinTrace(MyBase.GetType().ToString, "TestComplete")

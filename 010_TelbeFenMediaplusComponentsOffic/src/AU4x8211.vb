@@ -486,11 +486,9 @@ Friend Class AU4x8211
 			Trace.TraceError("Error : " & jalralorException.ToString())
 			Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 			Throw jalralorException
-		Finally
-			' This runs on every exit, early returns included. After TestComplete, this
-			' instance cannot run InitComplete or PreTest again.
-			workbookManager = Nothing
 		End Try
+		' Released once TestComplete has got through: after an early return the next test still needs them.
+		workbookManager = Nothing
 		Call TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
 		Return MyBase.TestComplete
 	End Function

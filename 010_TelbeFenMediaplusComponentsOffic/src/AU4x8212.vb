@@ -567,11 +567,9 @@ Friend Class AU4x8212
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 
             Throw jalralorEx
-        Finally
-            ' Runs on every exit from this phase, including failures. After this,
-            ' workbookManager is Nothing for any later call on this instance.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return MyBase.TestComplete()

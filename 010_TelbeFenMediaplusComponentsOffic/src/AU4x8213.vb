@@ -549,12 +549,9 @@ Class AU4x8213
             Trace.TraceError("Error : " & NewException.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw NewException
-        Finally
-            ' Runs on every exit, including early returns and exceptions, so the collected
-            ' reference data is gone after TestComplete. PreTest or Test on this instance
-            ' would then fail on workbookManager.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 

@@ -406,11 +406,9 @@ Friend Class AU4x8301
             Trace.TraceError("Error : " & exWin.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exWin
-        Finally
-            ' This runs on every exit, including early returns and errors. After TestComplete this
-            ' instance has no recorded layout, so InitComplete or PreTest on it would fail.
-            Me.workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Me.workbookManager = Nothing
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -516,11 +516,9 @@ Friend Class AU4x8302 : Inherits AssignedUnitModel
 			Trace.TraceError("Error : " & cause.ToString)
 			TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 			Throw cause
-		Finally
-			' This runs on every exit, including early returns and exceptions, so the sheet
-			' baseline and comment cells are gone after TestComplete.
-			workbookManager = Nothing
 		End Try
+		' Released once TestComplete has got through: after an early return the next test still needs them.
+		workbookManager = Nothing
 		TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
 		Return MyBase.TestComplete()
 	End Function

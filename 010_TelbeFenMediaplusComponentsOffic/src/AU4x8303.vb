@@ -537,12 +537,9 @@ Friend Class AU4x8303
             Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw newEx
-        Finally
-            ' This runs even when an exception is thrown. After it, the sheet and comment
-            ' baselines from InitComplete are gone, so no phase that reads workbookManager can
-            ' follow.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -506,11 +506,9 @@ Friend Class AU4x8304
             Trace.TraceError("Error : " & objNewException.ToString)
             FinTrace(Me.GetType.ToString, "TestComplete")
             Throw objNewException
-        Finally
-            ' The recorded values, sheet names and cells are dropped even when TestComplete
-            ' fails. After this, InitComplete and PreTest cannot run again on this instance.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -502,11 +502,9 @@ Friend Class AU4x8305
             Trace.TraceError(String.Concat("Error : ", waex.ToString))
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw waex
-        Finally
-            ' Runs on every exit, early returns included, so no later phase on this instance can
-            ' use wbManager.
-            wbManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        wbManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 

@@ -478,11 +478,9 @@ Friend Class AU4x8306
             Trace.TraceError("Error : " & rethowEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw rethowEx
-        Finally
-            ' The workbook manager is cleared even when the step fails, so no step that uses
-            ' it can run after TestComplete.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         'toujours la dernier return avant fin de la fonction
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

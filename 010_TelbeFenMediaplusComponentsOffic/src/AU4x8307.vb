@@ -487,12 +487,9 @@ Friend Class AU4x8307
             Trace.TraceError("Error : " & oEx.ToString)
             AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw oEx
-        Finally
-            ' This runs on every exit, including the early returns above. From then on
-            ' workbookManager is Nothing for this instance, so the sheet, comment and active
-            ' cell snapshots are gone.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         AssignedUnits.Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

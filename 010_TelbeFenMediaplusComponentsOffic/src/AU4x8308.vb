@@ -421,9 +421,9 @@ Friend Class AU4x8308
             Trace.TraceError("Error : " & objException.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw objException
-        Finally
-            Me.workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Me.workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -457,11 +457,9 @@ Friend Class AU4x8309
             Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw newEx
-        Finally
-            ' Cleared even on early return or exception, so TestComplete must be the last
-            ' phase that uses workbookManager on this instance.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         ' == FINAL THING TO DO ==
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

@@ -400,12 +400,11 @@ Friend Class AU4x8310
             Trace.TraceError("Error : " & windowsApplicationException.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw windowsApplicationException
-        Finally
-
-            If Not Me.workbookManager Is Nothing Then
-                Me.workbookManager = Nothing
-            End If
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        If Not Me.workbookManager Is Nothing Then
+            Me.workbookManager = Nothing
+        End If
         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -414,11 +414,9 @@ Friend Class AU4x8311
             Trace.TraceError("Error : " & ex1.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw ex1
-        Finally
-            ' This runs even when TestComplete returns early or throws. After it, no later phase
-            ' on this instance can read the recorded sheets or comment cells.
-            currentWorkbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        currentWorkbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

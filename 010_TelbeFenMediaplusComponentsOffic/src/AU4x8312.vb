@@ -411,11 +411,9 @@ Friend Class AU4x8312
       System.Diagnostics.Trace.TraceError("Error : " & wae.ToString)
       TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
       Throw wae
-    Finally
-      ' Runs even when TestComplete returns early or throws. After any TestComplete call, the
-      ' snapshot taken in InitComplete is gone.
-      workbookManager = Nothing
     End Try
+    ' Released once TestComplete has got through: after an early return the next test still needs them.
+    workbookManager = Nothing
 
     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
     Return MyBase.TestComplete()

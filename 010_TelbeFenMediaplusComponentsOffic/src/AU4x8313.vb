@@ -452,12 +452,9 @@ Friend Class AU4x8313
             Trace.TraceError("Error : " + err.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw err
-        Finally
-            ' Finally runs on every exit, including the early returns above, so after any
-            ' TestComplete call workbookManager is Nothing. A later InitComplete, PreTest or
-            ' TestComplete on this instance would then throw a NullReferenceException.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return MyBase.TestComplete()

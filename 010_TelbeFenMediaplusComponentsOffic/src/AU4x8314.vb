@@ -513,11 +513,9 @@ Friend Class AU4x8314
             Trace.TraceError("Error : " + pobjExept.ToString)
             TraceHelp.FinTrace([GetType].ToString, "TestComplete")
             Throw pobjExept
-        Finally
-            ' The recorded sheet names and comment cells are dropped here, so TestComplete
-            ' must be the last phase run on this instance.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace([GetType].ToString, "TestComplete")
 

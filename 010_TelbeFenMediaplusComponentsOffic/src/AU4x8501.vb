@@ -407,11 +407,9 @@ Class AU4x8501
       Trace.TraceError("Error : " & wae.ToString)
       TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
       Throw wae
-    Finally
-      ' bookManager is cleared on every outcome. After this, no phase that uses it can run on
-      ' this instance.
-      bookManager = Nothing
     End Try
+    ' Released once TestComplete has got through: after an early return the next test still needs them.
+    bookManager = Nothing
 
     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
     Return MyBase.TestComplete

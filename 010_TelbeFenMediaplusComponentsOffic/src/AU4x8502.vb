@@ -519,12 +519,9 @@ Friend Class AU4x8502
             Trace.TraceError("Error : " & err.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, methodName)
             Throw err
-        Finally
-            ' This runs on every exit, including early returns, so the snapshot is gone after
-            ' TestComplete. Calling InitComplete again on this instance would fail on the
-            ' Nothing reference.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, methodName)
         Return MyBase.TestComplete()

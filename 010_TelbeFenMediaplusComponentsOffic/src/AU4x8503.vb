@@ -653,11 +653,9 @@ Friend Class AU4x8503
             Trace.TraceError("Error : " & wae.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw wae
-        Finally
-            ' The snapshot is dropped whatever the outcome. This instance cannot run PreTest or
-            ' InitComplete again, because workbookManager is no longer there.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -324,11 +324,9 @@ Friend Class AU4x8504
               Diagnostics.Trace.TraceError("Error : " & wae.ToString())
               TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
               Throw wae
-          Finally
-              ' The recorded sheet data is dropped once the unit finishes, even when a check
-              ' above returned early.
-              workbookManager = Nothing
           End Try
+          ' Released once TestComplete has got through: after an early return the next test still needs them.
+          workbookManager = Nothing
           TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
           Return MyBase.TestComplete()
       End Function

@@ -553,12 +553,9 @@ Friend Class AU4x8505
 
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw wae
-        Finally
-            ' After TestComplete, the sheet count, names, comment cells and active cells
-            ' recorded in InitComplete are gone. InitComplete and PreTest need a new instance
-            ' to run again.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete

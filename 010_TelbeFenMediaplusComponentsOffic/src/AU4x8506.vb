@@ -304,12 +304,9 @@ Friend Class AU4x8506
             Trace.TraceError("Error : " & wrappedException.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw wrappedException
-        Finally
-            ' After this runs, workbookManager is Nothing, so calling InitComplete or PreTest
-            ' again on this instance throws a NullReferenceException. The recorded sheet data does
-            ' not survive a rerun.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete
     End Function

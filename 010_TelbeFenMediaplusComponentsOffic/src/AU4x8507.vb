@@ -409,12 +409,9 @@ Class AU4x8507
             'Fin des fichiers de traces
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw Err
-        Finally
-            ' Runs on every exit, including early returns and exceptions. After TestComplete this
-            ' instance can no longer run InitComplete or PreTest, because both use
-            ' workbookManager.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         'Fin des fichiers de traces
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete

@@ -470,12 +470,10 @@ Friend Class AU4x8508
             Trace.TraceError("Error : " & myException.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw myException
-        Finally
-            dialogue = Nothing
-            ' After this, the instance holds no workbook data, so InitComplete and PreTest
-            ' cannot run again on it.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        dialogue = Nothing
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 

@@ -366,11 +366,9 @@ Friend Class AU4x8509
             Trace.TraceError("Error : " & _jalralorEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw _jalralorEx
-        Finally
-            ' This runs on every exit, including the early returns above, so afterwards this
-            ' instance cannot run InitComplete or PreTest again without a null reference.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

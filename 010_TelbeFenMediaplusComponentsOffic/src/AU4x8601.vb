@@ -415,11 +415,9 @@ Friend Class AU4x8601
             Trace.TraceError(String.Concat("Error : ", oWAException.ToString))
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw oWAException
-        Finally
-            ' workbookManager is cleared in every case. After TestComplete, InitComplete or
-            ' PreTest on this instance would fail on the Nothing reference.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

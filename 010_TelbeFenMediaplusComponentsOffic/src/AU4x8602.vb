@@ -468,12 +468,9 @@ Friend Class AU4x8602
             Trace.TraceError("Error : " & windowsApplicationException.ToString())
             outils.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw windowsApplicationException
-        Finally
-            ' This runs on every exit, including early returns and exceptions. After it, this
-            ' instance has no workbookManager and cannot go through InitComplete or PreTest
-            ' again.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         outils.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -416,11 +416,9 @@ Friend Class AU4x8603
       Trace.TraceError(String.Concat("Error : ", oWAEx.ToString))
       TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
       Throw oWAEx
-    Finally
-      ' Cleared whether the phase succeeds or fails, so the baseline from InitComplete is gone
-      ' after this call.
-      workbookManager = Nothing
     End Try
+    ' Released once TestComplete has got through: after an early return the next test still needs them.
+    workbookManager = Nothing
     TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
     Return MyBase.TestComplete()

@@ -512,11 +512,9 @@ Class AU4x8604
             Trace.TraceError("Error : " & ex.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw ex
-        Finally
-            ' This runs on every exit, including early returns. After TestComplete the
-            ' instance no longer has the sheet data that PreTest compares against.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 

@@ -617,11 +617,9 @@ Friend Class AU4x8605
             Trace.TraceError(String.Format("Error : {0}", wae.ToString))
             Call TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw wae
-        Finally
-            ' Runs on every exit, early returns included. After this method, the sheet count and
-            ' names recorded by InitComplete are no longer held.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         Call TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -597,13 +597,9 @@ Friend Class AU4x8606
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw AppliExcep
 
-        Finally
-            ' This runs on every exit from TestComplete, including early returns and exceptions.
-            ' After it, InitComplete and PreTest cannot run again on this instance, because they
-            ' read workbookManager.
-            workbookManager = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -43,7 +43,7 @@ Friend Class AU4x8607
     ''' </summary>
     Private savedUserParameters As Tools.UserParameters
     ''' <summary>
-    ''' TestComplete sets this to Nothing in its Finally, so this instance cannot run
+    ''' TestComplete sets this to Nothing once it has got through, so this instance cannot run
     ''' InitComplete or PreTest again afterwards.
     ''' </summary>
     Private workbookTracker As New Tools.WorkbookManager
@@ -587,12 +587,9 @@ Friend Class AU4x8607
             ' au programme appelant lorsque celui-ci ne peut absolument rien faire
             Throw wapEx
 
-        Finally
-
-            ' Runs on every path, including the early returns and exceptions.
-            workbookTracker = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookTracker = Nothing
 
         FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -412,12 +412,9 @@ Friend Class AU4x8608
             Trace.TraceError(String.Format("Error : {0}", poException.ToString()))
             TraceHelp.FinTrace(MyBase.GetType.ToString(), "TestComplete")
             Throw poException
-        Finally
-            ' This is cleared in Finally, so it is Nothing after any outcome of TestComplete.
-            ' A later InitComplete or PreTest on this instance then fails, and its catch wraps
-            ' the error.
-            Me.workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Me.workbookManager = Nothing
         TraceHelp.FinTrace(MyBase.GetType.ToString(), "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -502,11 +502,9 @@ Me.Paths.WorkingFile(Me.Resources, Me.Resources.GetStringValue("File_Destination
             Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw newEx
-        Finally
-            ' The recorded workbook state is released here even when an error occurs. This
-            ' instance cannot run InitComplete or PreTest again without a new WorkbookManager.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         '
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete

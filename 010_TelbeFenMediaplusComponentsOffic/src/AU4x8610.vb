@@ -15,8 +15,8 @@ Friend Class AU4x8610
     ''' </summary>
     Private savedParameters As Tools.UserParameters
     ''' <summary>
-    ''' Filled in InitComplete and read by PreTest and Test. It is set to Nothing in the Finally
-    ''' of TestComplete, whether that phase succeeds or not.
+    ''' Filled in InitComplete and read by PreTest and Test. It is set to Nothing once
+    ''' TestComplete has got through.
     ''' </summary>
     Private bookManager As New WorkbookManager
 
@@ -598,9 +598,9 @@ Friend Class AU4x8610
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw newEx
 
-        Finally
-            bookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        bookManager = Nothing
         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -673,12 +673,9 @@ Friend Class AU4x8611
 
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw newEx
-        Finally
-            ' Runs on every exit, including the early returns, so the recorded sheets, comment
-            ' cells and header texts are gone after TestComplete. A later PreTest or Test on
-            ' this instance would find objWorkbookManager set to Nothing.
-            objWorkbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        objWorkbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return MyBase.TestComplete()

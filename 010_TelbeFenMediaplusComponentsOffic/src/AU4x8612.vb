@@ -457,11 +457,9 @@ Friend Class AU4x8612
             Trace.TraceError("Error : " & x.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw x
-        Finally
-            ' The manager is dropped on every exit path. Running InitComplete, PreTest or Test
-            ' again on this instance would then hit Nothing.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
         Return MyBase.TestComplete()

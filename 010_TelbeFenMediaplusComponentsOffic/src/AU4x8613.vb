@@ -503,11 +503,9 @@ Class AU4x8613
             'Trace DEBUG
             TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
             Throw excep
-        Finally
-            ' Runs on every exit, including the early returns, so the sheet snapshot and comment
-            ' list are gone after TestComplete whatever the outcome.
-            Me.workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Me.workbookManager = Nothing
 
         'Trace DEBUG
         TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")

@@ -378,11 +378,9 @@ Friend Class AU4x8614
             Trace.TraceError(String.Concat("Error : ", wae.ToString))
             TraceHelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
             Throw wae
-        Finally
-            ' Finally also runs on every early Return above, so workbookManager is always Nothing
-            ' after TestComplete; InitComplete or PreTest on this instance would then fail on it.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, NameOf(TestComplete))
         Return MyBase.TestComplete
     End Function

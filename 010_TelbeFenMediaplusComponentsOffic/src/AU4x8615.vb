@@ -471,11 +471,9 @@ Friend Class AU4x8615
             Trace.TraceError("Error : " & wex.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw wex
-        Finally
-            ' After this runs, workbookManager is Nothing, so calling any grading phase again
-            ' on this instance would fail on its first use.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete
     End Function

@@ -380,12 +380,9 @@ Friend Class AU4x8616
             Trace.TraceError("Error : " & windowsExc.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw windowsExc
-        Finally
-            ' The manager is dropped on every path, including early returns. After
-            ' TestComplete, this instance no longer holds the snapshot that InitComplete and
-            ' PreTest depend on.
-            mWorkbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        mWorkbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

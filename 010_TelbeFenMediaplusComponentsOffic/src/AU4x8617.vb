@@ -502,11 +502,9 @@ Friend Class AU4x8617
             sysTrace.TraceError("Error : " & eApplicationError.ToString)
             TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
             Throw eApplicationError
-        Finally
-            ' Cleared even when an exception occurs. After this, InitComplete or PreTest on
-            ' the same instance fails on the missing manager.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType().ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -627,14 +627,9 @@ Partial Friend Class AU4x8801
             Trace.TraceError("Error : " & e.ToString())
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw e
-        Finally
-            ' This runs on every exit, including early returns and exceptions. After
-            ' TestComplete the instance has no workbookManager, so calling InitComplete or
-            ' PreTest again on it would throw a NullReferenceException. A new instance gets a
-            ' fresh one from the field initializer.
-            workbookManager = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
 
         ' End of the trace

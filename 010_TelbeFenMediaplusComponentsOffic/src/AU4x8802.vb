@@ -504,10 +504,10 @@ Friend Class AU4x8802
             Trace.TraceError("Error : " & objWindowsApplicationException.ToString())
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw objWindowsApplicationException
-        Finally
-            'On libère les variables objet utilisées
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        'On libère les variables objet utilisées
+        workbookManager = Nothing
 
         'Ajout trace de fin de la fonction 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")

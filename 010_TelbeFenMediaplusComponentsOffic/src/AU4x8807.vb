@@ -502,10 +502,10 @@ Friend Class AU4x8807
             Trace.TraceError("Error : " & e.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw e
-        Finally
-            'libére les variables
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        'libére les variables
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete

@@ -521,11 +521,9 @@ Friend Class AU4x8808 : Inherits AssignedUnitModel
             Trace.TraceError(String.Concat("Error : ", oEx.ToString))
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw (oEx)
-        Finally
-            ' workbookManager is released here, so this instance cannot run PreTest or
-            ' IsConnectionTxtOK again.
-            Me.workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Me.workbookManager = Nothing
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -384,11 +384,9 @@ Friend Class AU4x8809
             Trace.TraceError("Error : " & exception.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exception
-        Finally
-            ' This runs on every exit, early returns included, so the recorded sheet and
-            ' comment baseline does not outlive this call.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -410,14 +410,12 @@ Friend Class AU4x8810
             Trace.TraceError("Error : " & exNew.ToString)
             FinTrace(Me.GetType.ToString, "TestComplete")
             Throw exNew
-        Finally
-            ' The manager is released even after an early return or an exception, so the recorded
-            ' sheets and comments no longer exist once TestComplete has run.
-            oWorkbookManager = Nothing
-            '******************************************************
-            '*****************Fin Code specifique******************
-            '******************************************************
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        oWorkbookManager = Nothing
+        '******************************************************
+        '*****************Fin Code specifique******************
+        '******************************************************
 
         FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

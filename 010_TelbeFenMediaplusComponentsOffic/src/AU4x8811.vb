@@ -491,11 +491,9 @@ Friend Class AU4x8811
             Trace.TraceError("Error : " & newEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw newEx
-        Finally
-            ' This runs even when closing fails or throws, so InitComplete, PreTest or
-            ' TestComplete cannot use workbookManager again on this instance afterwards.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

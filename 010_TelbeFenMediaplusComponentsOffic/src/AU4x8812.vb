@@ -32,7 +32,7 @@ Friend Class AU4x8812
 
     Private userParameters As Tools.UserParameters
     ''' <summary>
-    ''' Created once with the instance. TestComplete sets it to Nothing on every exit, so
+    ''' Created once with the instance. TestComplete sets it to Nothing once it has got through, so
     ''' InitComplete and PreTest cannot run again on the same instance.
     ''' </summary>
     Private workbookManager As New WorkbookManager
@@ -409,10 +409,9 @@ Friend Class AU4x8812
             Trace.TraceError("Error : " & o1.ToString)
             TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
             Throw o1
-        Finally
-            ' This runs on the early returns above as well, not only after a full pass.
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         TraceHelp.FinTrace(MyBase.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

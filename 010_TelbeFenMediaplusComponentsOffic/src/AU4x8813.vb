@@ -632,11 +632,10 @@ Class AU4x8813
             Trace.TraceError("Error : " & ex.ToString)
             Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw ex
-        Finally
-            'Destruction des objets
-            workbookManager = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        'Destruction des objets
+        workbookManager = Nothing
 
         Tools.TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         ' The base step runs only after every close, restore and cleanup step returned Ok.

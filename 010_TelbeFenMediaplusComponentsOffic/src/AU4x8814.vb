@@ -612,14 +612,9 @@ Friend Class AU4x8814
 
             Throw lNewExp
 
-        Finally
-
-            ' workbookManager is dropped on every exit from TestComplete. After this, no other
-            ' phase that uses it may run on this instance, so TestComplete must be the last phase
-            ' called.
-            workbookManager = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        workbookManager = Nothing
 
         'Log
         TraceHelp.FinTrace(Me.GetType.ToString(), "TestComplete")

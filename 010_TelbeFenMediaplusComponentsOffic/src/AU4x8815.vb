@@ -538,10 +538,10 @@ Friend Class AU4x8815
             TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete") 'methode TestComplete
 
             Throw oException
-        Finally
-            'Libération du dictionnaire de workbooks
-            workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        'Libération du dictionnaire de workbooks
+        workbookManager = Nothing
 
         'Affichage message fin methode 
         TraceHelp.FinTrace(Me.GetType().ToString(), "TestComplete") 'methode TestComplete

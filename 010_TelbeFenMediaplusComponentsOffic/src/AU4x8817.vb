@@ -454,11 +454,9 @@ Friend Class AU4x8817
             Trace.TraceError("Error : " & prmiEx.ToString)
             TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw prmiEx
-        Finally
-            ' This always runs, even on an early return or an exception. After TestComplete,
-            ' InitComplete or PreTest on this instance would find no workbookManager.
-            Me.workbookManager = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Me.workbookManager = Nothing
         TraceHelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

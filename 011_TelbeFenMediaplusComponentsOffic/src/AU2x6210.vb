@@ -565,14 +565,13 @@ Class AU2x6210
             Trace.TraceError("Error : " & wae.ToString)
             tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw wae
-        Finally
-            ' Drops the COM references held by the fields whatever the outcome of this phase.
-            presentation = Nothing
-            shapeStateJALRALOR2 = Nothing
-            commonHelper = Nothing
-            tagHelper = Nothing
-            customLayout = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        shapeStateJALRALOR2 = Nothing
+        commonHelper = Nothing
+        tagHelper = Nothing
+        customLayout = Nothing
 
         tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

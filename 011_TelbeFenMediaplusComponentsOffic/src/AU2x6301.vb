@@ -393,14 +393,12 @@ Friend Class AU2x6301
             Trace.TraceError("Error : " & jalralor_ex.ToString)
             at.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw jalralor_ex
-        Finally
-            'Libération des objets
-            presentation = Nothing
-            ' Finally runs on every exit, so these fields are released even after an early
-            ' return or an error.
-            tag = Nothing
-            tagShape = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        'Libération des objets
+        presentation = Nothing
+        tag = Nothing
+        tagShape = Nothing
         at.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete
     End Function

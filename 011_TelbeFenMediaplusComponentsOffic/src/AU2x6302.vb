@@ -497,17 +497,12 @@ Friend Class AU2x6302
             Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw Wex
 
-        Finally
-
-            ' These are cleared even when an exception is thrown, so a new cycle must go
-            ' through Init and PreTest again before Test can run.
-            workingPresentation = Nothing
-
-            ' désallocation  des variables et objets enregistrés
-            shapeTag = Nothing
-            tagShape = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        ' désallocation  des variables et objets enregistrés
+        workingPresentation = Nothing
+        shapeTag = Nothing
+        tagShape = Nothing
 
         Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return MyBase.TestComplete

@@ -391,13 +391,11 @@ Friend Class AU2x6305
             Trace.TraceError("Error : " + newEx.ToString)
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw newEx
-        Finally
-            ' Runs on success, early return and exception, so the instance keeps no COM references
-            ' after this phase.
-            Me.presentation = Nothing
-            Me.tagTool = Nothing
-            Me.returnShape = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Me.presentation = Nothing
+        Me.tagTool = Nothing
+        Me.returnShape = Nothing
         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -442,15 +442,11 @@ Friend Class AU2x6306
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw oEx
 
-        Finally
-            ' Cleared on every exit, including exceptions, so a further Test needs a new Init
-            ' and PreTest to rebuild the presentation and shape references.
-            presentation = Nothing
-            shapeTag = Nothing
-
-            returnShape = Nothing
-
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        shapeTag = Nothing
+        returnShape = Nothing
         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -447,13 +447,11 @@ Friend Class AU2x6308
             Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw ErreurWAE
 
-        Finally
-            ' After this runs, tag is Nothing, so calling PreTest again on this instance would
-            ' throw. Each instance serves one run through the phases.
-            presentation = Nothing
-            returnShape = Nothing
-            tag = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        returnShape = Nothing
+        tag = Nothing
 
         Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
         Return MyBase.TestComplete()

@@ -491,13 +491,11 @@ Friend Class AU2x6309
             Trace.TraceError("Error : " & winError.ToString())
             Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw winError
-        Finally
-            ' Finally also runs on the early Returns above, so these references are cleared on
-            ' every exit path, including exceptions.
-            presentation = Nothing
-            returnShape = Nothing
-            tag = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        returnShape = Nothing
+        tag = Nothing
 
         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         ' The base TestComplete runs only when every cleanup step reports Ready.

@@ -451,13 +451,11 @@ Friend Class AU2x6310 : Inherits AssignedUnitModel
 
             Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
             Throw appEx
-        Finally
-            ' These fields are cleared on every exit, including exceptions. Since tag is set
-            ' to Nothing, this instance cannot run PreTest again without being rebuilt.
-            presentation = Nothing
-            returnShape = Nothing
-            tag = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        returnShape = Nothing
+        tag = Nothing
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString(), "TestComplete")
         Return MyBase.TestComplete

@@ -458,14 +458,11 @@ Friend Class AU2x6315
             Trace.TraceError("Error : " & newEx.ToString())
             Tracehelp.FinTrace([GetType]().ToString, "TestComplete")
             Throw newEx
-        Finally
-            ' These run on every exit, including early returns and exceptions. tagTool is
-            ' created only with the instance, so a later PreTest on this instance would have
-            ' no tag tool to search with.
-            presentation = Nothing
-            returnWordArt = Nothing
-            tagTool = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        returnWordArt = Nothing
+        tagTool = Nothing
         Tracehelp.FinTrace([GetType]().ToString, "TestComplete")
         Return MyBase.TestComplete()
     End Function

@@ -459,15 +459,13 @@ Class AU2x6316
             FinTrace(Me.GetType.ToString, "TestComplete")
             Throw waex
 
-        Finally
-            ' This block runs after every return or throw in TestComplete. Because tag is cleared
-            ' here, the squares cannot be looked up again on this instance.
-            Presentation = Nothing
-            tag = Nothing
-            returnSquare1 = Nothing
-            returnSquare2 = Nothing
-            returnSquare3 = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        Presentation = Nothing
+        tag = Nothing
+        returnSquare1 = Nothing
+        returnSquare2 = Nothing
+        returnSquare3 = Nothing
 
         FinTrace(Me.GetType.ToString, "TestComplete")
         Return (MyBase.TestComplete)

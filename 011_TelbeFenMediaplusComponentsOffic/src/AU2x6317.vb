@@ -514,15 +514,12 @@ Friend Class AU2x6317
             TraceError("Error : " & lex.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw lex
-        Finally
-            ' This runs on every exit, including early returns and exceptions. The tag field
-            ' is only created when the instance is built, so after this point the instance has
-            ' no Tag object for PreTest's shape lookups.
-            presentation = Nothing
-            tag = Nothing
-            returnTriangle = CType(Nothing, Tools.Tag.ShapeState)
-            returnAreaTitle = CType(Nothing, Tools.Tag.ShapeState)
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        tag = Nothing
+        returnTriangle = CType(Nothing, Tools.Tag.ShapeState)
+        returnAreaTitle = CType(Nothing, Tools.Tag.ShapeState)
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 
         'Appel de la méthode héritée

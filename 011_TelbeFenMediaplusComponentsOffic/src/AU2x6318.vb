@@ -536,12 +536,10 @@ Friend Class AU2x6318
             Trace.TraceError("Error : " & Exception.ToString())
             Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
             Throw Exception
-        Finally
-            presentation = Nothing
-            ' PreTest and CountGroup both use tag, so neither can run again on this instance once
-            ' TestComplete has finished.
-            tag = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        tag = Nothing
 
         Tools.Tracehelp.FinTrace(Me.GetType().ToString(), "TestComplete")
         Return MyBase.TestComplete()

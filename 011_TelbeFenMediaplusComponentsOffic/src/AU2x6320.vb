@@ -407,11 +407,11 @@ Friend Class AU2x6320
             Trace.TraceError("Error : " & expwinapp.ToString())
             Tracehelp.FinTrace(methodeName, "TestComplete")
             Throw expwinapp
-        Finally
-            presentation = Nothing
-            tag = Nothing
-            returnPicture = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        tag = Nothing
+        returnPicture = Nothing
         Tracehelp.FinTrace(methodeName, "TestComplete")
 
         Return MyBase.TestComplete()

@@ -463,14 +463,11 @@ Friend Class AU2x6321
             Trace.TraceError("Error : " & nex.ToString)
             Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
             Throw nex
-        Finally
-            ' This runs on every exit, including early returns and throws. The tag object is only
-            ' created when the instance is built, so PreTest cannot run again on this instance
-            ' after TestComplete.
-            presentation = Nothing
-            tag = Nothing
-            returnPicture = Nothing
         End Try
+        ' Released once TestComplete has got through: after an early return the next test still needs them.
+        presentation = Nothing
+        tag = Nothing
+        returnPicture = Nothing
 
         Tools.Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
 

@@ -377,13 +377,11 @@ Class AU2x6514 : Inherits AssignedUnitModel
          Trace.TraceError("Error : " & eThrown.ToString)
          Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
          Throw eThrown
-      Finally
-         ' These fields are cleared on every exit from TestComplete. shapeTag is created only
-         ' when the object is built, so this instance cannot run PreTest again afterwards.
-         currentPresentation = Nothing
-         currentShapeState = Nothing
-         shapeTag = Nothing
       End Try
+      ' Released once TestComplete has got through: after an early return the next test still needs them.
+      currentPresentation = Nothing
+      currentShapeState = Nothing
+      shapeTag = Nothing
       Tracehelp.FinTrace(Me.GetType.ToString, "TestComplete")
       Return MyBase.TestComplete()
    End Function

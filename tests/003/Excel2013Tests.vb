@@ -84,7 +84,8 @@ Public Class Excel2013Tests
         Using run As New Excel2013Run()
             run.WritePracticeFile()
             run.SetUnitStrings("AU4x6309", "File_SourceName_1", Excel2013Run.PracticeFile, "File_DestinationName_1", Excel2013Run.PracticeFile,
-                               "Html_Response_A", "Show the hidden columns", "Html_Response_D", "Freeze two columns")
+                               "Html_Response_A", "Show the hidden columns", "Html_Response_D", "Freeze two columns",
+                               "General_Message_AO", "Close the other workbooks")
             run.StartUnits("4x6309")
             Dim excel As Xl._Application = Excel2013Run.Excel
             ' The learner removes the row split, freezes the panes from a cell and scrolls to column K.
@@ -106,8 +107,17 @@ Public Class Excel2013Tests
 
             run.Manager.StartAgain()
             freezeFrom("C1")
+            ' Another workbook open: TestComplete asks to close it, and the learner tests once more.
+            Dim exercise As Xl.Workbook = excel.ActiveWorkbook
+            Dim other As Xl.Workbook = excel.Workbooks.Add()
+            exercise.Activate()
             run.Manager.TestCurrentAU()
             Assert.Equal(100, run.LastResult.Score)
+            Assert.Contains("Message [Warning] Close the other workbooks", run.Output.ToString())
+            other.Close()
+            excel.Workbooks.Open(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), Excel2013Run.ExerciseFolder, Excel2013Run.PracticeFile))
+            run.Manager.TestCurrentAU()
+            Assert.DoesNotContain("Exception:", run.Output.ToString())
         End Using
     End Sub
 

@@ -69,10 +69,10 @@ Public Class ComponentTests
             Dim animation = TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.HtmlContainerManager.Open
             animation.InvokeMember("flash", "SetVariable", "Bravo", "False")
             animation.InvokeMember("flash", "SetVariable", "NoCheck", "False")
-            animation.InvokeMember("flash", "SetVariable", "ItemsNotChecked", "Title*Heading 1")
+            animation.InvokeMember("flash", "SetVariable", "ItemsNotChecked", "Title*Q&A <Heading>")
             Assert.True(manager.TestCurrentAU())
             Assert.Equal(0, run.LastResult.Score)
-            Assert.Equal("Missed: Title, Heading 1", run.LastResult.Message)
+            Assert.Equal("Missed: Title, Q&amp;A &lt;Heading&gt;", run.LastResult.Message)
             manager.StartAgain()
             animation = TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.HtmlContainerManager.Open
             animation.InvokeMember("flash", "SetVariable", "Bravo", "True")

@@ -93,10 +93,10 @@ Public Class ComponentTests
             Dim animation = TelbeFen.Mediaplus.Client.Plugin.Base.V1.Forms.HtmlContainerManager.Open
             animation.InvokeMember("flash", "SetVariable", "Bravo", "False")
             animation.InvokeMember("flash", "SetVariable", "NoCheck", "False")
-            animation.InvokeMember("flash", "SetVariable", "ItemsNotChecked", "Address*Size")
+            animation.InvokeMember("flash", "SetVariable", "ItemsNotChecked", "Address*Size & <Weight>")
             Assert.True(manager.TestCurrentAU())
             Assert.Equal(0, run.LastResult.Score)
-            Assert.Equal("Missed: Address, Size", run.LastResult.Message)
+            Assert.Equal("Missed: Address, Size &amp; &lt;Weight&gt;", run.LastResult.Message)
             ' Its TestComplete closes the explorer windows open on the exercise folder and goes on.
             Assert.Contains("AU 3x699016 TestComplete: Ok", run.Output.ToString())
             manager.StartAgain()

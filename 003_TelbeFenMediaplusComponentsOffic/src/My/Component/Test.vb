@@ -15,15 +15,15 @@ Friend NotInheritable Class Test
         Dim i As Integer = 0
         Do While i < text.Length
             Dim _char As Char = text(i)
-            ' A surrogate pair gives a single entity for its code point; < and & stay
-            ' unchanged.
+            ' A surrogate pair gives a single entity for its code point; &, <, >, " and '
+            ' become entities too, so an item's name can't break the message's markup.
             If Char.IsSurrogatePair(text, i) Then
                 m_Result.Append(String.Format("&#{0};", Char.ConvertToUtf32(text, i)))
                 i += 1
             ElseIf Convert.ToInt32(_char) > 127 Then
                 m_Result.Append(String.Format("&#{0};", Convert.ToInt32(_char)))
             Else
-                m_Result.Append(_char)
+                m_Result.Append(System.Net.WebUtility.HtmlEncode(_char.ToString))
             End If
             i += 1
         Loop

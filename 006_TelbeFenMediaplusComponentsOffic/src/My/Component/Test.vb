@@ -17,7 +17,8 @@ Namespace My.Component
                     ' The entity holds the UTF-16 code in decimal, so "é" becomes "&#233;".
                     result.Append(String.Format("&#{0};", Convert.ToInt32(c)))
                 Else
-                    result.Append(c)
+                    ' &, <, >, " and ' become entities too, so an item's name can't break the message's markup.
+                    result.Append(System.Net.WebUtility.HtmlEncode(c.ToString))
                 End If
             Next
 

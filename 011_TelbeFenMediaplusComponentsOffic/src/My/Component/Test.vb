@@ -13,7 +13,8 @@ Friend NotInheritable Class Test
                 ' Writes the UTF-16 code unit, so "é" becomes "&#233;".
                 sb.Append(String.Format("&#{0};", Convert.ToInt32(ch)))
             Else
-                sb.Append(ch)
+                ' &, <, >, " and ' become entities too, so an item's name can't break the message's markup.
+                sb.Append(System.Net.WebUtility.HtmlEncode(ch.ToString))
             End If
         Next
         Return sb.ToString()

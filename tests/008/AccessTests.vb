@@ -359,6 +359,33 @@ Public Class AccessTests
         Assert.Equal("Bien joué", run.LastResult.Message)
     End Sub
 
+    <Fact>
+    Public Sub Paths_TakeTheSkyDriveAddressOfTheSignedInAccount()
+        Start("1x6101")
+        Dim documents As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
+        Const Office As String = "Software\Microsoft\Office\15.0\Common\"
+        Registry.CurrentUser.CreateSubKey(Office & "Internet").Close()
+        Using key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\SkyDrive")
+            key.SetValue("UserFolder", documents)
+        End Using
+        ' Two accounts on the machine, each with its identity and its SkyDrive address.
+        For Each account As String In {"a1", "b2"}
+            Registry.CurrentUser.CreateSubKey(Office & "Identity\Identities\" & account & "_LiveId").SetValue("ProviderId", account)
+            Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(Office & "ServicesManagerCache\Identities\" & account & "_LiveId\SkyDrive")
+                key.SetValue("ServiceUserId", account)
+                key.SetValue("ConnectionUrl", "https://d.docs.live.net/" & account)
+            End Using
+        Next
+        Try
+            For Each account As String In {"a1", "b2"}
+                Registry.CurrentUser.CreateSubKey(Office & "Identity").SetValue("SkyDriveClientIdentity", account)
+                Assert.Equal(Path.Combine(documents, "base.accdb").ToLower(), New TelbeFen.Mediaplus.Components.Office.V2013.Access.Component.Paths().formatLocalSkyDrivePath("https://d.docs.live.net/" & account & "/base.accdb"))
+            Next
+        Finally
+            Registry.CurrentUser.DeleteSubKeyTree("Software\Microsoft\Windows\CurrentVersion\SkyDrive")
+        End Try
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         run.Dispose()
         For Each left As ApplicationClass In ApplicationClass.Running

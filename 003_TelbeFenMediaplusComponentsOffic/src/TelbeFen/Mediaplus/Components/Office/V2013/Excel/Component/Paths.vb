@@ -119,6 +119,8 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Excel.Component
                 Using identities As RegistryKey = identity.OpenSubKey("Identities", False)
                     If identities Is Nothing Then Return Nothing
                     For Each name As String In identities.GetSubKeyNames()
+                        ' Only the identity named after the account id (the id, then Office's suffix).
+                        If Not name.StartsWith(CStr(If(identity.GetValue("SkyDriveClientIdentity"), identity.GetValue("ConnectedAccountCID"))), StringComparison.OrdinalIgnoreCase) Then Continue For
                         providerId = CStr(identities.OpenSubKey(name, False).GetValue("ProviderId"))
                         If providerId IsNot Nothing Then Exit For
                     Next

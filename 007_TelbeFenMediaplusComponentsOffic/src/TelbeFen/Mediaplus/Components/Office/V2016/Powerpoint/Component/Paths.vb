@@ -140,7 +140,7 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2016.Powerpoint.Component
                 If regkey Is Nothing Then Return Nothing
                 For Each name As String In regkey.GetSubKeyNames()
                     Using subkey As RegistryKey = regkey.OpenSubKey(name, False)
-                        If subkey IsNot Nothing AndAlso subkey.GetValue("ProviderId") IsNot Nothing Then
+                        If subkey IsNot Nothing AndAlso subkey.GetValue("ProviderId") IsNot Nothing AndAlso name.StartsWith(idCID, StringComparison.OrdinalIgnoreCase) Then
                             serviceUserId = subkey.GetValue("ProviderId").ToString
                             Exit For
                         End If

@@ -148,7 +148,7 @@ Public Class Paths
     End Function
 
     ''' <summary>
-    ''' Follows a chain of lookups: account id, then the ProviderId of an identity, then the
+    ''' Follows a chain of lookups: account id, then the ProviderId of that account's identity, then the
     ''' ConnectionUrl of the cached service entry whose ServiceUserId matches. Returns Nothing if
     ''' any step is missing.
     ''' </summary>
@@ -180,12 +180,12 @@ Public Class Paths
         If skyDriveValue IsNot String.Empty Then
             actualKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Common\Identity\Identities", False)
             If Not actualKey Is Nothing Then
-                ' The account id only decides whether this lookup runs. The first identity key
-                ' with a ProviderId is taken, in registry enumeration order.
+                ' The identity key named after the account id (the id, then Office's suffix) gives
+                ' the ProviderId; the other accounts' keys are passed over.
                 For Each keyName In actualKey.GetSubKeyNames
                     subKey = actualKey.OpenSubKey(keyName, False)
                     If Not subKey Is Nothing Then
-                        If Not subKey.GetValue("ProviderId") Is Nothing Then
+                        If Not subKey.GetValue("ProviderId") Is Nothing AndAlso keyName.StartsWith(skyDriveValue, StringComparison.OrdinalIgnoreCase) Then
                             providerId = subKey.GetValue("ProviderId").ToString
                             subKey.Close()
                             Exit For

@@ -307,13 +307,13 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Powerpoint.Component
                 If Not regkey Is Nothing Then
                     Dim subkey As RegistryKey
 
-                    ' The first identity subkey that holds a ProviderId is used. Any other
-                    ' accounts are ignored.
+                    ' The identity subkey named after the account id (the id, then Office's suffix)
+                    ' gives the ProviderId; the other accounts' subkeys are passed over.
                     For Each subKeyName As String In regkey.GetSubKeyNames()
 
                         subkey = regkey.OpenSubKey(subKeyName, False)
 
-                        If Not subkey Is Nothing AndAlso Not subkey.GetValue("ProviderId") Is Nothing Then
+                        If Not subkey Is Nothing AndAlso Not subkey.GetValue("ProviderId") Is Nothing AndAlso subKeyName.StartsWith(idCID, StringComparison.OrdinalIgnoreCase) Then
                             ServiceUserId = subkey.GetValue("ProviderId").ToString
                             subkey.Close()
                             Exit For

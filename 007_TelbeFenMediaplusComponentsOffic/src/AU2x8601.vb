@@ -381,10 +381,10 @@ Friend Class AU2x8601
             End If
 
             ' The single slide must carry this tag. A correct count with a different slide
-            ' gets the same response as a wrong count.
+            ' gets the same response as a wrong count, "#1" replaced by that count too.
             If Not objTag.CheckTag(objPresentation.Slides.Item(1), "JALRALOR1") Then
                 result.Score = 0
-                result.Message = MyBase.Resources.GetStringValue("Html_Response_D")
+                result.Message = MyBase.Resources.GetStringValue("Html_Response_D").Replace("#1", objPresentation.Slides.Count.ToString)
                 Tracehelp.FinTrace(Me.GetType().ToString(), "Test", "Html_Response_D") ' Nombre de diapositives non conforme
                 Return New ReadyState(ReadyState.enuReadyState.Ok)
             End If

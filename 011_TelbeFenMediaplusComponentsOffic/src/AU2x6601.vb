@@ -351,7 +351,7 @@ Friend Class AU2x6601
                ' Checked only after the count test, so Slides(1) always exists here.
                If oTag.CheckTag(workingPresentation.Slides(1), "JALRALOR1") = False Then
                    result.Score = 0
-                   result.Message = Me.Resources.GetStringValue("Html_Response_D")
+                   result.Message = Me.Resources.GetStringValue("Html_Response_D").Replace("#1", workingPresentation.Slides.Count.ToString)
                    Tools.Tracehelp.FinTrace(Me.GetType.ToString, "Test", "Html_Response_D")
                    Return New TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState(TelbeFen.Mediaplus.Client.Plugin.Base.AssignedUnit.ReadyState.EnuReadyState.Ok)
                End If

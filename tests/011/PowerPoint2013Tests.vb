@@ -262,6 +262,23 @@ Public Class PowerPoint2013Tests
     End Sub
 
     <Fact>
+    Public Sub TemplateUnit_CountsTheSlidesOfTheSavedTemplateInItsMessage()
+        Using run As New PowerPoint2013Run()
+            run.WritePractice(5)
+            run.SetUnitStrings("AU2x6601", "File_DestinationName_3", "Mine", "Html_Response_A", "Save the template", "Html_Response_D", "Keep one slide, not #1")
+            run.StartUnits("2x6601")
+            Dim template As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "Custom Office Templates", "JALRALOR", "Mine.potx")
+            ' The learner saves a template whose single slide isn't the exercise's.
+            Dim saved As New Ppt.Presentation()
+            saved.Designs.Add("Office Theme")
+            saved.Slides.Add(1, Ppt.PpSlideLayout.ppLayoutTitle)
+            saved.SaveAs(template)
+            run.Manager.TestCurrentAU()
+            Assert.Equal("Keep one slide, not 1", run.LastResult.Message)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub HyperlinkUnit_WantsALinkOnTheTextToTheLastSlide()
         Using run As New PowerPoint2013Run()
             run.WritePractice(5)

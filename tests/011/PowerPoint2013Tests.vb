@@ -279,6 +279,31 @@ Public Class PowerPoint2013Tests
     End Sub
 
     <Fact>
+    Public Sub TwoDesignsUnit_AsksToStartAgainWhenTheFirstDesignsLayoutsAreReordered()
+        Using run As New PowerPoint2013Run()
+            ' The practice: five slides on two designs whose layouts all have a shape to tag (no blank one).
+            Dim practice As New Ppt.Presentation()
+            For Each theme As String In {"Office Theme", "Facet"}
+                For Each layout As Ppt.CustomLayout In practice.Designs.Add(theme).SlideMaster.CustomLayouts.Cast(Of Ppt.CustomLayout).ToArray()
+                    If layout.Shapes.Count = 0 Then layout.Delete()
+                Next
+            Next
+            For i As Integer = 1 To 5
+                practice.Slides.Add(i, Ppt.PpSlideLayout.ppLayoutTitle)
+            Next
+            practice.SaveAs(Path.Combine(run.SourceFolder, "Practice.pptx"))
+            run.SetUnitStrings("AU2x6506")
+            run.StartUnits("2x6506")
+            ' The learner swaps the first two layouts of the first design.
+            Dim layouts As Ppt.CustomLayouts = PowerPoint2013Run.PowerPoint.ActivePresentation.Designs(1).SlideMaster.CustomLayouts
+            layouts(1).Shapes(1).Tags.Add("Identite", "JALRALOR2")
+            layouts(2).Shapes(1).Tags.Add("Identite", "JALRALOR1")
+            run.Manager.TestCurrentAU()
+            Assert.Contains("AU 2x6506 PreTest: ShowDialogAndStartAgain", run.Output.ToString())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub HyperlinkUnit_WantsALinkOnTheTextToTheLastSlide()
         Using run As New PowerPoint2013Run()
             run.WritePractice(5)

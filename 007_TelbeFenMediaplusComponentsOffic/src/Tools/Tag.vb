@@ -570,9 +570,9 @@ Namespace Tools
                 If numMaster = 0 Then
                     For iCountSM = 1 To presentation.Designs.Count
                         iCountLayoutArray = presentation.Designs.Item(iCountSM).SlideMaster.CustomLayouts.Count
-                        ' Both counters are reset for every design. Any design can clear
-                        ' SlideMasterOk, but the unordered test after the loop sees only the last
-                        ' design's counts.
+                        ' Both counters are reset for every design, so each design's order is
+                        ' tested at the end of its turn; the unordered test after the loop sees
+                        ' the last design's counts again.
                         iCountTagLayout = 0
                         oReturn.ValidSlide = 0
                         For iCountLayout = 1 To presentation.Designs.Item(iCountSM).SlideMaster.CustomLayouts.Count
@@ -604,6 +604,7 @@ Namespace Tools
                             Trace.TraceInformation("Retour SlideMasterOk : False")
                             oReturn.SlideMasterOk = False
                         End If
+                        If oReturn.ValidSlide < iCountTagLayout Then oReturn.UnorderedShape = True : oReturn.SlideMasterOk = False
                     Next
                 Else
                     'sinon test si un design est passé

@@ -601,8 +601,8 @@ Namespace Tools
                     'Vérifie si les formes de la présentation en cours de vérification sont rangées dans le même ordre que celles de la présentation originale.
                     For i As Integer = 1 To presentation.Designs.Count
                         initialCountCustomLayout = presentation.Designs(i).SlideMaster.CustomLayouts.Count
-                        ' Counters restart for each design, so after the loop only the last
-                        ' design's figures reach the order check below.
+                        ' Counters restart for each design, so each design's order is checked at
+                        ' the end of its turn; after the loop the check below sees the last one again.
                         iCountTag = 0
                         oReturn.ValidSlide = 0
                         For s As Integer = 1 To presentation.Designs(i).SlideMaster.CustomLayouts.Count
@@ -630,6 +630,7 @@ Namespace Tools
                             Trace.TraceInformation("Retour SlideMasterOk : False")
                             oReturn.SlideMasterOk = False
                         End If
+                        If oReturn.ValidSlide < iCountTag Then oReturn.UnorderedShape = True : oReturn.SlideMasterOk = False
                     Next
                 Else
                     initialCountCustomLayout = presentation.Designs(numMaster).SlideMaster.CustomLayouts.Count

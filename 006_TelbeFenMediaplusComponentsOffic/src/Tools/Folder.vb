@@ -119,8 +119,9 @@ Public Class Folder
             SHFreeShared(i3, Prg)
         End If
         ' The path is written into a fixed 255-character buffer and cut at the first null
-        ' character.
-        ShellGetPath = Space(255)
+        ' character. The buffer starts as null characters, so a call that writes nothing (no
+        ' item list) leaves the empty path.
+        ShellGetPath = New String(ChrW(0), 255)
         SHGetPathFromIDList(idl2, ShellGetPath)
         ShellGetPath = Mid$(ShellGetPath, 1, InStr(ShellGetPath, vbNullChar) - 1)
         ' Folders with no file-system path, such as the desktop, fall back to the window title for

@@ -304,6 +304,25 @@ Public Class PowerPoint2013Tests
     End Sub
 
     <Fact>
+    Public Sub OutlineUnit_IsTestedAgainOnceTheLearnerHasClosedAnotherPresentation()
+        Using run As New PowerPoint2013Run()
+            run.WritePractice(4)
+            run.SetUnitStrings("AU2x6309", "Var_TagLine", "JALRALOR1", "General_Message_AO", "Close the other presentations")
+            run.StartUnits("2x6309")
+            Dim exercise As Ppt.Presentation = PowerPoint2013Run.PowerPoint.ActivePresentation
+            Dim other As Ppt.Presentation = PowerPoint2013Run.PowerPoint.Presentations.Add()
+            exercise.Windows(1).Activate()
+            run.Manager.TestCurrentAU()
+            Assert.Contains("Message [Warning] Close the other presentations", run.Output.ToString())
+            ' The exercise is not over: the learner closes the other presentation, opens the exercise again and tests.
+            other.Close()
+            PowerPoint2013Run.PowerPoint.Presentations.Open(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), PowerPoint2013Run.ExerciseFolder, "Exercise.pptx"))
+            run.Manager.TestCurrentAU()
+            Assert.DoesNotContain("Exception:", run.Output.ToString())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub HyperlinkUnit_WantsALinkOnTheTextToTheLastSlide()
         Using run As New PowerPoint2013Run()
             run.WritePractice(5)

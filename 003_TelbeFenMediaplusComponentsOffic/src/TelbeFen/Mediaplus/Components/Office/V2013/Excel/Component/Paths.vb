@@ -115,12 +115,14 @@ Namespace Global.TelbeFen.Mediaplus.Components.Office.V2013.Excel.Component
             If String.IsNullOrEmpty(skyDrivePath) Then Return Nothing
             Dim providerId As String = Nothing
             Using identity As RegistryKey = Registry.CurrentUser.OpenSubKey(OfficeKey & "Common\Identity", False)
-                If identity Is Nothing OrElse (identity.GetValue("SkyDriveClientIdentity") Is Nothing AndAlso identity.GetValue("ConnectedAccountCID") Is Nothing) Then Return Nothing
+                If identity Is Nothing Then Return Nothing
+                Dim account As String = CStr(If(identity.GetValue("SkyDriveClientIdentity"), identity.GetValue("ConnectedAccountCID")))
+                If account Is Nothing Then Return Nothing
                 Using identities As RegistryKey = identity.OpenSubKey("Identities", False)
                     If identities Is Nothing Then Return Nothing
                     For Each name As String In identities.GetSubKeyNames()
                         ' Only the identity named after the account id (the id, then Office's suffix).
-                        If Not name.StartsWith(CStr(If(identity.GetValue("SkyDriveClientIdentity"), identity.GetValue("ConnectedAccountCID"))), StringComparison.OrdinalIgnoreCase) Then Continue For
+                        If Not name.StartsWith(account, StringComparison.OrdinalIgnoreCase) Then Continue For
                         providerId = CStr(identities.OpenSubKey(name, False).GetValue("ProviderId"))
                         If providerId IsNot Nothing Then Exit For
                     Next
